@@ -1,0 +1,16 @@
+''' <summary>
+''' Each table gives its own bounds, so callers read from First to Last rather than assume zero.
+''' </summary>
+Public Interface IObjectTable
+
+    ReadOnly Property FirstColumn As Integer
+
+    ReadOnly Property LastColumn As Integer
+
+    ReadOnly Property FirstRow As Integer
+
+    ReadOnly Property LastRow As Integer
+
+    Function GetValue(ByVal row As Integer, ByVal column As Integer) As Object
+
+End Interface

@@ -1,0 +1,296 @@
+using Microsoft.VisualBasic.CompilerServices;
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Security;
+
+internal class ProviderHelper
+{
+    private static HashSet<string> DeletedDataFiles = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+
+    internal static object GetDouble(string value)
+    {
+        double result = 0.0;
+        if (string.IsNullOrEmpty(value) || (((string.Equals(value, "N/A", StringComparison.Ordinal) || string.Equals(value, "NaN", StringComparison.Ordinal)) || string.Equals(value, "-", StringComparison.Ordinal))))
+        {
+            return null;
+        }
+        if (double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out result))
+        {
+            return result;
+        }
+        if (double.TryParse(value.Replace(@"%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, out result))
+        {
+            return (result / 100.0);
+        }
+        return value;
+    }
+
+    internal static object GetInteger(string value)
+    {
+        int result = 0;
+        long num2 = 0L;
+        if (string.IsNullOrEmpty(value) || (((string.Equals(value, "N/A", StringComparison.Ordinal) || string.Equals(value, "NaN", StringComparison.Ordinal)) || string.Equals(value, "-", StringComparison.Ordinal))))
+        {
+            return null;
+        }
+        if (int.TryParse(value, (NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite) | (NumberStyles.AllowLeadingSign | NumberStyles.AllowThousands), CultureInfo.InvariantCulture, out result))
+        {
+            return result;
+        }
+        if (long.TryParse(value, (NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite) | (NumberStyles.AllowLeadingSign | NumberStyles.AllowThousands), CultureInfo.InvariantCulture, out num2))
+        {
+            return num2;
+        }
+        return value;
+    }
+
+    internal static object GetNumberValue(string value)
+    {
+        double num;
+        if (string.IsNullOrEmpty(value))
+        {
+            return value;
+        }
+        if (TryParseNumber(value, out num))
+        {
+            return num;
+        }
+        return value;
+    }
+
+    internal static object GetPercent(string value)
+    {
+        double result = 0.0;
+        if (string.IsNullOrEmpty(value) || (((string.Equals(value, "N/A", StringComparison.Ordinal) || string.Equals(value, "NaN", StringComparison.Ordinal)) || string.Equals(value, "-", StringComparison.Ordinal))))
+        {
+            return null;
+        }
+        if (double.TryParse(value.Replace(@"%", ""), NumberStyles.Number, CultureInfo.InvariantCulture, out result))
+        {
+            return (result / 100.0);
+        }
+        return value;
+    }
+
+    internal static string GetFileText(string fileName)
+    {
+        int num2;
+        if (string.IsNullOrEmpty(fileName))
+        {
+            return null;
+        }
+        int num = 0;
+        do
+        {
+            try
+            {
+                return File.ReadAllText(fileName);
+            }
+            catch (FileNotFoundException exception)
+            {
+                ProjectData.SetProjectError(exception);
+                FileNotFoundException ex = exception;
+                ProjectData.ClearProjectError();
+            }
+            catch (DirectoryNotFoundException exception2)
+            {
+                ProjectData.SetProjectError(exception2);
+                DirectoryNotFoundException exception3 = exception2;
+                ProjectData.ClearProjectError();
+            }
+            catch (NotSupportedException exception4)
+            {
+                ProjectData.SetProjectError(exception4);
+                NotSupportedException exception5 = exception4;
+                ProjectData.ClearProjectError();
+            }
+            catch (UnauthorizedAccessException exception6)
+            {
+                ProjectData.SetProjectError(exception6);
+                UnauthorizedAccessException exception7 = exception6;
+                ProjectData.ClearProjectError();
+            }
+            catch (SecurityException exception8)
+            {
+                ProjectData.SetProjectError(exception8);
+                SecurityException exception9 = exception8;
+                ProjectData.ClearProjectError();
+            }
+            catch (IOException exception10)
+            {
+                ProjectData.SetProjectError(exception10);
+                IOException exception11 = exception10;
+                System.Threading.Thread.Sleep(100);
+                ProjectData.ClearProjectError();
+            }
+            num2 = num + 1;
+            num = num2;
+        }
+        while (num2 <= 2);
+        return null;
+    }
+
+    internal static void RemoveFields(IDictionary<string, object> values, IList<string> fields)
+    {
+        using (IEnumerator<string> enumerator = fields.GetEnumerator())
+        {
+            while (enumerator.MoveNext())
+            {
+                string current = enumerator.Current;
+                values.Remove(current);
+            }
+        }
+    }
+
+    internal static void AddNumberValues(IDictionary<string, object> values, IList<string> fields)
+    {
+        using (IEnumerator<string> enumerator = fields.GetEnumerator())
+        {
+            while (enumerator.MoveNext())
+            {
+                string field = enumerator.Current;
+                object obj2 = null;
+                if (values.TryGetValue(field, out obj2) && (obj2 != null))
+                {
+                    if (obj2 is string)
+                    {
+                        double num;
+                        if (TryParseNumber(Conversions.ToString(obj2), out num))
+                        {
+                            if (field.IndexOf(' ') < 0)
+                            {
+                                values[field + "$"] = num;
+                            }
+                            values[field + " $"] = num;
+                        }
+                    }
+                    else if ((obj2 is double) || (obj2 is int))
+                    {
+                        if (field.IndexOf(' ') < 0)
+                        {
+                            values[field + "$"] = obj2;
+                        }
+                        values[field + " $"] = obj2;
+                    }
+                }
+            }
+        }
+    }
+
+    internal static void AddNameWithoutSpaces(IDictionary<string, object> values)
+    {
+        KeyValuePair<string, object>[] array = values.ToArray<KeyValuePair<string, object>>();
+        for (int i = 0; i < array.Length; i++)
+        {
+            KeyValuePair<string, object> pair = array[i];
+            if (pair.Key.IndexOf(' ') > 0)
+            {
+                string str = pair.Key.Replace(" ", "");
+                if (!values.ContainsKey(str))
+                {
+                    values[str] = pair.Value;
+                }
+            }
+        }
+    }
+
+    internal static void AddNumberValues(IDictionary<string, object> values)
+    {
+        KeyValuePair<string, object>[] array = values.ToArray<KeyValuePair<string, object>>();
+        for (int i = 0; i < array.Length; i++)
+        {
+            KeyValuePair<string, object> pair = array[i];
+            if (pair.Value is string)
+            {
+                double num2;
+                if (TryParseNumber(Conversions.ToString(pair.Value), out num2))
+                {
+                    values[pair.Key + "$"] = num2;
+                    values[pair.Key + " $"] = num2;
+                }
+            }
+            else if ((pair.Value is double) || (pair.Value is int))
+            {
+                values[pair.Key + "$"] = pair.Value;
+                values[pair.Key + " $"] = pair.Value;
+            }
+        }
+    }
+
+    internal static void AddSynonyms(IDictionary<string, object> values, string[,] synonyms)
+    {
+        int upperBound = synonyms.GetLength(0) - 1;
+        for (int i = 0; i <= upperBound; i++)
+        {
+            if (values.ContainsKey(synonyms[i, 0]))
+            {
+                values[synonyms[i, 1]] = values[synonyms[i, 0]];
+            }
+        }
+    }
+
+    internal static int CheckFileValues(string fileName, IDictionary<string, object> values)
+    {
+        if (values.Count != 0)
+        {
+            DeletedDataFiles.Remove(fileName);
+            return 1;
+        }
+        if (DeletedDataFiles.Contains(fileName))
+        {
+            values["rtd_StaticValues"] = 1;
+            return 0;
+        }
+        try
+        {
+            File.Delete(fileName);
+            DeletedDataFiles.Add(fileName);
+        }
+        catch (Exception exception)
+        {
+            ProjectData.SetProjectError(exception);
+            Exception exception2 = exception;
+            ProjectData.ClearProjectError();
+        }
+        return -10;
+    }
+
+    internal static bool TryParseNumber(string value, out double v)
+    {
+        double num = 1.0;
+        if (value.EndsWith("B", StringComparison.Ordinal))
+        {
+            num = 1000000000.0;
+            value = value.Remove(value.Length - 1);
+        }
+        else if (value.EndsWith("M", StringComparison.Ordinal))
+        {
+            num = 1000000.0;
+            value = value.Remove(value.Length - 1);
+        }
+        else if (value.EndsWith("K", StringComparison.Ordinal))
+        {
+            num = 1000.0;
+            value = value.Remove(value.Length - 1);
+        }
+        else if (value.EndsWith("T", StringComparison.Ordinal))
+        {
+            num = 1000000000000.0;
+            value = value.Remove(value.Length - 1);
+        }
+        else if (value.EndsWith("%", StringComparison.Ordinal))
+        {
+            num = 0.01;
+            value = value.Remove(value.Length - 1);
+        }
+        if (double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out v))
+        {
+            v *= num;
+            return true;
+        }
+        return false;
+    }
+}

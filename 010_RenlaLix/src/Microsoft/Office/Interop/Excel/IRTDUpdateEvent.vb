@@ -1,0 +1,17 @@
+Imports RenlaLix
+Imports System.Runtime.InteropServices
+
+Namespace Global.Microsoft.Office.Interop.Excel
+<ComImport()> _
+<Guid("A43788C1-D91B-11D3-8F39-00C04F3651B8")> _
+Public Interface IRTDUpdateEvent
+
+    ''' <summary>
+    ''' Excel's callback. Calling it asks Excel to call RefreshData later rather than pushing values
+    ''' directly.
+    ''' </summary>
+    <DispId(10)> _
+    Sub UpdateNotify()
+
+End Interface
+End Namespace
