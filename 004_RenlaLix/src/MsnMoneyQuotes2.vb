@@ -202,7 +202,7 @@ Public Class MsnMoneyQuotes2
     Public Sub Initialize(settings As IDictionary(Of String, Object)) Implements IDataProvider3.Initialize
     End Sub
 
-    Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider2.GetSynonyms
+    Public Sub GetSynonyms(synonyms As IDictionary(Of String, String)) Implements IDataProvider3.GetSynonyms
         If synonyms IsNot Nothing Then
             For i As Integer = 0 To ColumnSynonyms.GetLength(0) - 1
                 ' Keys are alternative names and values are canonical names. An alternative

@@ -500,7 +500,7 @@ Friend NotInheritable Class IeCmd
             Console.WriteLine("{0}->{1}", col, taskFile.Columns(col))
         Next
         For index As Integer = 0 To taskFile.RowCount - 1
-            Console.WriteLine(taskFile.Item(index, "URL"))
+            Console.WriteLine(taskFile(index, "URL"))
         Next
     End Sub
 

@@ -10,6 +10,7 @@ Public Enum OAuthProviderType As Integer
     LinkedIn
     Twitter
     Yahoo
+    Common
 End Enum
 
 Public Enum OAuthResponseType As Integer

@@ -111,12 +111,12 @@ Friend Class OutputCsvFormatter
                .EscapeChar = Me.EscapeChar,
                .AddRowNumber = False
             }.ConvertTransposedArrayToCsv(addValues, Nothing)
-         ' The result is split at its first CRLF into a header line and a data line, and the
-         ' trailing line break is trimmed. If there is no CRLF past position 0, both ByRef
+         ' The result is split at its first line break into a header line and a data line, and the
+         ' trailing line break is trimmed. If there is none past position 0, both ByRef
          ' outputs keep what they held.
-         If additionalData.IndexOf(vbCrLf, StringComparison.Ordinal) > 0 Then
-            addHeader = additionalData.Substring(0, additionalData.IndexOf(vbCrLf, StringComparison.Ordinal))
-            addData = additionalData.Substring(additionalData.IndexOf(vbCrLf, StringComparison.Ordinal) + 2).TrimEnd()
+         If additionalData.IndexOf(Environment.NewLine, StringComparison.Ordinal) > 0 Then
+            addHeader = additionalData.Substring(0, additionalData.IndexOf(Environment.NewLine, StringComparison.Ordinal))
+            addData = additionalData.Substring(additionalData.IndexOf(Environment.NewLine, StringComparison.Ordinal) + Environment.NewLine.Length).TrimEnd()
          End If
       End If
    End Sub

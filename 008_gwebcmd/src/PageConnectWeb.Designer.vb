@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class PageConnectWeb
-  Inherits gwebcmd.PageBase
+  Inherits PageBase
 
 
   'Required by the Windows Form Designer

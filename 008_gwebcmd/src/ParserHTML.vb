@@ -47,7 +47,7 @@ Public Class ParserHTML
 	Private Sub IParser_ParseText(ByVal text As String, ByRef arr As Object(,), ByRef nextUrl As String) Implements IParser.ParseText
 		Me.ParseText(text, arr, nextUrl)
 	End Sub
-	Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+	Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
 		' nextUrl is in and out: the current URL on entry, the next page or Nothing on exit.
 		' Option-chain URLs step through expiry codes. Other pages try their own links first, then
 		' Utilities.GetNextPageUrl.

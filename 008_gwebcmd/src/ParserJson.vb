@@ -628,7 +628,7 @@ Friend NotInheritable Class ParserJson
     ''' <summary>
     ''' nextUrl comes in as the current page URL and leaves as the next page URL.
     ''' </summary>
-    Friend Sub GetNextUrl(text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         If nextUrl IsNot Nothing AndAlso _
             nextUrl.IndexOf("google.com/finance/option_chain?", StringComparison.OrdinalIgnoreCase) > 0 Then
             GetGoogleOptionsNextLink(text, nextUrl)

@@ -140,7 +140,7 @@ Public Class ParserText
 
     End Sub ' ReadData
 
-    Friend Sub GetNextUrl(text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         nextUrl = Nothing
 
     End Sub

@@ -904,7 +904,7 @@ Friend Class ParserXml
     ''' </summary>
     ''' <param name="text">XML document text</param>
     ''' <param name="nextUrl">The current url on input, the next url on output</param>
-    Friend Sub GetNextUrl(text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         Dim stringReader As StringReader = Nothing
         Dim xmlReader As XmlReader = Nothing
         Try

@@ -23,7 +23,7 @@ Class gwebcmd
             Dim cutTags As String = ConfigurationHelper.GetAppSettingsString(cFg, "CutTags", Nothing)
             Dim cutAttributes As String = ConfigurationHelper.GetAppSettingsString(cFg, "CutAttributes", Nothing)
             Dim cutIDs As String = ConfigurationHelper.GetAppSettingsString(cFg, "CutIDs", Nothing)
-            HtmlCleaner.CutComments = ConfigurationHelper.GetAppSettingsBoolean(cFg, "CutComments", False)
+            HtmlCleaner.CutComments = parameters.CutComments OrElse ConfigurationHelper.GetAppSettingsBoolean(cFg, "CutComments", False)
             If Not String.IsNullOrEmpty(singleTags) Then HtmlCleaner.SetSingleTags(singleTags)
             If Not String.IsNullOrEmpty(newLineTags) Then HtmlCleaner.SetNewLineTags(newLineTags)
             ' For these four settings a command-line value wins over the config file. SingleTags
@@ -223,13 +223,13 @@ Class gwebcmd
                     Case CommandLineParameters.Modes.TextToCSV
                         WebCmd.TextToCSV(.FileNameParameter(2), .InputEncoding, .FileNameParameter(3), .OutputEncoding, GetCsvFormatter(parameters), .ParserParameters)
                     Case CommandLineParameters.Modes.WebToText
-                        WebCmd.WebToText(.Get(2), .PostData, .RequestParameters, .Pages, .NoLogon, .ReLogon, .Delay, .FileNameParameter(3), .OutputEncoding)
+                        WebCmd.WebToText(.Parameter(2), .PostData, .RequestParameters, .Pages, .NoLogon, .ReLogon, .Delay, .FileNameParameter(3), .OutputEncoding)
                     Case CommandLineParameters.Modes.WebToCSV
-                        WebCmd.WebToCSV(.Get(2), .PostData, .RequestParameters, .Pages, .NoLogon, .ReLogon, .Delay, .DownloadedFileName, .CsvFileName, .OutputEncoding, GetCsvFormatter(parameters), .ParserParameters)
+                        WebCmd.WebToCSV(.Parameter(2), .PostData, .RequestParameters, .Pages, .NoLogon, .ReLogon, .Delay, .DownloadedFileName, .CsvFileName, .OutputEncoding, GetCsvFormatter(parameters), .ParserParameters)
                     Case CommandLineParameters.Modes.IeToText
-                        IeCmd.IeToText(.Get(2), .FileNameParameter(3), .OutputEncoding, .Actions, .Pages, .Wait, .Delay)
+                        IeCmd.IeToText(.Parameter(2), .FileNameParameter(3), .OutputEncoding, .Actions, .Pages, .Wait, .Delay)
                     Case CommandLineParameters.Modes.IeToCSV
-                        IeCmd.IeToCSV(.Get(2), .DownloadedFileName, .CsvFileName, .OutputEncoding, .Actions, .Pages, .Wait, .Delay, GetCsvFormatter(parameters), .ParserParameters)
+                        IeCmd.IeToCSV(.Parameter(2), .DownloadedFileName, .CsvFileName, .OutputEncoding, .Actions, .Pages, .Wait, .Delay, GetCsvFormatter(parameters), .ParserParameters)
                     Case CommandLineParameters.Modes.CleanHtml
                         WebCmd.CleanHtml(.FileNameParameter(2), .InputEncoding, .FileNameParameter(3), .OutputEncoding, False)
                     Case CommandLineParameters.Modes.DelIfHtml

@@ -12,4 +12,5 @@ Friend Enum DbServerType
     MySql
     NuoDB
     PostgreSQL
+    Sybase
 End Enum

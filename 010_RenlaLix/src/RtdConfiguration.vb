@@ -195,7 +195,9 @@ Friend NotInheritable Class RtdConfiguration
                     For Each connectionString As ConnectionStringSettings In connectionSection.ConnectionStrings
                         ' Only the first connection string with a non-empty source is used. Later
                         ' entries are ignored.
-                        If Not String.IsNullOrEmpty(connectionString.ElementInformation.Source) Then
+                        ' Mono leaves Source empty; there IsPresent tells the file's own entries from
+                        ' the machine.config ones.
+                        If Not String.IsNullOrEmpty(connectionString.ElementInformation.Source) OrElse (Type.GetType("Mono.Runtime") IsNot Nothing AndAlso connectionString.ElementInformation.IsPresent) Then
                             table.ProviderName = connectionString.ProviderName
                             table.ConnectionString = connectionString.ConnectionString
                             Exit For

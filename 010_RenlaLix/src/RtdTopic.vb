@@ -13,8 +13,8 @@ Friend Class RtdTopic
         Me.IsFree = isFree
     End Sub
 
-    Friend Property Row() As RtdRow
-    Friend Property Column() As RtdColumn
+    Friend Property Row() As RtdRow Implements IRtdTopic.Row
+    Friend Property Column() As RtdColumn Implements IRtdTopic.Column
     Property IsFree() As Boolean Implements IRtdTopic.IsFree
     Private LastUpdate As Date
     Private LastValue As Object

@@ -79,7 +79,7 @@ Partial Public Class FormRealTimeToDB
         AppHelp.Load(startupPath, "realtimetodb", CultureInfo.CurrentCulture)
         ' The RealTimeToExcel menu is shown only when realtimetoexcel.dll sits beside the
         ' executable.
-        If Not System.IO.File.Exists(startupPath & "\realtimetoexcel.dll") Then
+        If Not System.IO.File.Exists(startupPath & "\RealTimeToExcel.dll") Then
             ToolStripSeparatorRealTimeToExcel.Visible = False
             MenuItemRealTimeToExcel.Visible = False
         End If

@@ -354,7 +354,7 @@ Public NotInheritable Class LocalizationManager
     End Sub
 
     Public Shared Sub LoadRibbon(ribbon As Object)
-        For Each tab In ribbon.Tabs
+        For Each tab As Object In ribbon.Tabs
             ApplyRibbon(ribbon.Name, tab, AddressOf ApplyRibbonLoad)
 
             For Each grp In tab.Groups
@@ -387,7 +387,7 @@ Public NotInheritable Class LocalizationManager
     End Sub
 
     Public Shared Sub SaveRibbon(ribbon As Object)
-        For Each tab In ribbon.Tabs
+        For Each tab As Object In ribbon.Tabs
             ApplyRibbon(ribbon.Name, tab, AddressOf ApplyRibbonSave)
 
             For Each grp In tab.Groups

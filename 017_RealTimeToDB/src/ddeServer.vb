@@ -12,9 +12,9 @@ Partial Friend Class ddeServer
 
     Private ParentWorkCompleted As Action(Of Object)
     Private _Service As String
-    Friend Property MaxUpdateRows As Integer = -1
+    Friend Property MaxUpdateRows As Integer = -1 Implements IRDServer.MaxUpdateRows
     Friend Property MinUpdateTime As Integer = -1
-    Friend Property MaxUpdateTime As Integer = -1
+    Friend Property MaxUpdateTime As Integer = -1 Implements IRDServer.MaxUpdateTime
 
     ''' <summary>
     ''' Timeout in milliseconds for each DDE request, advise and stop-advise call.
@@ -64,7 +64,7 @@ Partial Friend Class ddeServer
             Return _Service
         End Get
     End Property
-    Friend ReadOnly Property IsOperational() As Boolean
+    Friend ReadOnly Property IsOperational() As Boolean Implements IRDServer.IsOperational
         Get
             Return _IsOperational
         End Get
@@ -172,7 +172,7 @@ Partial Friend Class ddeServer
 
     Public Property HasChanges As Boolean Implements IRDServer.HasChanges
     Public Property LastTopicCount As Integer Implements IRDServer.LastTopicCount
-    Friend Property NoDataCycleCount As Integer
+    Friend Property NoDataCycleCount As Integer Implements IRDServer.NoDataCycleCount
     Public Property NotifyTime As Date Implements IRDServer.NotifyTime
     Private FirstNotifyTime As Date
     Public Property StartRefreshTime As Date Implements IRDServer.StartRefreshTime
@@ -336,7 +336,7 @@ Partial Friend Class ddeServer
         Return True
     End Function
 
-    Public Sub DisconnectData(cell As IRDTopic)
+    Public Sub DisconnectData(cell As IRDTopic) Implements IRDServer.DisconnectData
         SyncLock CriticalLock
             ' A Return inside SyncLock still releases the lock.
             If cell Is Nothing OrElse cell.Topic Is Nothing Then Return

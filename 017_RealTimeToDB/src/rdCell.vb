@@ -209,7 +209,7 @@ Friend Class rdCell
 
     Private _Connected As Boolean
 
-    Friend Property Connected As Boolean
+    Friend Property Connected As Boolean Implements IRDTopic.Connected
         Get
             Return _Connected
         End Get

@@ -31,7 +31,7 @@ Friend Class rdServer
     ''' <remarks></remarks>
     Private Status As Integer
     ''' <summary>Есть ли изменения за последнее время обновления сервера</summary>
-    Friend Property HasChanges As Boolean
+    Friend Property HasChanges As Boolean Implements IRDServer.HasChanges
     ''' <summary>Функция, вызываемая при завершении выполнения рабочего потока по обновлении сервера</summary>
     Private ParentWorkCompleted As Action(Of Object)
     ''' <summary>Последняя ошибка сервера</summary>
@@ -40,9 +40,9 @@ Friend Class rdServer
     ''' <summary>Время первого наступившего события IRTDUpdateEvent с последнего события RefreshData</summary>
     Private FirstNotifyTime As Date
     ''' <summary>Время последнего наступившего события IRTDUpdateEvent</summary>
-    Friend Property NotifyTime As Date
+    Friend Property NotifyTime As Date Implements IRDServer.NotifyTime
     ''' <summary>Время начала очередного обновления вообще, без расчета времени, прошедшего с последнего обновления</summary>
-    Friend Property StartRefreshTime As Date
+    Friend Property StartRefreshTime As Date Implements IRDServer.StartRefreshTime
 
     ''' <summary>
     ''' Объект для блокирования синхронизации
@@ -65,7 +65,7 @@ Friend Class rdServer
 #Region "Public"
 
     ''' <summary>Имя сервера</summary>
-    Public ReadOnly Property ProgID As String
+    Public ReadOnly Property ProgID As String Implements IRDServer.ProgID
         Get
             Return _ProgID
         End Get
@@ -74,7 +74,7 @@ Friend Class rdServer
     ''' <summary>
     ''' This class always serves RTD, never DDE.
     ''' </summary>
-    Public ReadOnly Property IsDDE As Boolean
+    Public ReadOnly Property IsDDE As Boolean Implements IRDServer.IsDDE
         Get
             Return False
         End Get
@@ -177,7 +177,7 @@ Friend Class rdServer
     ''' <value>RTD Server готов к работе? true - готов, false - нет.</value>
     ''' <returns>RTD Server работает в нормальном режиме? true - да, false - нет.</returns>
     ''' <remarks></remarks>
-    Friend ReadOnly Property IsOperational As Boolean
+    Friend ReadOnly Property IsOperational As Boolean Implements IRDServer.IsOperational
         Get
             ' Both checks are needed: RTD is Nothing after ServerTerminate, and Status is not
             ' positive after a failed start.
@@ -185,7 +185,7 @@ Friend Class rdServer
         End Get
     End Property
 
-    Public Property ErrorMessage As String
+    Public Property ErrorMessage As String Implements IRDServer.ErrorMessage
         Get
             Return _ErrorMessage
         End Get
@@ -200,7 +200,7 @@ Friend Class rdServer
     ''' <value>Максимальное количество строк за один раз</value>
     ''' <returns>Максимальное количество строк за один раз</returns>
     ''' <remarks></remarks>
-    Friend Property MaxUpdateRows As Integer = -1
+    Friend Property MaxUpdateRows As Integer = -1 Implements IRDServer.MaxUpdateRows
 
     ''' <summary>Минимальное время обновления, если изменен один щчет или ячейка</summary>
     ''' <value>Минимальное время обновления, если изменен один счет или ячейка (секунды)</value>
@@ -212,7 +212,7 @@ Friend Class rdServer
     ''' <value>Максимальное время обновления, если изменен не более MaxUpdateRows счетов или ячеек (секунды)</value>
     ''' <returns>Максимальное время обновления, если изменен не более MaxUpdateRows счетов или ячеек (секунды)</returns>
     ''' <remarks></remarks>
-    Friend Property MaxUpdateTime As Integer = -1
+    Friend Property MaxUpdateTime As Integer = -1 Implements IRDServer.MaxUpdateTime
 
     ''' <summary>Перезапустить RTD-сервер</summary>
     ''' <remarks></remarks>
@@ -518,7 +518,7 @@ Friend Class rdServer
     ''' <value>Сколько записей получено в последнем обновлении. Если 0 - ошибка</value>
     ''' <returns>Сколько записей получено в последнем обновлении. Если 0 - ошибка</returns>
     ''' <remarks></remarks>
-    Friend Property LastTopicCount As Integer
+    Friend Property LastTopicCount As Integer Implements IRDServer.LastTopicCount
 
     ''' <summary>
     ''' Сколько раз подряд результат обновления 0
@@ -526,7 +526,7 @@ Friend Class rdServer
     ''' <value>Сколько раз подряд результат обновления 0</value>
     ''' <returns>Сколько раз подряд результат обновления 0</returns>
     ''' <remarks></remarks>
-    Friend Property NoDataCycleCount As Integer
+    Friend Property NoDataCycleCount As Integer Implements IRDServer.NoDataCycleCount
 
     ''' <summary>
     ''' Обновляет данные

@@ -35,7 +35,10 @@ Friend Class CommandLine
         For Each a As String In args
             ' Both "/" and "-" start an option, so a value such as "-5" is taken as option "5". A
             ' lone "/" or "-" is dropped.
-            If a.StartsWith("/", StringComparison.Ordinal) OrElse a.StartsWith("-", StringComparison.Ordinal) Then
+            ' The first argument is the program's path; under Mono it starts with "/".
+            If a Is args(0) Then
+                _Parameters.Add(a)
+            ElseIf a.StartsWith("/", StringComparison.Ordinal) OrElse a.StartsWith("-", StringComparison.Ordinal) Then
                 If a.Length > 1 Then _Options.Add(a.Substring(1))
 
             Else : _Parameters.Add(a)

@@ -83,7 +83,7 @@ Friend Class CommandLineParameters
 
         ' The extension picks a format only when no format option was given. For example,
         ' "report.Html" gives HTM, and unlisted extensions leave None.
-        If Formatter.OutputFormat = OutputFormatter.DataFormat.None AndAlso Not String.IsNullOrEmpty(OutFileName) AndAlso Not String.IsNullOrEmpty(IO.Path.GetExtension(OutFileName)) Then
+        If Formatter.OutputFormat = OutputFormatter.DataFormat.Auto AndAlso Not String.IsNullOrEmpty(OutFileName) AndAlso Not String.IsNullOrEmpty(IO.Path.GetExtension(OutFileName)) Then
             Select Case IO.Path.GetExtension(OutFileName).ToUpperInvariant
                 Case ".TXT" : Formatter.OutputFormat = OutputFormatter.DataFormat.TXT
                 Case ".CSV" : Formatter.OutputFormat = OutputFormatter.DataFormat.CSV
@@ -147,9 +147,9 @@ Friend Class CommandLineParameters
         Get
             ' None and any other format read back as Nothing.
             Select Case Formatter.OutputFormat
-                Case gsqlcmd.OutputFormatter.DataFormat.TXT : Return "txt"
-                Case gsqlcmd.OutputFormatter.DataFormat.CSV : Return "csv"
-                Case gsqlcmd.OutputFormatter.DataFormat.HTM : Return "htm"
+                Case OutputFormatter.DataFormat.TXT : Return "txt"
+                Case OutputFormatter.DataFormat.CSV : Return "csv"
+                Case OutputFormatter.DataFormat.HTM : Return "htm"
             End Select
             Return Nothing
         End Get
@@ -176,7 +176,7 @@ Friend Class CommandLineParameters
             Return Formatter.OutputFormat = OutputFormatter.DataFormat.TXT
         End Get
         Set(value As Boolean)
-            Formatter.OutputFormat = If(value, OutputFormatter.DataFormat.TXT, OutputFormatter.DataFormat.None)
+            Formatter.OutputFormat = If(value, OutputFormatter.DataFormat.TXT, OutputFormatter.DataFormat.Auto)
         End Set
     End Property
     Public Property AsCsv As Boolean
@@ -184,7 +184,7 @@ Friend Class CommandLineParameters
             Return Formatter.OutputFormat = OutputFormatter.DataFormat.CSV
         End Get
         Set(value As Boolean)
-            Formatter.OutputFormat = If(value, OutputFormatter.DataFormat.CSV, OutputFormatter.DataFormat.None)
+            Formatter.OutputFormat = If(value, OutputFormatter.DataFormat.CSV, OutputFormatter.DataFormat.Auto)
         End Set
     End Property
     Public Property AsHtm As Boolean
@@ -192,7 +192,7 @@ Friend Class CommandLineParameters
             Return Formatter.OutputFormat = OutputFormatter.DataFormat.HTM
         End Get
         Set(value As Boolean)
-            Formatter.OutputFormat = If(value, OutputFormatter.DataFormat.HTM, OutputFormatter.DataFormat.None)
+            Formatter.OutputFormat = If(value, OutputFormatter.DataFormat.HTM, OutputFormatter.DataFormat.Auto)
         End Set
     End Property
 

@@ -286,13 +286,25 @@ Friend NotInheritable Class DbConnectionManager
         Catch ex As ArgumentException
             DbLastExecuteStatus.LastMessage = ex.Message
         Catch ex As Exception
-            MsgBox(ex.GetType.ToString & ":" & vbCrLf & ex.Message, MsgBoxStyle.Critical, Nothing)
+            ReportError(ex)
             Throw
         End Try
         DbLastExecuteStatus.LastStatus = DbExecuteStatus.UnknownProviderName
 
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' Shows the error in a message box; where no window can open (a console without a display),
+    ''' the error goes to the console.
+    ''' </summary>
+    Private Shared Sub ReportError(ex As Exception)
+        Try
+            MsgBox(ex.GetType.ToString & ":" & vbCrLf & ex.Message, MsgBoxStyle.Critical, Nothing)
+        Catch msgBoxEx As Exception
+            Console.WriteLine(ex.GetType.ToString & ":" & vbCrLf & ex.Message)
+        End Try
+    End Sub
 
     Private Shared Function CreateDbConnectionByFactory(provider As DbProvider, connectionString As String) As DbConnection
 
@@ -313,7 +325,7 @@ Friend NotInheritable Class DbConnectionManager
         Catch ex As ArgumentException
             DbLastExecuteStatus.LastMessage = ex.Message
         Catch ex As Exception
-            MsgBox(ex.GetType.ToString & ":" & vbCrLf & ex.Message, MsgBoxStyle.Critical, Nothing)
+            ReportError(ex)
             Throw
         End Try
         If workingConnection IsNot Nothing Then

@@ -671,7 +671,7 @@ Public NotInheritable Class DbConnectionStrings
         ' None and Unknown class types give Nothing. Web and Text providers return early below, so
         ' specific, encrypt and trust are never applied to them, and only the Text branch applies
         ' extended.
-        If provider Is Nothing OrElse provider.ProviderClassType = DbProviderClassType.None OrElse provider.ProviderClassType = DbProviderClassType.Unknown Then Return Nothing
+        If provider Is Nothing OrElse provider.ProviderClassType = DbProviderClassType.NotInitialized OrElse provider.ProviderClassType = DbProviderClassType.Unknown Then Return Nothing
 
         ' Odata连接字符串
         If provider.ProviderClassType = DbProviderClassType.Web Then

@@ -266,7 +266,7 @@ Public NotInheritable Class DbDataReaders
                         Dim exType As String = ex.[GetType]().ToString()
                         ' The type is matched by name, so no MySQL assembly reference is
                         ' needed. A value that cannot be converted leaves the cell empty.
-                        If exType = "MySql.Data.Types.MySqlConversionException" Then
+                        If exType = "MySql.Data.Types.MySqlConversionException" OrElse exType = "MySqlConnector.MySqlConversionException" Then
                             Continue For
                         End If
                         Throw
@@ -353,7 +353,7 @@ Public NotInheritable Class DbDataReaders
                         End If
                     Catch ex As Exception
                         Dim exType As String = ex.[GetType]().ToString()
-                        If exType = "MySql.Data.Types.MySqlConversionException" Then
+                        If exType = "MySql.Data.Types.MySqlConversionException" OrElse exType = "MySqlConnector.MySqlConversionException" Then
                             Continue For
                         End If
                         Throw
@@ -380,6 +380,12 @@ Public NotInheritable Class DbDataReaders
                             ' MySqlDateTime is read by late binding. A value whose IsNull is
                             ' true is left empty like DBNull.
                             If CBool(CallByName(v, "IsNull", CallType.Get)) Then
+                                Continue For
+                            End If
+                            newArr(i + 1, ld) = CallByName(v, "GetDateTime", CallType.Method)
+                        Case "MySqlConnector.MySqlDateTime"
+                            ' MySqlConnector names the check IsValidDateTime; a zero date is left empty.
+                            If Not CBool(CallByName(v, "IsValidDateTime", CallType.Get)) Then
                                 Continue For
                             End If
                             newArr(i + 1, ld) = CallByName(v, "GetDateTime", CallType.Method)

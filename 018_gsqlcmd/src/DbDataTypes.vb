@@ -15,6 +15,12 @@ Public Class DbDataTypes
       Return Me._DataTypeDictionary
     End Get
   End Property
+  Friend Sub AddDataType(dataType As String, excelType As DbExcelType, dbType As DbType, dataTypeNameFormat As String)
+    Me.AddDataType(dataType, excelType, dbType, dataTypeNameFormat, Nothing, False, Nothing, Nothing, 0, Nothing)
+  End Sub
+  Friend Sub AddDataType(dataType As String, excelType As DbExcelType, dbType As DbType, dataTypeNameFormat As String, selectFieldFormat As String, isWhereSuitable As Boolean, sqlValueFormat As String)
+    Me.AddDataType(dataType, excelType, dbType, dataTypeNameFormat, selectFieldFormat, isWhereSuitable, sqlValueFormat, Nothing, 0, Nothing)
+  End Sub
   Friend Sub AddDataType(dataType As String, excelType As DbExcelType, dbType As DbType, dataTypeNameFormat As String, selectFieldFormat As String, isWhereSuitable As Boolean, sqlValueFormat As String, toStringFormat As String)
     Me.AddDataType(dataType, excelType, dbType, dataTypeNameFormat, selectFieldFormat, isWhereSuitable, sqlValueFormat, toStringFormat, 0, Nothing)
   End Sub

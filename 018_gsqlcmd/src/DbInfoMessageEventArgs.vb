@@ -15,8 +15,8 @@ Public Class DbInfoMessageEventArgs
         If eventArgs IsNot Nothing Then
             Try
                 Select Case eventArgs.GetType().ToString()
-                    Case "MySql.Data.MySqlClient.MySqlInfoMessageEventArgs"
-                        Dim Errors = DirectCast(CallByName(eventArgs, "errors", CallType.Get), Object())
+                    Case "MySql.Data.MySqlClient.MySqlInfoMessageEventArgs", "MySqlConnector.MySqlInfoMessageEventArgs"
+                        Dim Errors = DirectCast(CallByName(eventArgs, "errors", CallType.Get), IEnumerable).Cast(Of Object)().ToArray()
                         Dim MessageBuilder As New System.Text.StringBuilder()
                         ' Each MySQL error message goes on its own line, so the text ends with a
                         ' line break.
@@ -27,7 +27,7 @@ Public Class DbInfoMessageEventArgs
 
                     Case "Npgsql.NpgsqlNoticeEventArgs"
                         Dim Notice As Object = CallByName(eventArgs, "Notice", CallType.Get)
-                        If Notice IsNot Nothing Then Message = CStr(CallByName(Notice, "Message", CallType.Get))
+                        If Notice IsNot Nothing Then Message = CStr(CallByName(Notice, "MessageText", CallType.Get))
 
                     Case Else
                         Message = CStr(CallByName(eventArgs, "Message", CallType.Get))

@@ -32,4 +32,8 @@ Partial Friend Class DbObjectFactoryDefault
         Return New DbParameterInfo()
     End Function
 
+    Public Function CreateHandlerInfo() As IDbHandlerInfo Implements IDbObjectFactory.CreateHandlerInfo
+        Return New DbHandlerInfo()
+    End Function
+
 End Class

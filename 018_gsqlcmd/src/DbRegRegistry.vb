@@ -109,9 +109,9 @@ Friend NotInheritable Class DbRegRegistry
     ''' <remarks>The methods basically uses <see cref="Verify">RCode.Verify</see>
     ''' and <see cref="Verify">ACode.Verify</see>.></remarks>
     Friend Shared Function IsCodeOK() As Boolean
-        Dim ProductCode As String = gsqlcmd.DbRegRegistry.ProductCode
-        Dim RegistrationCode As String = gsqlcmd.DbRegRegistry.RegistrationCode
-        Dim ActivationCode As String = gsqlcmd.DbRegRegistry.ActivationCode
+        Dim ProductCode As String = DbRegRegistry.ProductCode
+        Dim RegistrationCode As String = DbRegRegistry.RegistrationCode
+        Dim ActivationCode As String = DbRegRegistry.ActivationCode
 
         ' A missing or empty code fails here, before either Verify call.
         If String.IsNullOrEmpty(ProductCode) OrElse String.IsNullOrEmpty(RegistrationCode) OrElse String.IsNullOrEmpty(ActivationCode) Then
@@ -121,7 +121,7 @@ Friend NotInheritable Class DbRegRegistry
         ' AndAlso skips RCode.Verify when ACode.Verify fails. Licensee is rebuilt from the
         ' registry on each call, so changing the name or company changes what RCode.Verify
         ' receives.
-        Return gsqlcmd.ACode.Verify(RegistrationCode, ActivationCode) AndAlso gsqlcmd.RCode.Verify(ProductCode, RegistrationCode, Licensee)
+        Return ACode.Verify(RegistrationCode, ActivationCode) AndAlso RCode.Verify(ProductCode, RegistrationCode, Licensee)
     End Function
 
     ''' <summary>
@@ -131,65 +131,65 @@ Friend NotInheritable Class DbRegRegistry
     Friend Shared Sub CopyRegInfo(ByVal oldProductAndVersion As String)
         ' Copies only when the current version has no first name, so an existing registration is
         ' never overwritten. The source version must also differ, ignoring case.
-        If (String.IsNullOrEmpty(gsqlcmd.DbRegRegistry.FirstName) AndAlso Not String.Equals(gsqlcmd.DbRegRegistry.ProductAndVersion, oldProductAndVersion, StringComparison.OrdinalIgnoreCase)) Then
+        If (String.IsNullOrEmpty(DbRegRegistry.FirstName) AndAlso Not String.Equals(DbRegRegistry.ProductAndVersion, oldProductAndVersion, StringComparison.OrdinalIgnoreCase)) Then
 
             ' Kept so the Finally block can restore it. Setting ProductAndVersion switches both
             ' the write key and the read key.
-            Dim v As String = gsqlcmd.DbRegRegistry.ProductAndVersion
+            Dim v As String = DbRegRegistry.ProductAndVersion
 
             Try
                 ' Reads now come from the old version's key, chosen by the same user-then-machine
                 ' rule.
-                gsqlcmd.DbRegRegistry.ProductAndVersion = oldProductAndVersion
+                DbRegRegistry.ProductAndVersion = oldProductAndVersion
 
                 ' Only store values if info is correct
-                Dim firstName As String = gsqlcmd.DbRegRegistry.FirstName
+                Dim firstName As String = DbRegRegistry.FirstName
                 ' Nothing is copied when the old version has no first name either. The Finally
                 ' block still restores the version.
                 If String.IsNullOrEmpty(firstName) Then
                     Return
                 End If
 
-                Dim lastName As String = gsqlcmd.DbRegRegistry.LastName
-                Dim email As String = gsqlcmd.DbRegRegistry.email
-                Dim company As String = gsqlcmd.DbRegRegistry.Company
-                Dim country As String = gsqlcmd.DbRegRegistry.Country
-                Dim state As String = gsqlcmd.DbRegRegistry.State
-                Dim productCode As String = gsqlcmd.DbRegRegistry.ProductCode
-                Dim activationCode As String = gsqlcmd.DbRegRegistry.ActivationCode
-                Dim registrationCode As String = gsqlcmd.DbRegRegistry.RegistrationCode
-                Dim role As Integer = gsqlcmd.DbRegRegistry.Role
+                Dim lastName As String = DbRegRegistry.LastName
+                Dim email As String = DbRegRegistry.email
+                Dim company As String = DbRegRegistry.Company
+                Dim country As String = DbRegRegistry.Country
+                Dim state As String = DbRegRegistry.State
+                Dim productCode As String = DbRegRegistry.ProductCode
+                Dim activationCode As String = DbRegRegistry.ActivationCode
+                Dim registrationCode As String = DbRegRegistry.RegistrationCode
+                Dim role As Integer = DbRegRegistry.Role
 
                 ' Switched back before writing, because the setters write to the current version's
                 ' UserKeyName.
-                gsqlcmd.DbRegRegistry.ProductAndVersion = v
+                DbRegRegistry.ProductAndVersion = v
                 ' Empty values are skipped, because the String setter would delete the value
                 ' instead of leaving it.
-                If Not String.IsNullOrEmpty(firstName) Then gsqlcmd.DbRegRegistry.FirstName = firstName
-                If Not String.IsNullOrEmpty(lastName) Then gsqlcmd.DbRegRegistry.LastName = lastName
-                If Not String.IsNullOrEmpty(email) Then gsqlcmd.DbRegRegistry.email = email
-                If Not String.IsNullOrEmpty(company) Then gsqlcmd.DbRegRegistry.Company = company
-                If Not String.IsNullOrEmpty(country) Then gsqlcmd.DbRegRegistry.Country = country
-                If Not String.IsNullOrEmpty(state) Then gsqlcmd.DbRegRegistry.State = state
+                If Not String.IsNullOrEmpty(firstName) Then DbRegRegistry.FirstName = firstName
+                If Not String.IsNullOrEmpty(lastName) Then DbRegRegistry.LastName = lastName
+                If Not String.IsNullOrEmpty(email) Then DbRegRegistry.email = email
+                If Not String.IsNullOrEmpty(company) Then DbRegRegistry.Company = company
+                If Not String.IsNullOrEmpty(country) Then DbRegRegistry.Country = country
+                If Not String.IsNullOrEmpty(state) Then DbRegRegistry.State = state
 
                 ' Trial code?
                 If Not String.IsNullOrEmpty(productCode) AndAlso Not productCode.StartsWith("77", StringComparison.Ordinal) AndAlso Not productCode.StartsWith("82", StringComparison.Ordinal) AndAlso Not productCode.StartsWith("93", StringComparison.Ordinal) AndAlso Not productCode.StartsWith("9B", StringComparison.Ordinal) AndAlso Not productCode.StartsWith("9G", StringComparison.Ordinal) Then
                     ' Normal Personal, Standard, Professional
 
-                    If Not String.IsNullOrEmpty(productCode) Then gsqlcmd.DbRegRegistry.ProductCode = productCode
+                    If Not String.IsNullOrEmpty(productCode) Then DbRegRegistry.ProductCode = productCode
                     ' Reached only for a non-empty product code without any of the prefixes tested
                     ' above. Otherwise none of the three codes is copied.
-                    If Not String.IsNullOrEmpty(activationCode) Then gsqlcmd.DbRegRegistry.ActivationCode = activationCode
-                    If Not String.IsNullOrEmpty(registrationCode) Then gsqlcmd.DbRegRegistry.RegistrationCode = registrationCode
+                    If Not String.IsNullOrEmpty(activationCode) Then DbRegRegistry.ActivationCode = activationCode
+                    If Not String.IsNullOrEmpty(registrationCode) Then DbRegRegistry.RegistrationCode = registrationCode
                 End If
 
                 ' Role is always written, including 0 when the old key had none, because the
                 ' Integer setter never deletes.
-                gsqlcmd.DbRegRegistry.Role = role
+                DbRegRegistry.Role = role
             Finally
                 ' Runs on the early Return and on exceptions, so the paths and the read key end up
                 ' as they were before the call.
-                gsqlcmd.DbRegRegistry.ProductAndVersion = v
+                DbRegRegistry.ProductAndVersion = v
             End Try
         End If
     End Sub
@@ -204,16 +204,16 @@ Friend NotInheritable Class DbRegRegistry
         Dim keyName As String = UserKeyName
 
         Try
-            Dim firstName As String = gsqlcmd.DbRegRegistry.FirstName
-            Dim lastName As String = gsqlcmd.DbRegRegistry.LastName
-            Dim email As String = gsqlcmd.DbRegRegistry.email
-            Dim company As String = gsqlcmd.DbRegRegistry.Company
-            Dim country As String = gsqlcmd.DbRegRegistry.Country
-            Dim state As String = gsqlcmd.DbRegRegistry.State
-            Dim productCode As String = gsqlcmd.DbRegRegistry.ProductCode
-            Dim activationCode As String = gsqlcmd.DbRegRegistry.ActivationCode
-            Dim registrationCode As String = gsqlcmd.DbRegRegistry.RegistrationCode
-            Dim role As Integer = gsqlcmd.DbRegRegistry.Role
+            Dim firstName As String = DbRegRegistry.FirstName
+            Dim lastName As String = DbRegRegistry.LastName
+            Dim email As String = DbRegRegistry.email
+            Dim company As String = DbRegRegistry.Company
+            Dim country As String = DbRegRegistry.Country
+            Dim state As String = DbRegRegistry.State
+            Dim productCode As String = DbRegRegistry.ProductCode
+            Dim activationCode As String = DbRegRegistry.ActivationCode
+            Dim registrationCode As String = DbRegRegistry.RegistrationCode
+            Dim role As Integer = DbRegRegistry.Role
 
             ' Every SetValue overload writes to UserKeyName, so all the following writes go to the
             ' machine key. GetKeyName is left unchanged.
@@ -221,19 +221,19 @@ Friend NotInheritable Class DbRegRegistry
 
             ' Unlike CopyRegInfo, an empty string here deletes the machine value instead of being
             ' skipped.
-            gsqlcmd.DbRegRegistry.FirstName = firstName
-            gsqlcmd.DbRegRegistry.LastName = lastName
-            gsqlcmd.DbRegRegistry.email = email
-            gsqlcmd.DbRegRegistry.Company = company
-            gsqlcmd.DbRegRegistry.Country = country
-            gsqlcmd.DbRegRegistry.State = state
-            gsqlcmd.DbRegRegistry.ProductCode = productCode
-            gsqlcmd.DbRegRegistry.ActivationCode = activationCode
-            gsqlcmd.DbRegRegistry.RegistrationCode = registrationCode
-            gsqlcmd.DbRegRegistry.Role = role
+            DbRegRegistry.FirstName = firstName
+            DbRegRegistry.LastName = lastName
+            DbRegRegistry.email = email
+            DbRegRegistry.Company = company
+            DbRegRegistry.Country = country
+            DbRegRegistry.State = state
+            DbRegRegistry.ProductCode = productCode
+            DbRegRegistry.ActivationCode = activationCode
+            DbRegRegistry.RegistrationCode = registrationCode
+            DbRegRegistry.Role = role
         Finally
             ' Restored even if a write throws.
-            gsqlcmd.DbRegRegistry.UserKeyName = keyName
+            DbRegRegistry.UserKeyName = keyName
         End Try
     End Sub
 

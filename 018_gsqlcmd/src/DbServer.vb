@@ -586,7 +586,7 @@ Public Class DbServer
     ''' support table creation.
     ''' </summary>
     Public Overridable Function GenerateCreateTableSql(schema As String, name As String, isNewSchema As Boolean, isNewTable As Boolean, fields As IEnumerable(Of IDbCreateTableFieldInfo), seed As Integer) As String
-        Throw New gsqlcmd.UnsupportedDbFeaturesException(Me.ServerType)
+        Throw New UnsupportedDbFeaturesException(Me.ServerType)
     End Function
 
     Private _InsertIdentityOnFormat As String = String.Empty

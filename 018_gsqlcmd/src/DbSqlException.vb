@@ -115,7 +115,7 @@ Friend NotInheritable Class DbSqlException
             End With
         ElseIf TypeOf ex Is Common.DbException Then
             Select Case ex.GetType().ToString()
-                Case "MySql.Data.MySqlClient.MySqlException" 'MySql.Data
+                Case "MySql.Data.MySqlClient.MySqlException", "MySqlConnector.MySqlException" 'MySql.Data, MySqlConnector
                     With ex
                         Dim errorNumber As Integer = CInt(CallByName(ex, "Number", CallType.Get))
                         Dim message As String = CType(ex, SystemException).Message()
@@ -134,7 +134,7 @@ Friend NotInheritable Class DbSqlException
                     With CType(ex, Common.DbException)
                         DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, .ErrorCode, .Message, IsConnectionOpening)
                     End With
-                Case "Npgsql.NpgsqlException" 'Npgsql
+                Case "Npgsql.NpgsqlException", "Npgsql.PostgresException" 'Npgsql
                     With ex
                         Dim code As Object = CallByName(ex, "Code", CallType.Get)
                         ' The PostgreSQL code stays an Object because GetExecuteStatus compares it

@@ -3,6 +3,12 @@
 ''' can be set.
 ''' </summary>
 Public Interface IDbFieldBaseInfo
+    Property Name As String
+    Property DataType As String
+    Property MaxLength As String
+    Property Precision As String
+    Property Scale As String
+    ReadOnly Property DataTypeProperties As DbDataTypeProperties
     Property OrdinalPosition As String
     Property ParameterMode As String
     Property TranslatedName As String

@@ -298,8 +298,8 @@ Public NotInheritable Class SqlExec
         ' DbDataReaderByAction.
         Dim action As Action(Of IDataReader) = AddressOf converter.ConvertDataReader
 
-        Dim rollback As Boolean = False
-        Dim commit As Boolean = True
+        Dim encrypt As Boolean = False
+        Dim trustServerCertificate As Boolean = True
         ' A value given on the command line is used when it is >= 0. Otherwise the app setting
         ' is used, otherwise -1. For example, -1 with no setting gives -1.
         DbSqlConnect.ConnectionTimeout = If(formatter.ConnectionTimeout >= 0,
@@ -323,7 +323,7 @@ Public NotInheritable Class SqlExec
                                New DbDataReaderProcessor(Of Object)(AddressOf DbDataReaders.DbDataReaderByAction),
                                CObj(action),
                                Nothing, AddressOf InfoMessageHandler,
-                               rollback, commit)
+                               encrypt, trustServerCertificate)
 
         ' The outcome is read from shared status after the call. On failure nothing is written
         ' to fileName.

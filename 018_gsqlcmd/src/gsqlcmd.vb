@@ -43,8 +43,9 @@ Friend Class gsqlcmd
 
         Dim [cstr] As ConnectionStringSettingsCollection = cs.ConnectionStrings
         For Each cstrs As ConnectionStringSettings In [cstr]
-          ' Entries with no recorded source file are not printed.
-          If Not String.IsNullOrEmpty(cstrs.ElementInformation.Source) Then
+          ' Entries with no recorded source file are not printed. Under Mono the source is always
+          ' empty, so entries present in the file count too.
+          If Not String.IsNullOrEmpty(cstrs.ElementInformation.Source) OrElse cstrs.ElementInformation.IsPresent Then
             Console.WriteLine("{0,-15} {1}", sConfig, cstrs.Name)
           End If
         Next
@@ -131,7 +132,7 @@ Friend Class gsqlcmd
       Environment.ExitCode = 2
     ElseIf parameters.MaxParameterCount > 0 Then
       For i As Integer = parameters.MaxParameterCount + 1 To parameters.Count
-        Console.WriteLine(My.Resources.ParameterIsNotAllowed, i, parameters.Item(i - 1))
+        Console.WriteLine(My.Resources.ParameterIsNotAllowed, i, parameters(i - 1))
         Environment.ExitCode = 2
       Next
     End If
@@ -158,7 +159,7 @@ Friend Class gsqlcmd
     ElseIf parameters.Mode = CommandLineParameters.Modes.Help Then
       ' A second parameter of "chm" opens the compiled help file instead of printing the console
       ' help.
-      If String.Equals(parameters.Item(2), "chm", StringComparison.OrdinalIgnoreCase) Then
+      If String.Equals(parameters(2), "chm", StringComparison.OrdinalIgnoreCase) Then
         ShowChmHelp()
       Else
         ShowHelp()
@@ -166,7 +167,7 @@ Friend Class gsqlcmd
 
       Environment.ExitCode = 1
       Return False
-    ElseIf parameters.Mode = CommandLineParameters.Modes.NULL Then
+    ElseIf parameters.Mode = CommandLineParameters.Modes.Unknown Then
       Console.WriteLine(My.Resources.UnknownMode, parameters(1))
       Environment.ExitCode = 2
       Return False
@@ -209,9 +210,9 @@ Friend Class gsqlcmd
           Case CommandLineParameters.Modes.Connections
             ListConnections()
           Case CommandLineParameters.Modes.CreateSqlCe35
-            SqlExec.CreateSqlCeDatabase("System.Data.SqlServerCe.3.5", parameters.Item(2))
+            SqlExec.CreateSqlCeDatabase("System.Data.SqlServerCe.3.5", parameters(2))
           Case CommandLineParameters.Modes.CreateSqlCe40
-            SqlExec.CreateSqlCeDatabase("System.Data.SqlServerCe.4.0", parameters.Item(2))
+            SqlExec.CreateSqlCeDatabase("System.Data.SqlServerCe.4.0", parameters(2))
           Case CommandLineParameters.Modes.Execute, CommandLineParameters.Modes.ExecuteDefault
             SqlExec.ExecuteCommand(.Connection, .SrcFileName, .OutFileName, .InputEncoding, .OutputEncoding, .Formatter)
           Case CommandLineParameters.Modes.Prepare
@@ -262,7 +263,7 @@ Friend Class gsqlcmd
           Case CommandLineParameters.Modes.Ace
             CsvToFmt.MakeAce(.SrcFileName, .OutFileName, .FmtFileName, .Table, .InsertIdentity, .InputSeparator, .InputEncoding, .OutputEncoding)
           Case CommandLineParameters.Modes.Stamp
-            Dim sTimeStampFormat As String = parameters.Item(2)
+            Dim sTimeStampFormat As String = parameters(2)
             If String.IsNullOrEmpty(sTimeStampFormat) Then
               ' This default is used when no format parameter is given. The invariant culture
               ' keeps the digits and separators the same on every machine.

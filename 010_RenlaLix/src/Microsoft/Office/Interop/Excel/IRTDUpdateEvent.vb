@@ -13,5 +13,17 @@ Public Interface IRTDUpdateEvent
     <DispId(10)> _
     Sub UpdateNotify()
 
+    ''' <summary>
+    ''' Milliseconds between the host's Heartbeat calls.
+    ''' </summary>
+    <DispId(11)> _
+    Property HeartbeatInterval() As Integer
+
+    ''' <summary>
+    ''' Called by the server when it stops on its own.
+    ''' </summary>
+    <DispId(12)> _
+    Sub Disconnect()
+
 End Interface
 End Namespace

@@ -1,0 +1,285 @@
+' Stand-in for NDde (the .NET DDE library, NDde.dll), which talks to Windows' DDEML and cannot be
+' had here. It offers only the members that RealTimeToDB's ddeServer calls: DdeClient (Connect,
+' Request, StartAdvise, StopAdvise, Disconnect, the Advise and Disconnected events), DdeException
+' and the event argument classes. Instead of DDE conversations with other programs, the clients
+' talk to DdeMemoryService, an in-memory DDE service whose values a test or a try sets.
+
+Namespace NDde
+
+    ''' <summary>
+    ''' A failed DDE call. Code is the DDEML error number, e.g. 16394 (DMLERR_NO_CONV_ESTABLISHED).
+    ''' </summary>
+    <Serializable()>
+    Public Class DdeException
+        Inherits Exception
+
+        Public Const DMLERR_DATAACKTIMEOUT As Integer = &H4002
+        Public Const DMLERR_ADVACKTIMEOUT As Integer = &H4000
+        Public Const DMLERR_NOTPROCESSED As Integer = &H4009
+        Public Const DMLERR_NO_CONV_ESTABLISHED As Integer = &H400A
+        Public Const DMLERR_EXECACKTIMEOUT As Integer = &H4005
+
+        Private ReadOnly _Code As Integer
+
+        Public Sub New(message As String, code As Integer)
+            MyBase.New(message)
+            _Code = code
+        End Sub
+
+        Public ReadOnly Property Code As Integer
+            Get
+                Return _Code
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' The in-memory DDE service that stands in for other programs' DDE servers. A service and
+    ''' topic exist once a value has been set under them; SetValue also sends the new text to every
+    ''' client advising on that item.
+    ''' </summary>
+    Public NotInheritable Class DdeMemoryService
+
+        Private Sub New()
+        End Sub
+
+        Private Shared ReadOnly Lock As New Object
+        ' service|topic -> item -> text
+        Private Shared ReadOnly Values As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+        Private Shared ReadOnly Clients As New List(Of Client.DdeClient)
+
+        Private Shared Function Key(service As String, topic As String) As String
+            Return service & "|" & topic
+        End Function
+
+        ''' <summary>Sets an item's text and advises the clients that watch it.</summary>
+        Public Shared Sub SetValue(service As String, topic As String, item As String, text As String)
+            Dim advised As New List(Of Client.DdeClient)
+            SyncLock Lock
+                Dim items As Dictionary(Of String, String) = Nothing
+                If Not Values.TryGetValue(Key(service, topic), items) Then
+                    items = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                    Values.Add(Key(service, topic), items)
+                End If
+                items(item) = text
+                For Each c In Clients
+                    If c.IsConnected AndAlso String.Equals(c.Service, service, StringComparison.OrdinalIgnoreCase) AndAlso
+                        String.Equals(c.Topic, topic, StringComparison.OrdinalIgnoreCase) AndAlso c.IsAdvising(item) Then
+                        advised.Add(c)
+                    End If
+                Next
+            End SyncLock
+            For Each c In advised
+                c.OnAdvise(item, text)
+            Next
+        End Sub
+
+        ''' <summary>Removes a service with all its topics; its clients are disconnected.</summary>
+        Public Shared Sub RemoveService(service As String)
+            Dim dropped As New List(Of Client.DdeClient)
+            SyncLock Lock
+                For Each k In Values.Keys.ToArray()
+                    If k.StartsWith(service & "|", StringComparison.OrdinalIgnoreCase) Then Values.Remove(k)
+                Next
+                For Each c In Clients.ToArray()
+                    If String.Equals(c.Service, service, StringComparison.OrdinalIgnoreCase) Then
+                        Clients.Remove(c)
+                        dropped.Add(c)
+                    End If
+                Next
+            End SyncLock
+            For Each c In dropped
+                c.OnDisconnected()
+            Next
+        End Sub
+
+        Friend Shared Function Connect(c As Client.DdeClient) As Boolean
+            SyncLock Lock
+                If Not Values.ContainsKey(Key(c.Service, c.Topic)) Then Return False
+                If Not Clients.Contains(c) Then Clients.Add(c)
+                Return True
+            End SyncLock
+        End Function
+
+        Friend Shared Sub Disconnect(c As Client.DdeClient)
+            SyncLock Lock
+                Clients.Remove(c)
+            End SyncLock
+        End Sub
+
+        Friend Shared Function TryGetValue(service As String, topic As String, item As String, ByRef text As String) As Boolean
+            SyncLock Lock
+                Dim items As Dictionary(Of String, String) = Nothing
+                If Not Values.TryGetValue(Key(service, topic), items) Then Return False
+                Return items.TryGetValue(item, text)
+            End SyncLock
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace NDde.Client
+
+    Public Class DdeAdviseEventArgs
+        Inherits EventArgs
+
+        Private ReadOnly _Item As String
+        Private ReadOnly _Text As String
+
+        Friend Sub New(item As String, text As String)
+            _Item = item
+            _Text = text
+        End Sub
+
+        Public ReadOnly Property Item As String
+            Get
+                Return _Item
+            End Get
+        End Property
+
+        Public ReadOnly Property Text As String
+            Get
+                Return _Text
+            End Get
+        End Property
+    End Class
+
+    Public Class DdeDisconnectedEventArgs
+        Inherits EventArgs
+
+        Private ReadOnly _IsServerInitiated As Boolean
+
+        Friend Sub New(isServerInitiated As Boolean)
+            _IsServerInitiated = isServerInitiated
+        End Sub
+
+        Public ReadOnly Property IsServerInitiated As Boolean
+            Get
+                Return _IsServerInitiated
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' One conversation with a service on a topic, served by DdeMemoryService.
+    ''' </summary>
+    Public Class DdeClient
+        Implements IDisposable
+
+        Private ReadOnly _Service As String
+        Private ReadOnly _Topic As String
+        Private _IsConnected As Boolean
+        Private _IsDisposed As Boolean
+        Private ReadOnly Advised As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
+        Public Event Advise As EventHandler(Of DdeAdviseEventArgs)
+        Public Event Disconnected As EventHandler(Of DdeDisconnectedEventArgs)
+
+        Public Sub New(service As String, topic As String)
+            _Service = service
+            _Topic = topic
+        End Sub
+
+        Public ReadOnly Property Service As String
+            Get
+                Return _Service
+            End Get
+        End Property
+
+        Public ReadOnly Property Topic As String
+            Get
+                Return _Topic
+            End Get
+        End Property
+
+        Public ReadOnly Property IsConnected As Boolean
+            Get
+                Return _IsConnected
+            End Get
+        End Property
+
+        Public Sub Connect()
+            Dim code As Integer = TryConnect()
+            If code <> 0 Then Throw New DdeException("The client failed to initiate a conversation.", code)
+        End Sub
+
+        ''' <summary>Returns 0 on success, otherwise the DDEML error number.</summary>
+        Public Function TryConnect() As Integer
+            If _IsDisposed Then Throw New ObjectDisposedException(Me.GetType().ToString())
+            If _IsConnected Then Throw New InvalidOperationException("The client is already connected.")
+            If Not DdeMemoryService.Connect(Me) Then Return DdeException.DMLERR_NO_CONV_ESTABLISHED
+            _IsConnected = True
+            Return 0
+        End Function
+
+        Public Sub Disconnect()
+            If Not _IsConnected Then Throw New InvalidOperationException("The client is not connected.")
+            DdeMemoryService.Disconnect(Me)
+            _IsConnected = False
+            SyncLock Advised
+                Advised.Clear()
+            End SyncLock
+            RaiseEvent Disconnected(Me, New DdeDisconnectedEventArgs(False))
+        End Sub
+
+        Public Function Request(item As String, timeout As Integer) As String
+            CheckConnected()
+            Dim text As String = Nothing
+            If Not DdeMemoryService.TryGetValue(_Service, _Topic, item, text) Then
+                Throw New DdeException("The client failed to request """ & item & """.", DdeException.DMLERR_NOTPROCESSED)
+            End If
+            Return text
+        End Function
+
+        Public Sub StartAdvise(item As String, format As Integer, hot As Boolean, timeout As Integer)
+            CheckConnected()
+            Dim text As String = Nothing
+            If Not DdeMemoryService.TryGetValue(_Service, _Topic, item, text) Then
+                Throw New DdeException("The client failed to initiate an advise loop for """ & item & """.", DdeException.DMLERR_NOTPROCESSED)
+            End If
+            SyncLock Advised
+                If Not Advised.Add(item) Then Throw New InvalidOperationException("An advise loop for """ & item & """ already exists.")
+            End SyncLock
+        End Sub
+
+        Public Sub StopAdvise(item As String, timeout As Integer)
+            CheckConnected()
+            SyncLock Advised
+                If Not Advised.Remove(item) Then Throw New InvalidOperationException("No advise loop for """ & item & """ exists.")
+            End SyncLock
+        End Sub
+
+        Friend Function IsAdvising(item As String) As Boolean
+            SyncLock Advised
+                Return Advised.Contains(item)
+            End SyncLock
+        End Function
+
+        Friend Sub OnAdvise(item As String, text As String)
+            RaiseEvent Advise(Me, New DdeAdviseEventArgs(item, text))
+        End Sub
+
+        Friend Sub OnDisconnected()
+            _IsConnected = False
+            SyncLock Advised
+                Advised.Clear()
+            End SyncLock
+            RaiseEvent Disconnected(Me, New DdeDisconnectedEventArgs(True))
+        End Sub
+
+        Private Sub CheckConnected()
+            If _IsDisposed Then Throw New ObjectDisposedException(Me.GetType().ToString())
+            If Not _IsConnected Then Throw New InvalidOperationException("The client is not connected.")
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _IsDisposed Then Return
+            If _IsConnected Then DdeMemoryService.Disconnect(Me)
+            _IsConnected = False
+            _IsDisposed = True
+        End Sub
+
+    End Class
+
+End Namespace
