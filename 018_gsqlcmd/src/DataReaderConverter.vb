@@ -394,7 +394,8 @@ Public Class DataReaderToTxtConverter : Implements IDataReaderConverter
             If totalRows = 2 AndAlso cols = 1 AndAlso String.IsNullOrEmpty(Me.Result) AndAlso sb.Length > 1 Then
                 ' シェル実行時など、SkipHeaderOutput ができないときの
                 ' パッチ
-                sb.Remove(sb.Length - 2, 2)
+                ' AppendLine ends the line with Environment.NewLine, one character under Mono.
+                sb.Remove(sb.Length - Environment.NewLine.Length, Environment.NewLine.Length)
                 Me.IsRemovedLineEnd = True
             ElseIf Me.IsRemovedLineEnd Then
                 Me.Result &= vbCrLf

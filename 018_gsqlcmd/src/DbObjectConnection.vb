@@ -282,7 +282,7 @@ Public Class DbObjectConnection
                             ' Must set IntegratedSecurity AFTER setting Username and Password
                             IntegratedSecurity = DbConnectionStrings.GetBooleanValue(CStr(value))
                             integratedSecuritySet = True
-                        Case "uid", "user id", "userid", "user", "uic" : UserName = CStr(value)
+                        Case "uid", "user id", "userid", "user", "uic", "username" : UserName = CStr(value)
                         Case "pwd", "password" : Password = CStr(value)
                         Case "codepage" : CodePage = CStr(value)
                         Case "encrypt" : Encrypt = DbConnectionStrings.GetBooleanValue(CStr(value))

@@ -87,7 +87,8 @@ Public Class DbQueryBuilderTable : Inherits DbQueryBuilderTableBase : Implements
 
 	Public Sub UpdateQuery(tableData As Object(,), tableRow As Integer, loadedData As Object(,), loadedRow As Integer) Implements IDbQueryBuilder.UpdateQuery
 		If tableData Is Nothing Then Throw New ArgumentNullException("tableData")
-		If loadedData Is Nothing Then Throw New ArgumentNullException("loadedData")
+		' loadedData may be Nothing: the two-argument overload passes it, and BuildUpdateQuery then
+		' takes the key values from tableData.
 
 		Dim query As String = BuildUpdateQuery(tableData, tableRow, loadedData, loadedRow, Me.InverseArray, Me.Server, Me.QueryObject, Me.Fields, Me.InsertCommandFormat, Me.UpdateCommandFormat, Me.InsertNulls)
 		If Not String.IsNullOrEmpty(query) Then

@@ -137,10 +137,11 @@ Friend Class OutputFormatter
 
     ' A line break at index 0 would give an empty header, so this test requires a position above
     ' zero.
-    If csv.IndexOf(ControlChars.CrLf, StringComparison.Ordinal) > 0 Then
-      addHeader = csv.Substring(0, csv.IndexOf(ControlChars.CrLf, StringComparison.Ordinal))
-      ' The + 2 skips the CR LF pair, and TrimEnd drops the trailing line break.
-      addData = csv.Substring(csv.IndexOf(ControlChars.CrLf, StringComparison.Ordinal) + 2).TrimEnd()
+    ' The converter ends lines with Environment.NewLine, a lone LF under Mono.
+    If csv.IndexOf(Environment.NewLine, StringComparison.Ordinal) > 0 Then
+      addHeader = csv.Substring(0, csv.IndexOf(Environment.NewLine, StringComparison.Ordinal))
+      ' The line break is skipped, and TrimEnd drops the trailing one.
+      addData = csv.Substring(csv.IndexOf(Environment.NewLine, StringComparison.Ordinal) + Environment.NewLine.Length).TrimEnd()
     End If
   End Sub
 

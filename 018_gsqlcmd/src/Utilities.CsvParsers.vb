@@ -30,7 +30,7 @@ Public Class ParserCsv
         If String.IsNullOrEmpty(text) Then
             Return False
 
-        ElseIf Not parserParameters Is Nothing AndAlso parserParameters.ContainsKey("InputSeparator") Then
+        ElseIf Not parserParameters Is Nothing AndAlso parserParameters.ContainsKey("InputSeparator") AndAlso Not String.IsNullOrEmpty(CStr(parserParameters.Item("InputSeparator"))) Then
             ' An explicit InputSeparator makes any non-empty text CSV without sniffing its first
             ' line.
             Return True

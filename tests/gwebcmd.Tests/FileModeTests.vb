@@ -20,6 +20,15 @@ Public Class FileModeTests
     End Sub
 
     <Fact>
+    Public Sub TextToCsv_FixedWidthText_ColumnsFromBlankPositions()
+        Dim work = NewWorkFolder()
+        File.WriteAllText(Path.Combine(work, "stock.txt"), "Name   Qty Price" & vbCrLf & "Apple    3 1.50" & vbCrLf & "Pear    12 0.75" & vbCrLf)
+        Dim output As String = Nothing
+        Assert.Equal(0, Run(work, output, "texttocsv", "stock.txt", "stock.csv"))
+        Assert.Equal({"""Name"";Qty;Price", """Apple"";3;1.5", """Pear"";12;0.75"}, File.ReadAllLines(Path.Combine(work, "stock.csv")))
+    End Sub
+
+    <Fact>
     Public Sub TextToCsv_TaskFileWithoutFileNameColumn_Message_ExitCode3()
         Dim work = NewWorkFolder()
         File.WriteAllText(Path.Combine(work, "tasks.csv"), "URL;CsvFileName" & vbCrLf & "x;y" & vbCrLf)

@@ -4,13 +4,15 @@ Imports System.Threading
 
 ''' <summary>
 ''' An HttpListener on 127.0.0.1 that serves the pages a test made. A path that is not added gives
-''' 404. The path /echo answers with the request's method, headers and body as plain text.
+''' 404. The path /echo answers with the request's method, headers and body as plain text. A path
+''' added with a handler answers what the handler returns (it may set status and headers).
 ''' </summary>
 Friend NotInheritable Class LocalWebServer
     Implements IDisposable
 
     Private ReadOnly _Listener As New HttpListener()
     Private ReadOnly _Pages As New Dictionary(Of String, Tuple(Of String, Byte()))(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly _Handlers As New Dictionary(Of String, Func(Of HttpListenerRequest, String, HttpListenerResponse, String))(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly _Thread As Thread
 
     Friend ReadOnly Property BaseUrl As String
@@ -39,6 +41,13 @@ Friend NotInheritable Class LocalWebServer
         _Pages("/" & path) = Tuple.Create(contentType, If(encoding, Encoding.UTF8).GetBytes(content))
     End Sub
 
+    ''' <summary>
+    ''' The handler gets the request, its body and the response, and returns the text to send.
+    ''' </summary>
+    Friend Sub AddRoute(ByVal path As String, ByVal handler As Func(Of HttpListenerRequest, String, HttpListenerResponse, String))
+        _Handlers("/" & path) = handler
+    End Sub
+
     Private Sub Serve()
         While _Listener.IsListening
             Dim context As HttpListenerContext
@@ -51,7 +60,16 @@ Friend NotInheritable Class LocalWebServer
                 Dim request = context.Request
                 Dim response = context.Response
                 Dim page As Tuple(Of String, Byte()) = Nothing
-                If request.Url.AbsolutePath = "/echo" Then
+                Dim handler As Func(Of HttpListenerRequest, String, HttpListenerResponse, String) = Nothing
+                If _Handlers.TryGetValue(request.Url.AbsolutePath, handler) Then
+                    Dim body As String
+                    Using reader As New IO.StreamReader(request.InputStream, Encoding.UTF8)
+                        body = reader.ReadToEnd()
+                    End Using
+                    response.ContentType = "text/plain; charset=utf-8"
+                    Dim text = handler(request, body, response)
+                    page = Tuple.Create(response.ContentType, Encoding.UTF8.GetBytes(If(text, "")))
+                ElseIf request.Url.AbsolutePath = "/echo" Then
                     Dim body As String
                     Using reader As New IO.StreamReader(request.InputStream, Encoding.UTF8)
                         body = reader.ReadToEnd()
