@@ -29,7 +29,7 @@ Friend NotInheritable Class DbNameHelper
         ' For MySQL:
         '  <http://dev.mysql.com/doc/refman/5.0/en/connecting.html>
 
-        Dim serverKeywords As String() = New String() {"Data Source=", "Server=", "Hostname="}
+        Dim serverKeywords As String() = New String() {"Data Source=", "Server=", "Hostname=", "Host="}
         ' Keywords are tried in this order and the first non-empty value wins, so Data Source
         ' takes precedence over Server and Hostname.
         For Each keyword As String In serverKeywords

@@ -263,7 +263,8 @@ Imports System.Globalization
             Case DbServerType.PostgreSQL
                 Dim exType As String = ex.GetType().ToString()
                 ' The code is a five-character SQLSTATE string, not an integer.
-                If exType = "Npgsql.NpgsqlException" Then
+                ' Current Npgsql throws its subclass PostgresException for server errors.
+                If exType = "Npgsql.NpgsqlException" OrElse exType = "Npgsql.PostgresException" Then
                     Dim code As String = CStr(CallByName(ex, "Code", CallType.Get))
                     If code = "23505" Then ' Return True for a primary key violation or a unique index violation
                         Return True

@@ -196,8 +196,9 @@ Public Class rdManager
 
     For Each item As ConnectionStringSettings In connections
       ' Skips empty strings, entries without a source file, and any connection string containing
-      ' "aspnet".
-      If Not String.IsNullOrEmpty(item.ConnectionString) AndAlso Not String.IsNullOrEmpty(item.ElementInformation.Source) AndAlso item.ConnectionString.IndexOf("aspnet", StringComparison.OrdinalIgnoreCase) < 0 Then
+      ' "aspnet". Mono leaves Source empty; there IsPresent tells the file's own entries from the
+      ' machine.config ones.
+      If Not String.IsNullOrEmpty(item.ConnectionString) AndAlso (Not String.IsNullOrEmpty(item.ElementInformation.Source) OrElse (Type.GetType("Mono.Runtime") IsNot Nothing AndAlso item.ElementInformation.IsPresent)) AndAlso item.ConnectionString.IndexOf("aspnet", StringComparison.OrdinalIgnoreCase) < 0 Then
         Dim server As String = DbNameHelper.GetServer(item.ConnectionString)
         Dim database As String = DbNameHelper.GetDatabase(item.ConnectionString)
         ' The key includes the database when known: server "srv" with database "md" gives

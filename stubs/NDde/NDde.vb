@@ -2,7 +2,8 @@
 ' had here. It offers only the members that RealTimeToDB's ddeServer calls: DdeClient (Connect,
 ' Request, StartAdvise, StopAdvise, Disconnect, the Advise and Disconnected events), DdeException
 ' and the event argument classes. Instead of DDE conversations with other programs, the clients
-' talk to DdeMemoryService, an in-memory DDE service whose values a test or a try sets.
+' talk to DdeMemoryService, an in-memory DDE service whose values a test sets (SetValue) or a try
+' writes into dde-values.txt beside NDde.dll.
 
 Namespace NDde
 
@@ -47,6 +48,32 @@ Namespace NDde
         ' service|topic -> item -> text
         Private Shared ReadOnly Values As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
         Private Shared ReadOnly Clients As New List(Of Client.DdeClient)
+
+        ' A program outside this process feeds values through dde-values.txt beside NDde.dll: lines
+        ' "service|topic!item=text", as in the formula =service|topic!item. The file is read on first
+        ' use and again whenever its time changes.
+        Private Shared ReadOnly FeedFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(DdeMemoryService).Assembly.Location), "dde-values.txt")
+        Private Shared FeedTime As Date
+        Private Shared FeedTimer As Threading.Timer
+
+        Shared Sub New()
+            ReadFeed(Nothing)
+            FeedTimer = New Threading.Timer(AddressOf ReadFeed, Nothing, 500, 500)
+        End Sub
+
+        Private Shared Sub ReadFeed(state As Object)
+            Try
+                If Not IO.File.Exists(FeedFile) OrElse IO.File.GetLastWriteTime(FeedFile) = FeedTime Then Return
+                FeedTime = IO.File.GetLastWriteTime(FeedFile)
+                For Each line In IO.File.ReadAllLines(FeedFile)
+                    Dim bar = line.IndexOf("|"c), excl = line.IndexOf("!"c), eq = line.IndexOf("="c)
+                    If bar > 0 AndAlso excl > bar AndAlso eq > excl Then
+                        SetValue(line.Substring(0, bar).Trim(), line.Substring(bar + 1, excl - bar - 1).Trim(), line.Substring(excl + 1, eq - excl - 1).Trim(), line.Substring(eq + 1))
+                    End If
+                Next
+            Catch ex As IO.IOException
+            End Try
+        End Sub
 
         Private Shared Function Key(service As String, topic As String) As String
             Return service & "|" & topic

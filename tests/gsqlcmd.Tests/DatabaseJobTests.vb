@@ -18,8 +18,8 @@ Public Class DatabaseJobTests
             Assert.Equal(0, Run(folder, output, Connection(server), sql))
             Assert.Equal("id name" & vbLf & " 1 Apple" & vbLf & " 2 Pear", output.Replace(vbCr, "").Trim())
 
-            Assert.Equal(0, Run(folder, output, "execute", Connection(server), sql, "out.csv", "/Separator=,"))
-            Assert.Equal("id,""name""" & vbLf & "1,""Apple""" & vbLf & "2,""Pear""", File.ReadAllText(Path.Combine(folder, "out.csv")).Replace(vbCr, "").Trim())
+            Assert.Equal(0, Run(folder, output, "execute", Connection(server), sql, "out.csv", "/Separator=,", "/Add=src=db"))
+            Assert.Equal("""src"",id,""name""" & vbLf & """db"",1,""Apple""" & vbLf & """db"",2,""Pear""", File.ReadAllText(Path.Combine(folder, "out.csv")).Replace(vbCr, "").Trim())
 
             Assert.Equal(0, Run(folder, output, "execute", Connection(server), sql, "out.htm", "/Title=Fruit"))
             Dim html = File.ReadAllText(Path.Combine(folder, "out.htm"))
@@ -54,9 +54,25 @@ Public Class DatabaseJobTests
     End Sub
 
     <Fact>
+    Public Sub NoTransactionReportsErrorAndGoesOn()
+        Dim folder = NewWorkFolder()
+        Dim table = NewTableName()
+        Try
+            CreateTable(folder, "my", table)
+            Dim output As String = Nothing
+            Assert.Equal(0, Run(folder, output, Connection("my"),
+                "SELECT * FROM gsql_no_such_table; INSERT INTO " & table & " (id, name) VALUES (3, 'Plum')", "/NoTransaction"))
+            Assert.Contains("gsql_no_such_table", output)
+            Assert.Equal("3", Query(folder, "my", "SELECT COUNT(*) FROM " & table))
+        Finally
+            DropTable(folder, "my", table)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PrepareExpandsSetValues()
         Dim output As String = Nothing
-        Dim code = Run(NewWorkFolder(), output, "prepare", Connection("pg"), "SELECT * FROM t WHERE name = :name AND d < :d", "/Set=name=Plum;d=DATE()")
+        Dim code = Run(NewWorkFolder(), output, "prepare", "Npgsql;Host=127.0.0.1", "SELECT * FROM t WHERE name = :name AND d < :d", "/Set=name=Plum;d=DATE()")
         Assert.Equal(0, code)
         Assert.Equal("SELECT * FROM t WHERE name = 'Plum' AND d < '" & Date.Today.ToString("yyyy-MM-dd") & "'", output.Trim())
     End Sub
@@ -69,7 +85,7 @@ Public Class DatabaseJobTests
             "CREATE FUNCTION f() RETURNS int AS $$ BEGIN RETURN 1; END; $$ LANGUAGE plpgsql;" & vbLf &
             "SELECT 'a;b';" & vbLf)
         Dim output As String = Nothing
-        Assert.Equal(0, Run(folder, output, "parse", Connection("pg"), "script.sql"))
+        Assert.Equal(0, Run(folder, output, "parse", "Npgsql;Host=127.0.0.1", "script.sql"))
         Assert.Equal(String.Join(vbLf,
             "-- Internal Command Start", "Start", "-- Internal Command End",
             "-- Command Start", "CREATE FUNCTION f() RETURNS int AS $$ BEGIN RETURN 1; END; $$ LANGUAGE plpgsql", "-- Command End",
