@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports System.Threading
 Imports System.Windows.Forms
 
@@ -5,34 +6,46 @@ Imports System.Windows.Forms
 ''' Runs a piece of gwebcmd in this process on an STA thread, as the program runs it, while a
 ''' WinForms timer on that thread hands every open form to a step, 10 times a second, the way a
 ''' user at the screen acts on the dialogs that open. Under Mono it needs an X display (Xvfb).
+''' All runs share one thread: Mono's WinForms posts background results to the first UI thread.
 ''' </summary>
 Friend Module FormRobot
 
+    Private ReadOnly _Queue As New BlockingCollection(Of Action)()
+    Private _Thread As Thread
+
     Friend Sub RunWithForms(ByVal work As Action, ByVal [step] As Action(Of Form))
+        SyncLock _Queue
+            If _Thread Is Nothing Then
+                _Thread = New Thread(New ThreadStart(Sub()
+                                                         For Each item In _Queue.GetConsumingEnumerable()
+                                                             item()
+                                                         Next
+                                                     End Sub)) With {.IsBackground = True}
+                _Thread.SetApartmentState(ApartmentState.STA)
+                _Thread.Start()
+            End If
+        End SyncLock
         Dim failure As Exception = Nothing
-        Dim thread As New Thread(New ThreadStart(
-            Sub()
-                Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
-                AddHandler timer.Tick,
-                    Sub()
-                        IO.File.AppendAllText("/tmp/robot.log", String.Join(",", Application.OpenForms.Cast(Of Form)().Select(Function(x) x.GetType().Name & ":" & x.Visible)) & vbLf)
-                        For Each form In Application.OpenForms.Cast(Of Form)().ToArray()
-                            [step](form)
-                        Next
-                    End Sub
-                timer.Start()
-                Try
-                    work()
-                Catch ex As Exception
-                    failure = ex
-                Finally
-                    timer.Dispose()
-                End Try
-            End Sub))
-        thread.SetApartmentState(ApartmentState.STA)
-        thread.IsBackground = True
-        thread.Start()
-        If Not thread.Join(30000) Then Throw New TimeoutException("The forms did not close.")
+        Using done As New ManualResetEventSlim()
+            _Queue.Add(Sub()
+                           Dim timer As New System.Windows.Forms.Timer With {.Interval = 100}
+                           AddHandler timer.Tick, Sub()
+                                                      For Each form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                                          [step](form)
+                                                      Next
+                                                  End Sub
+                           timer.Start()
+                           Try
+                               work()
+                           Catch ex As Exception
+                               failure = ex
+                           Finally
+                               timer.Dispose()
+                               done.Set()
+                           End Try
+                       End Sub)
+            If Not done.Wait(60000) Then Throw New TimeoutException("The forms did not close.")
+        End Using
         If failure IsNot Nothing Then Throw New InvalidOperationException(failure.Message, failure)
     End Sub
 

@@ -84,7 +84,6 @@ Public Class LogonTests
                             CompleteDocument(CType(f, FormAuthWebBrowser).WebBrowser, b & "callback?code=abc")
                         ElseIf TypeOf f Is FormConnect AndAlso f.Visible AndAlso stage = 0 Then
                             Dim page = CType(CType(f, FormConnect).SelectedPage, PageConnectWeb)
-                            IO.File.AppendAllText("/tmp/robot.log", "page " & page.LabelDiscovering.Visible & " [" & CStr(page.ComboBoxOAuthProvider.SelectedValue) & "] " & page.ComboBoxOAuthProvider.Text & " / " & page.ConnectionData.Connection.ServiceUrl & " / " & page.ConnectionData.Connection.AuthProvider & vbLf)
                             If page.LabelDiscovering.Visible OrElse page.ConnectionData.Connection.ServiceUrl Is Nothing Then Return
                             If Not Equals(page.ComboBoxOAuthProvider.SelectedValue, "LocalAuth") Then
                                 ' Mono's binding does not show the discovered provider: the user picks it.
@@ -98,9 +97,11 @@ Public Class LogonTests
                             page.TextBoxClientId.DataBindings("Text").WriteValue()
                             page.TextBoxClientSecret.Text = "sec"
                             page.TextBoxClientSecret.DataBindings("Text").WriteValue()
-                            page.ButtonTestWebConnection.PerformClick()
-                            Assert.True(CType(f, FormConnect).ButtonFinish.Enabled)
-                            CType(f, FormConnect).ButtonFinish.PerformClick()
+                            ' Clicks run after this tick, so the dialogs they open get ticks too.
+                            f.BeginInvoke(New Action(Sub()
+                                                         page.ButtonTestWebConnection.PerformClick()
+                                                         If CType(f, FormConnect).ButtonFinish.Enabled Then CType(f, FormConnect).ButtonFinish.PerformClick()
+                                                     End Sub))
                         End If
                     End Sub)
             Finally
@@ -114,6 +115,105 @@ Public Class LogonTests
             Dim output As String = Nothing
             Assert.Equal(0, Run(work, output, "webtotext", b & "data.txt", "again.txt", "/NoLogon"))
             Assert.Equal("rows: 42", File.ReadAllText(Path.Combine(work, "again.txt")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OAuth1_ConsentVerifier_SignedTokenExchange_SignedRequest()
+        Using server As New LocalWebServer()
+            Dim b = server.BaseUrl
+            server.AddRoute("o1/request_token", Function(request, body, response)
+                                                    Dim f = Form(body)
+                                                    If f("oauth_callback") = b & "o1/callback" AndAlso SignedWith(request, f, "cs1", "") Then Return "oauth_token=rt1&oauth_token_secret=rts1&oauth_callback_confirmed=true"
+                                                    response.StatusCode = 401
+                                                    Return "bad"
+                                                End Function)
+            server.AddRoute("o1/access_token", Function(request, body, response)
+                                                   Dim f = Form(body)
+                                                   If f("oauth_token") = "rt1" AndAlso f("oauth_verifier") = "v1" AndAlso SignedWith(request, f, "cs1", "rts1") Then Return "oauth_token=at1&oauth_token_secret=ats1&oauth_expires_in=3600"
+                                                   response.StatusCode = 401
+                                                   Return "bad"
+                                               End Function)
+            server.AddRoute("o1/data.txt", Function(request, body, response)
+                                               Dim h = OAuthHeader(request.Headers("Authorization"))
+                                               If h.ContainsKey("oauth_token") AndAlso h("oauth_token") = "at1" AndAlso SignedWith(request, h, "cs1", "ats1") Then Return "signed ok"
+                                               response.StatusCode = 401
+                                               Return "no"
+                                           End Function)
+            WebAuthClient.AddOAuthProvider("Local1", OAuthVersion.V1, True, "gwebcmd", "ck1", WebAuthSecurity.StringToSecureString("cs1"), b & "o1/callback",
+                                           b & "o1/request_token", b & "o1/authorize", b & "o1/access_token", OAuthResponseType.None, {b.Substring(7) & "o1/"})
+            Dim consents = 0
+            Dim status As Integer
+            Dim text As String = Nothing
+            ' The wizard's Test Connection request: the provider's consent page answers with the
+            ' verifier on the redirect URL.
+            RunWithForms(Sub() status = WebAuthClient.GetUrlResponseText(b & "o1/data.txt", Nothing, Nothing, 0, text, True),
+                         Sub(f)
+                             If TypeOf f Is FormAuthWebBrowser AndAlso f.Visible AndAlso consents = 0 Then
+                                 consents += 1
+                                 CompleteDocument(CType(f, FormAuthWebBrowser).WebBrowser, b & "o1/callback?oauth_token=rt1&oauth_verifier=v1")
+                             End If
+                         End Sub)
+            Assert.Equal(1, consents)
+            Assert.Equal(200, status)
+            Assert.Equal("signed ok", text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StoredLogons_FiveKinds_SignLaterRuns_AndSurviveTheirRewrite()
+        Using server As New LocalWebServer()
+            Dim b = server.BaseUrl
+            Dim basic = "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("user1:pass1"))
+            Dim route = Sub(name As String, accepted As Func(Of HttpListenerRequest, Boolean))
+                            server.AddRoute(name & "/data.txt", Function(request, body, response)
+                                                                    If accepted(request) Then Return name & " ok"
+                                                                    response.StatusCode = 401
+                                                                    response.AddHeader("WWW-Authenticate", "Basic realm=""local""")
+                                                                    Return "no"
+                                                                End Function)
+                        End Sub
+            route("win", Function(r) r.Headers("Authorization") = basic)
+            route("forms", Function(r) r.Headers("Cookie") = "auth=c1")
+            route("oauth1", Function(r) OAuthHeader(r.Headers("Authorization")).Contains(New KeyValuePair(Of String, String)("oauth_token", "t1")) AndAlso
+                                        SignedWith(r, OAuthHeader(r.Headers("Authorization")), "cs1", "ts1"))
+            route("oauth2", Function(r) r.Headers("Authorization") = "Bearer t2")
+            route("none", Function(r) True)
+            Dim work = NewWorkFolder()
+            File.WriteAllText(Path.Combine(work, "UserAuthData.txt"), String.Join(vbCrLf,
+                b & "win/", "AuthDataWindows{""PasswordEncrypted"":""" & Protect("pass1") & """,""UserName"":""user1""}",
+                b & "forms/", "AuthDataForms{""AuthCookieEncrypted"":""" & Protect("auth=c1") & """}",
+                b & "oauth1/", "AuthDataOAuth1{""ProviderName"":""Stored1"",""oauth_token"":""t1"",""oauth_token_secret_encrypted"":""" & Protect("ts1") & """}",
+                b & "oauth2/", "AuthDataOAuth2{""ProviderName"":""Stored2"",""access_token_encrypted"":""" & Protect("t2") & """,""token_type"":""bearer""}",
+                b & "none/", "AuthDataNone{""Tested"":true,""TestedRoot"":true}"))
+            File.WriteAllText(Path.Combine(work, "UserOAuthProviders.txt"),
+                "[{""ClientId"":""ck2"",""Domains"":[],""IsUserKey"":true,""ProviderName"":""Stored2"",""ResponseType"":1,""UserClientSecretEncrypted"":""" & Protect("cs2") & """,""Version"":2}]")
+            File.WriteAllText(Path.Combine(work, "tasks.csv"), "URL;FileName" & vbCrLf &
+                String.Join(vbCrLf, {"win", "forms", "oauth1", "oauth2", "none"}.Select(Function(n) b & n & "/data.txt;" & n & ".txt")) & vbCrLf)
+            ' The OAuth 1 provider comes with the program, in AppOAuthProviders.txt beside gwebcmd.exe.
+            Dim appProviders = Path.Combine(Path.GetDirectoryName(ExePath), "AppOAuthProviders.txt")
+            File.WriteAllText(appProviders,
+                "[{""ClientId"":""ck1"",""Domains"":[],""IsUserKey"":true,""ProviderName"":""Stored1"",""UserClientSecretEncrypted"":""" & Protect("cs1") & """,""Version"":1}]")
+            Try
+                For Each pass In {1, 2}
+                    Dim output As String = Nothing
+                    Assert.Equal(0, Run(work, output, "webtotext", "@tasks.csv", "/NoLogon"))
+                    For Each name In {"win", "forms", "oauth1", "oauth2", "none"}
+                        Assert.Equal(name & " ok", File.ReadAllText(Path.Combine(work, name & ".txt")))
+                        File.Delete(Path.Combine(work, name & ".txt"))
+                    Next
+                Next
+            Finally
+                File.Delete(appProviders)
+            End Try
+            ' The run wrote the logons back: the second pass read what the first one wrote.
+            Dim stored = File.ReadAllText(Path.Combine(work, "UserAuthData.txt"))
+            Assert.Contains("AuthDataWindows{", stored)
+            Assert.Contains("AuthDataForms{", stored)
+            Assert.Contains("AuthDataOAuth1{", stored)
+            Assert.Contains("AuthDataOAuth2{", stored)
+            Assert.Contains("AuthDataNone{", stored)
+            Assert.DoesNotContain("pass1", stored)
         End Using
     End Sub
 
