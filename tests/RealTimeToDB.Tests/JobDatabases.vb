@@ -30,9 +30,9 @@ Friend Class JobDatabase
         ProviderName = If(isPg, "Npgsql", "MySql.Data.MySqlClient")
         Factory = If(isPg, CType(Npgsql.NpgsqlFactory.Instance, DbProviderFactory), MySqlConnector.MySqlConnectorFactory.Instance)
         If isPg Then
-            If Scalar(server, "SELECT COUNT(*) FROM pg_database WHERE datname = @p0", Name).ToString() = "0" Then Execute(server, "CREATE DATABASE " & Name)
+            If OnServer(server, "SELECT COUNT(*) FROM pg_database WHERE datname = @p0", Name).ToString() = "0" Then OnServer(server, "CREATE DATABASE " & Name)
         Else
-            Execute(server, "CREATE DATABASE IF NOT EXISTS " & Name)
+            OnServer(server, "CREATE DATABASE IF NOT EXISTS " & Name)
         End If
         Dim builder As New DbConnectionStringBuilder() With {.ConnectionString = server}
         builder("Database") = Name
@@ -82,7 +82,7 @@ Friend Class JobDatabase
         Return cmd
     End Function
 
-    Private Function Scalar(server As String, sql As String, ParamArray values() As Object) As Object
+    Private Function OnServer(server As String, sql As String, ParamArray values() As Object) As Object
         Using connection = Factory.CreateConnection()
             connection.ConnectionString = server
             connection.Open()
@@ -92,22 +92,13 @@ Friend Class JobDatabase
         End Using
     End Function
 
-    Private Sub Execute(server As String, sql As String, ParamArray values() As Object)
-        Using connection = Factory.CreateConnection()
-            connection.ConnectionString = server
-            connection.Open()
-            Using cmd = Command(connection, sql, values)
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
-    End Sub
 
     Friend Function Scalar(sql As String, ParamArray values() As Object) As Object
-        Return Scalar(ConnectionString, sql, values)
+        Return OnServer(ConnectionString, sql, values)
     End Function
 
     Friend Sub Execute(sql As String, ParamArray values() As Object)
-        Execute(ConnectionString, sql, values)
+        OnServer(ConnectionString, sql, values)
     End Sub
 
     Friend Function Count(sql As String, ParamArray values() As Object) As Integer
@@ -189,8 +180,10 @@ Friend Module JobHost
     ''' <summary>Closes the window as the user does: it waits for the tables to stop.</summary>
     Friend Sub CloseForm(form As FormRealTimeToDB)
         If form.IsDisposed Then Return
+        Dim t0 = Date.Now
         form.Close()
-        WaitFor(Function() form.IsDisposed)
+        Dim ok = WaitFor(Function() form.IsDisposed)
+        System.IO.File.AppendAllText("/tmp/rtdb/close.txt", ok & " " & (Date.Now - t0).TotalSeconds & vbLf & form.TextBoxLog.Text)
     End Sub
 
 End Module

@@ -67,7 +67,7 @@ Public Class LogonTests
             File.WriteAllText(Path.Combine(work, "UserOAuthProviders.txt"),
                 "[{""AccessUrl"":""" & b & "token"",""AuthorizationUrl"":""" & b & "authorize"",""Domains"":[""" & b.Substring(7) & """],""IsUserKey"":true," &
                 """ProviderName"":""LocalAuth"",""RedirectUrl"":""" & b & "callback"",""ResponseType"":1,""Version"":2}]")
-            Dim consents As New List(Of String)
+            Dim consents = 0
             Dim stage = 0
             Dim savedDirectory = Environment.CurrentDirectory
             Environment.CurrentDirectory = work
@@ -80,13 +80,13 @@ Public Class LogonTests
                         If CloseMessageBox(f) Then Return
                         If TypeOf f Is FormAuthWebBrowser AndAlso f.Visible AndAlso stage = 1 Then
                             stage = 2
-                            consents.Add(f.Text)
+                            consents += 1
                             CompleteDocument(CType(f, FormAuthWebBrowser).WebBrowser, b & "callback?code=abc")
                         ElseIf TypeOf f Is FormConnect AndAlso f.Visible AndAlso stage = 0 Then
                             Dim page = CType(CType(f, FormConnect).SelectedPage, PageConnectWeb)
                             If page.LabelDiscovering.Visible OrElse page.ConnectionData.Connection.ServiceUrl Is Nothing Then Return
                             If Not Equals(page.ComboBoxOAuthProvider.SelectedValue, "LocalAuth") Then
-                                ' Mono's binding does not show the discovered provider: the user picks it.
+                                ' When the list does not show the discovered provider (so under Mono), the user picks it.
                                 page.ComboBoxOAuthProvider.SelectedIndex = page.OAuthProviders.ToList().FindIndex(Function(p) p.ProviderName = "LocalAuth")
                                 SelectionCommitted(page.ComboBoxOAuthProvider)
                                 Return
@@ -107,7 +107,7 @@ Public Class LogonTests
             Finally
                 Environment.CurrentDirectory = savedDirectory
             End Try
-            Assert.Equal(1, consents.Count)
+            Assert.Equal(1, consents)
             Assert.Equal("rows: 42", File.ReadAllText(Path.Combine(work, "out.txt")))
             Assert.Contains("AuthDataOAuth2{", File.ReadAllText(Path.Combine(work, "UserAuthData.txt")))
             Assert.Contains("""ClientId"":""cid""", File.ReadAllText(Path.Combine(work, "UserOAuthProviders.txt")))
