@@ -59,6 +59,10 @@ Partial Public Class FormRealTimeToDB
         AddHandler AppMessage.AppMessageAdded, AddressOf InfoMessage
         Manager = New rdManager(Me)
         BindingSource1.DataSource = Manager.Tables
+        ' Mono's grid maps its columns to the list's properties only when its own DataSource is set,
+        ' not when the BindingSource gets its list after the grid was created.
+        TableServices.DataSource = Nothing
+        TableServices.DataSource = BindingSource1
         RemoveHandler Manager.PropertyChanged, AddressOf ManagerStateChanged
         AddHandler Manager.PropertyChanged, AddressOf ManagerStateChanged
         Dim versionInfo As String = My.Application.Info.Version.ToString()
@@ -397,6 +401,8 @@ Partial Public Class FormRealTimeToDB
         processStartInfo.WorkingDirectory = System.Environment.CurrentDirectory
         processStartInfo.FileName = fileName
         processStartInfo.Arguments = arguments
+        ' A program that is not installed beside RealTimeToDB is reported in the log.
+        If Not System.IO.File.Exists(fileName) Then AppMessage.Add(Nothing, "Could not find file ""{0}""", fileName)
         ' Launch failures such as a missing file are swallowed, so the click silently does
         ' nothing.
         Try

@@ -564,7 +564,9 @@ Public Class rdManager
     Me.CloseForm = closeForm
     Me.IsStopping = True
     Me.StopTimer()
-    For Each table As rdTable In Me.Tables
+    ' ToArray: under Mono a table that terminates at once can complete (and be removed in
+    ' TableWorkCompleted) while this loop still runs.
+    For Each table As rdTable In Me.Tables.ToArray()
       table.TerminateAsync()
     Next
     ' ToArray is required because TerminateServer removes each server from the dictionary while

@@ -20,6 +20,8 @@ Friend Class JobDatabase
     Friend ReadOnly ConnectionString As String
     Private ReadOnly Factory As DbProviderFactory
     Private ReadOnly IsPg As Boolean
+    ''' <summary>The column type of date and time columns.</summary>
+    Friend ReadOnly TimestampType As String
 
     Friend Sub New(isPg As Boolean)
         Me.IsPg = isPg
@@ -39,7 +41,8 @@ Friend Class JobDatabase
         ConnectionString = builder.ConnectionString
 
         Dim dbl = If(isPg, "DOUBLE PRECISION", "DOUBLE")
-        Dim ts = If(isPg, "TIMESTAMP", "DATETIME(3)")
+        TimestampType = If(isPg, "TIMESTAMP", "DATETIME(3)")
+        Dim ts = TimestampType
         Drop()
         Execute("CREATE TABLE rtd_tables (TABLE_SCHEMA VARCHAR(128), TABLE_NAME VARCHAR(128) NOT NULL, LOAD_CODE VARCHAR(4000), IS_HISTORY INTEGER, TIME_ZONE VARCHAR(64), RTD_INSTANCE_NAME VARCHAR(64))")
         Execute("CREATE TABLE rtd_fields (TABLE_SCHEMA VARCHAR(128), TABLE_NAME VARCHAR(128) NOT NULL, COLUMN_NAME VARCHAR(128) NOT NULL, RTD_FORMULA VARCHAR(1024), IS_DISABLED INTEGER)")
@@ -147,7 +150,6 @@ Friend Module JobHost
         DbRegFunctions.InstallDate = Date.Today.AddDays(-1)
         NDde.DdeMemoryService.SetValue("RTDBDDE", "quotes", "AAA.last", "1.5")
         NDde.DdeMemoryService.SetValue("RTDBDDE", "quotes", "BBB.last", "2.5")
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim form As New FormRealTimeToDB()
         form.Show()
         Application.DoEvents()
@@ -180,10 +182,57 @@ Friend Module JobHost
     ''' <summary>Closes the window as the user does: it waits for the tables to stop.</summary>
     Friend Sub CloseForm(form As FormRealTimeToDB)
         If form.IsDisposed Then Return
-        Dim t0 = Date.Now
         form.Close()
-        Dim ok = WaitFor(Function() form.IsDisposed)
-        System.IO.File.AppendAllText("/tmp/rtdb/close.txt", ok & " " & (Date.Now - t0).TotalSeconds & vbLf & form.TextBoxLog.Text)
+        WaitFor(Function() form.IsDisposed)
     End Sub
 
 End Module
+
+''' <summary>
+''' A web site on 127.0.0.1 that the data-provider plug-ins reach through the proxy setting: it
+''' answers each proxied "GET http://host/path" with the body of the first page whose key the
+''' address contains (404 otherwise).
+''' </summary>
+Friend NotInheritable Class JobWebSite
+    Implements IDisposable
+
+    Private ReadOnly Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+    Private ReadOnly Pages As IDictionary(Of String, String)
+
+    Friend Sub New(pages As IDictionary(Of String, String))
+        Me.Pages = pages
+        Listener.Start()
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", CType(Listener.LocalEndpoint, Net.IPEndPoint).Port)
+        Dim worker As New Thread(AddressOf Serve) With {.IsBackground = True}
+        worker.Start()
+    End Sub
+
+    Private Sub Serve()
+        Try
+            Do
+                Using client = Listener.AcceptTcpClient(), stream = client.GetStream()
+                    Dim reader As New StreamReader(stream, Text.Encoding.ASCII)
+                    Dim url = If(reader.ReadLine(), "")
+                    Do While Not String.IsNullOrEmpty(reader.ReadLine())
+                    Loop
+                    Dim body = Pages.Where(Function(p) url.Contains(p.Key)).Select(Function(p) p.Value).FirstOrDefault()
+                    Dim content = Text.Encoding.UTF8.GetBytes(If(body, "Not found"))
+                    Dim header = Text.Encoding.ASCII.GetBytes(If(body Is Nothing, "HTTP/1.1 404 Not Found", "HTTP/1.1 200 OK") & vbCrLf &
+                        "Content-Type: text/plain; charset=utf-8" & vbCrLf & "Content-Length: " & content.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                    stream.Write(header, 0, header.Length)
+                    stream.Write(content, 0, content.Length)
+                End Using
+            Loop
+        Catch ex As Net.Sockets.SocketException
+        Catch ex As IOException
+        Catch ex As ObjectDisposedException
+        Catch ex As InvalidOperationException
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Listener.Stop()
+        Net.WebRequest.DefaultWebProxy = Nothing
+    End Sub
+
+End Class

@@ -17,35 +17,100 @@ Public Class WindowTests
 
     <Fact>
     Public Sub MainWindow_ShowsItsControls_ExpiredTrialDisablesStart()
-        SetInstallDate(40)
-        Using form As New FormRealTimeToDB()
-            form.Show()
-            Application.DoEvents()
+        RunOnUi(
+            Sub()
+                SetInstallDate(40)
+                Using form As New FormRealTimeToDB()
+                    form.Show()
+                    Application.DoEvents()
 
-            Assert.Equal({"File", "Operations", "Options", "Help"}, form.MenuStrip1.Items.Cast(Of ToolStripItem).Select(Function(i) i.Text.Replace("&", "")).ToArray())
-            Assert.Equal(14, form.TableServices.Columns.Count)
-            Assert.NotNull(form.ButtonServiceStart.Image)
-            Assert.NotNull(form.ButtonDatabaseReload.Image)
-            Assert.NotNull(form.Icon)
-            Assert.False(form.ButtonServiceStart.Enabled)
-            Assert.False(form.MenuItemServiceStart.Enabled)
-            Assert.Contains("Trial period has expired", form.TextBoxLog.Text)
-            ' The Languages folder's date (today) gave way to the earlier stored install date.
-            Assert.True(DbRegFunctions.InstallDate = Date.Today.AddDays(-40), "Install date " & DbRegFunctions.InstallDate.ToString("s") & " (under Mono run the tests with MONO_IOMAP=all)")
-            form.Close()
-        End Using
+                    Assert.Equal({"File", "Operations", "Options", "Help"}, form.MenuStrip1.Items.Cast(Of ToolStripItem).Select(Function(i) i.Text.Replace("&", "")).ToArray())
+                    Assert.Equal(14, form.TableServices.Columns.Count)
+                    Assert.NotNull(form.ButtonServiceStart.Image)
+                    Assert.NotNull(form.ButtonDatabaseReload.Image)
+                    Assert.NotNull(form.Icon)
+                    Assert.False(form.ButtonServiceStart.Enabled)
+                    Assert.False(form.MenuItemServiceStart.Enabled)
+                    Assert.Contains("Trial period has expired", form.TextBoxLog.Text)
+                    ' The Languages folder's date (today) gave way to the earlier stored install date.
+                    Assert.True(DbRegFunctions.InstallDate = Date.Today.AddDays(-40), "Install date " & DbRegFunctions.InstallDate.ToString("s") & " (under Mono run the tests with MONO_IOMAP=all)")
+                    form.Close()
+                End Using
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub About_ShowsVersionAndLicenceState()
-        SetInstallDate(29)
-        Using form As New FormAbout()
-            form.Show()
-            Application.DoEvents()
-            Assert.Equal("RealTimeToDB 4.0", form.LabelCopyrightAbout.Text)
-            Assert.Equal("Trial period expires today", form.LabelCopyrightExpire.Text)
-            form.Close()
-        End Using
+        RunOnUi(
+            Sub()
+                SetInstallDate(29)
+                Using form As New FormAbout()
+                    form.Show()
+                    Application.DoEvents()
+                    Assert.Equal("RealTimeToDB 4.0", form.LabelCopyrightAbout.Text)
+                    Assert.Equal("Trial period expires today", form.LabelCopyrightExpire.Text)
+                    form.Close()
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub InterfaceLanguage_ReadsItsLanguageFile_AndKeepsTheChoice()
+        RunOnUi(
+            Sub()
+                SetInstallDate(1)
+                Dim languages = Path.Combine(Path.GetDirectoryName(New Uri(GetType(FormRealTimeToDB).Assembly.CodeBase).LocalPath), "Languages")
+                Dim french = Path.Combine(languages, "RealTimeToDB-fr-FR.txt")
+                System.IO.File.WriteAllText(french, "FormRealTimeToDB.MenuItemFile.Text=&Fichier" & vbLf)
+                Try
+                    Using form As New FormRealTimeToDB()
+                        form.Show()
+                        Application.DoEvents()
+                        form.MenuItemLanguageFrench.PerformClick()
+                        Assert.Equal("&Fichier", form.MenuItemFile.Text)
+                        Assert.True(form.MenuItemLanguageFrench.Checked)
+                        Assert.Equal("fr-FR", FormRealTimeToDB.DisplayLanguage)
+
+                        ' English also writes the interface texts out for translators (Languages/en_new.txt).
+                        form.MenuItemLanguageEnglish.PerformClick()
+                        Assert.Equal("&File", form.MenuItemFile.Text)
+                        Assert.True(form.MenuItemLanguageEnglish.Checked)
+                        Assert.Equal("en-US", FormRealTimeToDB.DisplayLanguage)
+                        Assert.Contains("FormRealTimeToDB.MenuItemFile.Text=&File", System.IO.File.ReadAllText(Path.Combine(languages, "en_new.txt")))
+                        form.Close()
+                    End Using
+                Finally
+                    System.IO.File.Delete(french)
+                    System.IO.File.Delete(Path.Combine(languages, "en_new.txt"))
+                End Try
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' MinimizeToTray puts the window's icon in the tray, its menu's Exit closes the window (under
+    ''' xvfb-run no window manager minimizes a window, so the minimize itself is not seen here).
+    ''' </summary>
+    <Fact>
+    Public Sub MinimizeToTray_TrayIconWithExit()
+        RunOnUi(
+            Sub()
+                SetInstallDate(1)
+                JobHost.Configure({}, New Dictionary(Of String, String) From {{"MinimizeToTray", "true"}})
+                Try
+                    Dim form As New FormRealTimeToDB()
+                    form.Show()
+                    Application.DoEvents()
+                    Dim tray = CType(GetType(FormRealTimeToDB).GetField("TrayIcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), NotifyIcon)
+                    Assert.True(tray.Visible)
+                    Assert.Equal(form.Text, tray.Text)
+                    Assert.Equal({"&Exit", "", "&Show"}, tray.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(i) i.Text).ToArray())
+                    tray.ContextMenuStrip.Items(0).PerformClick()
+                    Application.DoEvents()
+                    Assert.True(form.IsDisposed)
+                Finally
+                    JobHost.Configure({}, New Dictionary(Of String, String) From {{"MinimizeToTray", "false"}})
+                End Try
+            End Sub)
     End Sub
 
 End Class

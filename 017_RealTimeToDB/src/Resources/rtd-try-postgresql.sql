@@ -2,7 +2,8 @@
 -- of rtd-configuration.sql, a source table that the RTD database-table topic reads through
 -- DataProviders/rtdb_try_pg.config, and two target tables.
 --   rtdb_try_quotes   updated by its key symbol: RTD server information, an RTD database-table
---                     topic, a DDE item (service TRYDDE, fed through dde-values.txt) and =NOW()
+--                     topic, a DDE item (service TRYDDE: lines such as "TRYDDE|quotes!AAA.last=1.5" in
+--                     dde-values.txt beside NDde.dll feed it) and =NOW()
 --   rtdb_try_history  IS_HISTORY: a row is inserted for each change; its rows come from LOAD_CODE
 DROP TABLE IF EXISTS rtd_tables, rtd_fields, rtdb_try_quotes, rtdb_try_history, rtdb_try_source;
 
@@ -17,7 +18,7 @@ INSERT INTO rtdb_try_quotes (symbol) VALUES ('AAA'), ('BBB');
 
 CREATE TABLE rtdb_try_history (id SERIAL PRIMARY KEY, symbol VARCHAR(10), rtd_price DOUBLE PRECISION, updated TIMESTAMP);
 
-INSERT INTO rtd_tables (TABLE_NAME, LOAD_CODE, IS_HISTORY) VALUES ('rtdb_try_history', 'SELECT symbol FROM rtdb_try_source', 1);
+INSERT INTO rtd_tables (TABLE_NAME, LOAD_CODE, IS_HISTORY) VALUES ('rtdb_try_history', 'SELECT symbol FROM rtdb_try_source ORDER BY symbol', 1);
 INSERT INTO rtd_fields (TABLE_NAME, COLUMN_NAME, RTD_FORMULA) VALUES
  ('rtdb_try_quotes', 'symbol', NULL),
  ('rtdb_try_quotes', 'rtd_version', '=RTD("galtario.rtd",,"RTD_SERVER_VERSION")'),
