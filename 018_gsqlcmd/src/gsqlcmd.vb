@@ -43,9 +43,9 @@ Friend Class gsqlcmd
 
         Dim [cstr] As ConnectionStringSettingsCollection = cs.ConnectionStrings
         For Each cstrs As ConnectionStringSettings In [cstr]
-          ' Entries with no recorded source file are not printed. Under Mono the source is always
-          ' empty, so entries present in the file count too.
-          If Not String.IsNullOrEmpty(cstrs.ElementInformation.Source) OrElse cstrs.ElementInformation.IsPresent Then
+          ' Entries with no recorded source file are not printed. Mono leaves Source empty; there
+          ' IsPresent tells the file's own entries from the machine.config ones.
+          If Not String.IsNullOrEmpty(cstrs.ElementInformation.Source) OrElse (Type.GetType("Mono.Runtime") IsNot Nothing AndAlso cstrs.ElementInformation.IsPresent) Then
             Console.WriteLine("{0,-15} {1}", sConfig, cstrs.Name)
           End If
         Next
