@@ -142,7 +142,7 @@ Public Class CsvReader
             Me.ParseNext()
             If Me.OutputState = CsvReaderState.ColumnEnd Then
                 Me.OutputState = CsvReaderState.ColumnStart
-            ElseIf Me.CurrentState = CsvReaderState.FileEnd Then
+            ElseIf Me.CurrentState = CsvReaderState.FileEnd AndAlso Me.ColumnStart >= Me.ColumnEnd Then
 
                 Me.OutputState = CsvReaderState.FileEnd
             ElseIf OutputState = CsvReaderState.RowEnd Then
@@ -228,9 +228,9 @@ Public Class CsvReader
                 Case ControlChars.Cr
                     If Not inQuote Then
 
-                        ' A second consecutive break only moves the field start, so CRLF and blank
-                        ' lines give no empty row.
-                        If Me.CurrentState <> CsvReaderState.RowEnd Then
+                        ' A break right after another only moves the field start, so CRLF and
+                        ' blank lines give no empty row; a row of one column ends at its break.
+                        If Me.CurrentState <> CsvReaderState.RowEnd OrElse index > Me.ColumnStart Then
                             Me.CurrentState = CsvReaderState.RowEnd
                             Me.ColumnEnd = index
                             Exit Sub
@@ -242,7 +242,7 @@ Public Class CsvReader
                 Case ControlChars.Lf
                     If Not inQuote Then
 
-                        If Me.CurrentState <> CsvReaderState.RowEnd Then
+                        If Me.CurrentState <> CsvReaderState.RowEnd OrElse index > Me.ColumnStart Then
                             Me.CurrentState = CsvReaderState.RowEnd
                             Me.ColumnEnd = index
                             Exit Sub

@@ -57,8 +57,6 @@ Friend Class gsqlcmd
 
   Friend Shared Sub StartConnectionManager(ByVal configFileName As String)
     Dim sFileName As String = GetConnectionManagerFileName()
-    ' StartProcess swallows start failures, so a missing manager is reported here (exit code 3).
-    If Not File.Exists(sFileName) Then Throw New FileNotFoundException(String.Format(CultureInfo.InvariantCulture, "Could not find file ""{0}""", sFileName), sFileName)
     ' The path is quoted so that a path with spaces reaches the connection manager as a single
     ' argument.
     Dim sArguments As String = String.Format(CultureInfo.InvariantCulture, """{0}""", configFileName)

@@ -1,13 +1,15 @@
 ' Stand-in for Microsoft SQL Server Compact 3.5 and 4.0 (System.Data.SqlServerCe.dll), an embedded
-' Windows database engine that no package registry serves. It offers only what gsqlcmd uses: the
-' provider factory that gsqlcmd's App.config registers under the invariant names
-' "System.Data.SqlServerCe.3.5" and "System.Data.SqlServerCe.4.0", its connection and command, the
-' SqlCeException that DbSqlException reads (NativeError), and SqlCeEngine with the members
-' DbSqlCeHelper calls by name (New(connectionString), CreateDatabase, Compact, Repair, Shrink,
-' Upgrade, Dispose).
+' Windows database engine that no package registry serves. It holds only the members that gsqlcmd
+' calls, directly or through DbSqlCeHelper's reflection: the provider factory's Instance and
+' CreateConnection (gsqlcmd's App.config registers it under the invariant names
+' "System.Data.SqlServerCe.3.5" and "System.Data.SqlServerCe.4.0"), the connection's
+' ConnectionString, Open and CreateCommand, the command's CommandText, SqlCeException.NativeError
+' (read by DbSqlException), and SqlCeEngine's New(connectionString), CreateDatabase, Compact,
+' Repair, Shrink, Upgrade and Dispose (called by name).
 ' An .sdf file here is an SQLite database: the work is handed to Microsoft.Data.Sqlite on the
 ' system's SQLite library. SQL runs in SQLite's dialect, except that a column declared
-' "<type> IDENTITY(seed, step)" becomes an INTEGER column that numbers itself when it is the key.
+' "<type> IDENTITY(seed, step)" becomes an INTEGER column that numbers itself when it is the key,
+' and N'...' string literals (which gsqlcmd writes for /Set values) become '...'.
 ' Only "Data Source" is taken from the connection string; the other SQL Server Compact keywords
 ' (Password, Max Database Size, Mode, ...) are accepted and not used.
 
@@ -31,14 +33,6 @@ Namespace System.Data.SqlServerCe
             Return New SqlCeConnection
         End Function
 
-        Public Overrides Function CreateCommand() As DbCommand
-            Return New SqlCeCommand
-        End Function
-
-        Public Overrides Function CreateParameter() As DbParameter
-            Return New SqliteParameter
-        End Function
-
     End Class
 
     ''' <summary>
@@ -49,12 +43,12 @@ Namespace System.Data.SqlServerCe
     Public NotInheritable Class SqlCeException
         Inherits DbException
 
-        Public Const DatabaseNotFound As Integer = 25046
-        Public Const FileAlreadyExists As Integer = 25114
+        Friend Const DatabaseNotFound As Integer = 25046
+        Friend Const FileAlreadyExists As Integer = 25114
 
         Public ReadOnly Property NativeError As Integer
 
-        Public Sub New(ByVal message As String, ByVal nativeError As Integer)
+        Friend Sub New(ByVal message As String, ByVal nativeError As Integer)
             MyBase.New(message)
             Me.NativeError = nativeError
         End Sub
@@ -65,13 +59,6 @@ Namespace System.Data.SqlServerCe
         Inherits SqliteConnection
 
         Private _ConnectionString As String
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal connectionString As String)
-            Me.ConnectionString = connectionString
-        End Sub
 
         ''' <summary>
         ''' Reads back the SQL Server Compact string as given; the SQLite connection gets its file.
@@ -134,29 +121,25 @@ Namespace System.Data.SqlServerCe
             "\b\w+\s+IDENTITY\b(\s*\(\s*-?\d+\s*,\s*-?\d+\s*\))?", RegexOptions.IgnoreCase)
 
         ''' <summary>
+        ''' A string literal, with the N of a Unicode literal before it; whole literals are matched,
+        ''' so an N' inside a string is left alone.
+        ''' </summary>
+        Private Shared ReadOnly StringLiteral As New Regex("(?:(?<!\w)[Nn])?('(?:[^']|'')*')")
+
+        ''' <summary>
         ''' "int IDENTITY(1,1)" is given to SQLite as "INTEGER", which makes a key column a rowid
-        ''' column that numbers itself.
+        ''' column that numbers itself; N'text' is given as 'text'.
         ''' </summary>
         Public Overrides Property CommandText As String
             Get
                 Return MyBase.CommandText
             End Get
             Set(ByVal value As String)
-                MyBase.CommandText = If(value Is Nothing, value, IdentityColumnType.Replace(value, "INTEGER"))
+                MyBase.CommandText = If(value Is Nothing, value, StringLiteral.Replace(IdentityColumnType.Replace(value, "INTEGER"), "$1"))
             End Set
         End Property
 
     End Class
-
-    ''' <summary>
-    ''' Options of Repair. The SQLite database is rebuilt whole whichever option is given.
-    ''' </summary>
-    Public Enum RepairOption
-        DeleteCorruptedRows = 0
-        RecoverCorruptedRows = 1
-        RecoverAllPossibleRows = 2
-        RecoverAllOrFail = 3
-    End Enum
 
     ''' <summary>
     ''' Database file tasks on the database of LocalConnectionString.
@@ -164,10 +147,7 @@ Namespace System.Data.SqlServerCe
     Public NotInheritable Class SqlCeEngine
         Implements IDisposable
 
-        Public Property LocalConnectionString As String
-
-        Public Sub New()
-        End Sub
+        Private ReadOnly LocalConnectionString As String
 
         Public Sub New(ByVal connectionString As String)
             LocalConnectionString = connectionString
@@ -211,8 +191,9 @@ Namespace System.Data.SqlServerCe
 
         ''' <summary>
         ''' Rebuilds the indexes and the file, in place or into the file of destConnectionString.
+        ''' The database is rebuilt whole whichever repair option is given.
         ''' </summary>
-        Public Sub Repair(ByVal destConnectionString As String, ByVal options As RepairOption)
+        Public Sub Repair(ByVal destConnectionString As String, ByVal options As Integer)
             Execute(SqliteOpenMode.ReadWrite, "REINDEX")
             Compact(destConnectionString)
         End Sub

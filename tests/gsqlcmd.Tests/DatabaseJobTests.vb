@@ -138,6 +138,14 @@ Public Class DatabaseJobTests
     <Theory>
     <InlineData("pg")>
     <InlineData("my")>
+    Public Sub DeleteTakesCsvOfKeyColumnOnly(ByVal server As String)
+        ' CRLF, a blank line and a last line with no break.
+        Assert.Equal("", ApplyCsv(server, "delete", "id" & vbCrLf & "1" & vbCrLf & vbCrLf & "2"))
+    End Sub
+
+    <Theory>
+    <InlineData("pg")>
+    <InlineData("my")>
     Public Sub MergeUpdatesAndInserts(ByVal server As String)
         Assert.Equal("1;""Apple"";1.50" & vbLf & "2;""Pear"";9.00" & vbLf & "5;""Kiwi"";0.50",
                      ApplyCsv(server, "merge", "id;name;price" & vbLf & "2;Pear;9" & vbLf & "5;Kiwi;0.5" & vbLf))

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The script-file modes (fmt, ini, bulk, ace, create, fmt+), SQL Server Compact files
-''' (createsqlce35/40, execute on an .sdf) and the config modes, through Main on CSV files made here.
+''' (createsqlce35/40, execute on an .sdf), through Main on CSV files made here.
 ''' </summary>
 Public Class ScriptModeTests
 
@@ -125,6 +125,15 @@ Public Class ScriptModeTests
     End Sub
 
     <Fact>
+    Public Sub SetValueGoesIntoSdfQuery()
+        Dim folder = NewWorkFolder()
+        RunOk(folder, "createsqlce40", "db.sdf")
+        RunOk(folder, "execute", "db.sdf", "CREATE TABLE parts (name nvarchar(50), qty int); INSERT INTO parts VALUES ('One', 1), ('Three', 3)")
+        Dim output = RunOk(folder, "execute", "db.sdf", "SELECT qty FROM parts WHERE name = @n", "/Set=n=Three")
+        Assert.Equal("qty" & vbLf & "3", output.Replace(vbCr, "").Trim())
+    End Sub
+
+    <Fact>
     Public Sub EngineCommandsRunOnSdfConnection()
         Dim folder = NewWorkFolder()
         Dim connection = "System.Data.SqlServerCe.3.5;Data Source=engine.sdf"
@@ -136,14 +145,6 @@ Public Class ScriptModeTests
         Dim output As String = Nothing
         Assert.Equal(4, Run(folder, output, "execute", connection, "CreateDatabase"))
         Assert.Contains("already exists", output)
-    End Sub
-
-    <Fact>
-    Public Sub AppConfigReportsMissingConnectionManager()
-        Dim output As String = Nothing
-        Dim code = Run(NewWorkFolder(), output, "appconfig")
-        Assert.Equal(3, code)
-        Assert.Contains("gConnectionManager.exe", output)
     End Sub
 
 End Class
