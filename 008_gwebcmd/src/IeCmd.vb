@@ -289,6 +289,8 @@ Friend NotInheritable Class IeCmd
                 WebCmd.TextToCSV(text, downloadFileName, outputEncoding, csvFileName, outputEncoding, formatter, parserParameters)
                 formatter.Append = True
             End If
+            ' The next link is searched only when more pages are asked for.
+            If pageNumber = pages Then Exit For
             Dim nextUrl As String = Nothing
             HtmlNextPage.GetNextLink(text, url, nextUrl)
             ' Paging stops when there is no next link or a link repeats. The start URL is not in

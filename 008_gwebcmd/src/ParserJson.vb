@@ -501,7 +501,7 @@ Friend NotInheritable Class ParserJson
                                     rootColumns.Contains(arrayStackCd(lastArrayStackIndex).ColumnName)) Then
 
                                 'SharePoint REST API response has root node duplicated.
-                                If Not rowCounted AndAlso currentRow > 0 Then
+                                If Not rowCounted AndAlso currentRow > startRow Then
                                     currentRow -= 1
                                 End If
 

@@ -1,9 +1,8 @@
 ''' <summary>
 ''' ietotext and ietocsv: gwebcmd drives the Internet Explorer stand-in (stubs/InternetExplorer),
 ''' which loads the pages from a local HTTP server, and reads each page back through a child
-''' "gwebcmd printietext". Under Mono the next-page lookup after the first page needs the WinForms
-''' WebBrowser, which has no engine there, so the run ends with exit code 3 after writing the
-''' page; the tests check what was written.
+''' "gwebcmd printietext". A run of one page ends without the next-page lookup (the WinForms
+''' WebBrowser, which has no engine under Mono).
 ''' </summary>
 Public Class IeModeTests
 
@@ -19,7 +18,7 @@ Public Class IeModeTests
             server.Add("stock.html", "text/html; charset=utf-8", FormPage)
             Dim work = NewWorkFolder()
             Dim output As String = Nothing
-            Run(work, output, "ietotext", server.BaseUrl & "stock.html", "stock.htm", "/Actions=q=pears", "/Wait=200")
+            Assert.Equal(0, Run(work, output, "ietotext", server.BaseUrl & "stock.html", "stock.htm", "/Actions=q=pears", "/Wait=200"))
             Dim text = File.ReadAllText(Path.Combine(work, "stock.htm"))
             Assert.Contains("value=""pears""", text)
             Assert.Contains("<td>Pear</td>", text)
@@ -32,7 +31,7 @@ Public Class IeModeTests
             server.Add("stock.html", "text/html; charset=utf-8", FormPage)
             Dim work = NewWorkFolder()
             Dim output As String = Nothing
-            Run(work, output, "ietocsv", server.BaseUrl & "stock.html", "stock.csv", "/Separator=,", "/Wait=200")
+            Assert.Equal(0, Run(work, output, "ietocsv", server.BaseUrl & "stock.html", "stock.csv", "/Separator=,", "/Wait=200"))
             Assert.Equal({"""Name"",Qty", """Apple"",3", """Pear"",5"}, File.ReadAllLines(Path.Combine(work, "stock.csv")))
         End Using
     End Sub

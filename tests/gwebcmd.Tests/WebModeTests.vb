@@ -84,6 +84,18 @@ Public Class WebModeTests
     End Sub
 
     <Fact>
+    Public Sub WebToCsv_JsonNextLink_EveryRowOfEachPageOnce()
+        Using server As New LocalWebServer()
+            server.Add("p1.json", "application/json", "{""items"":[{""id"":1},{""id"":2}],""next"":""" & server.BaseUrl & "p2.json""}")
+            server.Add("p2.json", "application/json", "{""items"":[{""id"":3},{""id"":4}]}")
+            Dim work = NewWorkFolder()
+            Dim output As String = Nothing
+            Assert.Equal(0, Run(work, output, "webtocsv", server.BaseUrl & "p1.json", "items.csv", "/Pages=2"))
+            Assert.Equal({"id", "1", "2", "3", "4"}, File.ReadAllLines(Path.Combine(work, "items.csv")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WebToCsv_TaskFile_OneCsvPerRow()
         Using server As New LocalWebServer()
             server.Add("table.html", "text/html; charset=utf-8", TablePage)
