@@ -86,7 +86,7 @@ Public Class MsnMoneyQuotes2
     ''' canonical name may repeat, but each alternative should appear only once.
     ''' </summary>
     Private Shared ColumnSynonyms As String(,) = {
-        {"Last Trade Date Time", "LastTradeDateTime"},
+        {"Last Trade DateTime", "LastTradeDateTime"},
         {"Last Trade Date", "LastTradeDate"},
         {"Last Trade Time", "LastTradeTime"},
         {"Last Trade Price", "Last"},

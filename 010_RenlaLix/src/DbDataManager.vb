@@ -137,6 +137,9 @@ Friend Class DbDataManager
                 RtdTrace.WriteLine(message.Message)
                 row.LastError = -2
                 row.LastMessage = ex.Message
+                ' As in WebDataManager, the attempt time hands the error on to the topics.
+                row.LastUpdate = Now
+                UpdateExcel.Invoke()
                 Throw
             End Try
             If row.LastError <> 0 Then
@@ -292,23 +295,25 @@ Friend Class DbDataManager
         For i = 0 To row.Keys.Count - 1
             If Not String.IsNullOrEmpty(row.Keys(i)) Then
                 Dim v = row.DatabaseKeys(i)
+                ' Empty key parts before this one have no parameter.
+                Dim p = i - row.Keys.Take(i).Count(Function(k) String.IsNullOrEmpty(k))
                 ' Oracle date keys are sent as text in the yyyyMMdd or yyyyMMdd HH:mm:ss
                 ' layout that the TO_DATE calls built by PrepareIndexWhereSql parse.
                 If IsOracle Then
                     Select Case row.DatabaseIndex.Columns(i).DbType
                         Case Data.DbType.Date
-                            command.Parameters(i).DbType = Data.DbType.String
-                            command.Parameters(i).Value = CDate(v).ToString("yyyyMMdd", CultureInfo.InvariantCulture)
+                            command.Parameters(p).DbType = Data.DbType.String
+                            command.Parameters(p).Value = CDate(v).ToString("yyyyMMdd", CultureInfo.InvariantCulture)
                             Continue For
                         Case Data.DbType.DateTime, Data.DbType.DateTime2
-                            command.Parameters(i).DbType = Data.DbType.String
-                            command.Parameters(i).Value = CDate(v).ToString("yyyyMMdd HH\:mm\:ss", CultureInfo.InvariantCulture)
+                            command.Parameters(p).DbType = Data.DbType.String
+                            command.Parameters(p).Value = CDate(v).ToString("yyyyMMdd HH\:mm\:ss", CultureInfo.InvariantCulture)
                             Continue For
                     End Select
                 End If
                 ' Key values beyond the parameter list are dropped.
-                If i < command.Parameters.Count Then
-                    command.Parameters(i).Value = v
+                If p < command.Parameters.Count Then
+                    command.Parameters(p).Value = v
                 End If
             End If
         Next

@@ -25,14 +25,15 @@ Public Class ProviderTests
     <Fact>
     Public Sub MsnMoneyQuotes2()
         Dim quote = Function(sym As String, name As String, last As String, low As String, high As String) String.Format(
-            "[{{""Quotes"":{{""Sym"":""{0}"",""Cmp"":""{1}"",""Lp"":{2},""Yl"":{3},""Yh"":{4}}}}}]", sym, name, last, low, high)
+            "[{{""Quotes"":{{""Sym"":""{0}"",""Cmp"":""{1}"",""Lp"":{2},""Yl"":{3},""Yh"":{4},""Ld"":""11-12-2026"",""Lt"":""16:00:00""}}}}]", sym, name, last, low, high)
         Check({{"symbols=MSFT&", quote("MSFT", "Microsoft Corp", "27.5", "20", "30")}, {"symbols=IBM&", quote("IBM", "IBM Corp", "150", "100", "200")},
                {"symbols=NOPE&", "[{""Error"":""Symbol not found""}]"}}, Nothing,
               {New Object() {"MsnMoneyQuotes2", "MSFT", "Last"},
                New Object() {"MsnMoneyQuotes2", "MSFT", "CompanyName"},
                New Object() {"MsnMoneyQuotes2", "IBM", "52-Week Range"},
+               New Object() {"MsnMoneyQuotes2", "IBM", "LastTradeDateTime"},
                New Object() {"MsnMoneyQuotes2", "NOPE", "rtd_LastError"}},
-              {27.5, "Microsoft Corp", "100.00 - 200.00", -10})
+              {27.5, "Microsoft Corp", "100.00 - 200.00", #12/11/2026 4:00:00 PM#, -10})
     End Sub
 
     <Fact>

@@ -82,6 +82,7 @@ Public Class RtdServerTests
             host.Connect(7, configName, "rte_prices", "AAPL", "2024-01-03", "rtd_Table")
             host.Connect(8, configName, "rte_prices", "AAPL", "2024-01-03", "rtd_RowID")
             host.Connect(9, configName, "rte_prices", "AAPL", "2024-01-03", "rtd_LastError")
+            host.Connect(10, configName, "rte_prices", "", "2024-01-02", "price")
 
             Assert.True(host.WaitFor(Function() Equals(host.Values(1), 12.25) AndAlso Equals(host.Values(4), "1.5M")), "no values: " & Describe(host))
             Assert.Equal(20.0, host.Values(2))
@@ -91,6 +92,7 @@ Public Class RtdServerTests
             Assert.Equal(configName, host.Values(7))
             Assert.Equal("AAPL.2024-01-03", host.Values(8))
             Assert.Equal(0, host.Values(9))
+            Assert.True(host.WaitFor(Function() Equals(host.Values(10), 20.0)), "no MAX row for an empty leading key: " & Describe(host))
 
             Execute(connection, "UPDATE rte_prices SET price = @p0 WHERE symbol = @p1 AND trade_date = @p2", 13.0, "AAPL", New Date(2024, 1, 3))
             Assert.True(host.WaitFor(Function() Equals(host.Values(1), 13.0) AndAlso Equals(host.Values(3), 13.0) AndAlso Equals(host.Values(6), 1)), "no update: " & Describe(host))
@@ -155,15 +157,25 @@ Public Class RtdServerTests
         Using connection As New Npgsql.NpgsqlConnection(connectionString)
             connection.Open()
             CreatePrices(connection, "double precision")
+            WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
+            CheckErrors(connection)
         End Using
-        WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
+    End Sub
+
+    Private Shared Sub CheckErrors(connection As DbConnection)
         Dim host As New RtdHost()
         host.Start()
         Try
             host.Connect(1, "RtePg", "rte_nosuchtable", "AAPL", "rtd_LastMessage")
             host.Connect(2, "RtePg", "rte_prices", "MSFT", "2024-01-02", "nosuchcolumn")
             host.Connect(3, "RtePg", "rte_prices", "MSFT", "2024-01-02", "price")
+            host.Connect(5, "RtePg", "rte_prices", "MSFT", "2024-01-02", "rtd_LastError")
+            host.Connect(6, "RtePg", "rte_prices", "MSFT", "2024-01-02", "rtd_LastMessage")
             Assert.True(host.WaitFor(Function() Equals(host.Values(1), "The table does not exist in a database") AndAlso Equals(host.Values(3), 20.0)), Describe(host))
+            ' A row query that fails hands its error on to the rtd_ cells.
+            Execute(connection, "DROP TABLE rte_prices")
+            Assert.True(host.WaitFor(Function() Equals(host.Values(5), -2)), Describe(host))
+            Assert.Contains("rte_prices", CStr(host.Values(6)))
             Assert.True(RtdHost.IsNA(host.Values(2)), Describe(host))
             ' A configuration that names no connection makes no topic.
             Assert.True(RtdHost.IsNA(host.Connect(4, "RteNoSuchConfig", "rte_prices", "MSFT", "price")))
@@ -174,7 +186,12 @@ Public Class RtdServerTests
 
     <Fact>
     Public Sub DisconnectDataFreesTopic()
-        WriteTableConfig("RtePg", "Npgsql", Setting("BACKEND_PG"), "public")
+        Dim connectionString = Setting("BACKEND_PG")
+        Using connection As New Npgsql.NpgsqlConnection(connectionString)
+            connection.Open()
+            CreatePrices(connection, "double precision")
+        End Using
+        WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
         Dim host As New RtdHost()
         host.Start()
         Try
