@@ -42,6 +42,9 @@ Partial Public Class FormRealTimeToDB
     End Sub
 
     Private Sub FormRealTimeToDB_Load(sender As Object, e As EventArgs) Handles Me.Load
+        ' Mono raises Load again when the window handle is made anew (ShowInTaskbar changes on
+        ' restore from the tray); the work is done once.
+        If Manager IsNot Nothing Then Return
         ' KeyName must be set before LoadLanguage runs, because GetAppCulture reads
         ' DisplayLanguage from this registry key.
         If System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.Major < 4 Then
@@ -81,7 +84,7 @@ Partial Public Class FormRealTimeToDB
         ' CodeBase is a URI; LocalPath turns it into a file system path.
         Dim startupPath As String = System.IO.Path.GetDirectoryName((New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)).LocalPath)
         AppHelp.Load(startupPath, "realtimetodb", CultureInfo.CurrentCulture)
-        ' The RealTimeToExcel menu is shown only when realtimetoexcel.dll sits beside the
+        ' The RealTimeToExcel menu is shown only when RealTimeToExcel.dll sits beside the
         ' executable.
         If Not System.IO.File.Exists(startupPath & "\RealTimeToExcel.dll") Then
             ToolStripSeparatorRealTimeToExcel.Visible = False
@@ -401,8 +404,6 @@ Partial Public Class FormRealTimeToDB
         processStartInfo.WorkingDirectory = System.Environment.CurrentDirectory
         processStartInfo.FileName = fileName
         processStartInfo.Arguments = arguments
-        ' A program that is not installed beside RealTimeToDB is reported in the log.
-        If Not System.IO.File.Exists(fileName) Then AppMessage.Add(Nothing, "Could not find file ""{0}""", fileName)
         ' Launch failures such as a missing file are swallowed, so the click silently does
         ' nothing.
         Try

@@ -29,10 +29,10 @@ Friend NotInheritable Class rdFormula
 
     Friend Shared Function GetDateTime0(cell As rdCell)
         Dim dt = cell.Column.Table.RowLastUpdate(cell.Row)
-        If dt.Millisecond = 0 Then Return dt
-        ' Rounds up to the next whole second, e.g. 10:15:30.250 becomes 10:15:31.000; a value with
-        ' zero milliseconds is returned as is.
-        Return dt.AddMilliseconds(1000 - dt.Millisecond)
+        If dt.Ticks Mod TimeSpan.TicksPerSecond = 0 Then Return dt
+        ' Rounds up to the next whole second, e.g. 10:15:30.250 becomes 10:15:31.000; a whole
+        ' second is returned as is.
+        Return dt.AddTicks(TimeSpan.TicksPerSecond - dt.Ticks Mod TimeSpan.TicksPerSecond)
     End Function
 
     Friend Shared Function GetDateTime1(cell As rdCell)

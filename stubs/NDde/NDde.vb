@@ -1,9 +1,10 @@
 ' Stand-in for NDde (the .NET DDE library, NDde.dll), which talks to Windows' DDEML and cannot be
-' had here. It offers only the members that RealTimeToDB's ddeServer calls: DdeClient (Connect,
-' Request, StartAdvise, StopAdvise, Disconnect, the Advise and Disconnected events), DdeException
-' and the event argument classes. Instead of DDE conversations with other programs, the clients
-' talk to DdeMemoryService, an in-memory DDE service whose values a test sets (SetValue) or a try
-' writes into dde-values.txt beside NDde.dll.
+' had here. It holds only the members that RealTimeToDB's ddeServer or the tests call: DdeClient
+' (New, Topic, IsConnected, Connect, Request, StartAdvise, StopAdvise, Disconnect, Dispose, the
+' Advise and Disconnected events), DdeException.Code, the event argument classes and
+' DdeMemoryService.SetValue. Instead of DDE conversations with other programs, the clients talk to
+' DdeMemoryService, an in-memory DDE service whose values a test sets (SetValue) or a try writes
+' into dde-values.txt beside NDde.dll.
 
 Namespace NDde
 
@@ -14,15 +15,12 @@ Namespace NDde
     Public Class DdeException
         Inherits Exception
 
-        Public Const DMLERR_DATAACKTIMEOUT As Integer = &H4002
-        Public Const DMLERR_ADVACKTIMEOUT As Integer = &H4000
-        Public Const DMLERR_NOTPROCESSED As Integer = &H4009
-        Public Const DMLERR_NO_CONV_ESTABLISHED As Integer = &H400A
-        Public Const DMLERR_EXECACKTIMEOUT As Integer = &H4005
+        Friend Const DMLERR_NOTPROCESSED As Integer = &H4009
+        Friend Const DMLERR_NO_CONV_ESTABLISHED As Integer = &H400A
 
         Private ReadOnly _Code As Integer
 
-        Public Sub New(message As String, code As Integer)
+        Friend Sub New(message As String, code As Integer)
             MyBase.New(message)
             _Code = code
         End Sub
@@ -101,25 +99,6 @@ Namespace NDde
             Next
         End Sub
 
-        ''' <summary>Removes a service with all its topics; its clients are disconnected.</summary>
-        Public Shared Sub RemoveService(service As String)
-            Dim dropped As New List(Of Client.DdeClient)
-            SyncLock Lock
-                For Each k In Values.Keys.ToArray()
-                    If k.StartsWith(service & "|", StringComparison.OrdinalIgnoreCase) Then Values.Remove(k)
-                Next
-                For Each c In Clients.ToArray()
-                    If String.Equals(c.Service, service, StringComparison.OrdinalIgnoreCase) Then
-                        Clients.Remove(c)
-                        dropped.Add(c)
-                    End If
-                Next
-            End SyncLock
-            For Each c In dropped
-                c.OnDisconnected()
-            Next
-        End Sub
-
         Friend Shared Function Connect(c As Client.DdeClient) As Boolean
             SyncLock Lock
                 If Not Values.ContainsKey(Key(c.Service, c.Topic)) Then Return False
@@ -175,17 +154,8 @@ Namespace NDde.Client
     Public Class DdeDisconnectedEventArgs
         Inherits EventArgs
 
-        Private ReadOnly _IsServerInitiated As Boolean
-
-        Friend Sub New(isServerInitiated As Boolean)
-            _IsServerInitiated = isServerInitiated
+        Friend Sub New()
         End Sub
-
-        Public ReadOnly Property IsServerInitiated As Boolean
-            Get
-                Return _IsServerInitiated
-            End Get
-        End Property
     End Class
 
     ''' <summary>
@@ -208,7 +178,7 @@ Namespace NDde.Client
             _Topic = topic
         End Sub
 
-        Public ReadOnly Property Service As String
+        Friend ReadOnly Property Service As String
             Get
                 Return _Service
             End Get
@@ -227,18 +197,13 @@ Namespace NDde.Client
         End Property
 
         Public Sub Connect()
-            Dim code As Integer = TryConnect()
-            If code <> 0 Then Throw New DdeException("The client failed to initiate a conversation.", code)
-        End Sub
-
-        ''' <summary>Returns 0 on success, otherwise the DDEML error number.</summary>
-        Public Function TryConnect() As Integer
             If _IsDisposed Then Throw New ObjectDisposedException(Me.GetType().ToString())
             If _IsConnected Then Throw New InvalidOperationException("The client is already connected.")
-            If Not DdeMemoryService.Connect(Me) Then Return DdeException.DMLERR_NO_CONV_ESTABLISHED
+            If Not DdeMemoryService.Connect(Me) Then
+                Throw New DdeException("The client failed to initiate a conversation.", DdeException.DMLERR_NO_CONV_ESTABLISHED)
+            End If
             _IsConnected = True
-            Return 0
-        End Function
+        End Sub
 
         Public Sub Disconnect()
             If Not _IsConnected Then Throw New InvalidOperationException("The client is not connected.")
@@ -247,7 +212,7 @@ Namespace NDde.Client
             SyncLock Advised
                 Advised.Clear()
             End SyncLock
-            RaiseEvent Disconnected(Me, New DdeDisconnectedEventArgs(False))
+            RaiseEvent Disconnected(Me, New DdeDisconnectedEventArgs())
         End Sub
 
         Public Function Request(item As String, timeout As Integer) As String
@@ -285,14 +250,6 @@ Namespace NDde.Client
 
         Friend Sub OnAdvise(item As String, text As String)
             RaiseEvent Advise(Me, New DdeAdviseEventArgs(item, text))
-        End Sub
-
-        Friend Sub OnDisconnected()
-            _IsConnected = False
-            SyncLock Advised
-                Advised.Clear()
-            End SyncLock
-            RaiseEvent Disconnected(Me, New DdeDisconnectedEventArgs(True))
         End Sub
 
         Private Sub CheckConnected()

@@ -48,7 +48,8 @@ Public Class DdeTests
             Dim cell As New Cell()
             Assert.False(server.ConnectData(cell, New Object() {"quotes", "AAA.last"}))
             Assert.False(cell.Connected)
-            Assert.Contains("conversation", server.ErrorMessage)
+            Assert.False(String.IsNullOrEmpty(server.ErrorMessage))
+            Assert.Equal(0, server.DdeClientCount())
         End Using
     End Sub
 

@@ -230,15 +230,15 @@ Public Class JobTests
 
     ''' <summary>
     ''' The built-in formulas in a table of time zone +03:00: TABLENOW() is three hours ahead of
-    ''' TIMESTAMP() (UTC); DATE(), TIME5() and DATETIME60() round the row's change time.
+    ''' TIMESTAMP() (UTC); DATE(), TIME5(), DATETIME0() and DATETIME60() round the row's change time.
     ''' </summary>
     <Fact>
     Public Sub BuiltInFormulas_FillDateAndTimeColumns()
         RunOnUi(
             Sub()
                 For Each db In Databases
-                    db.Execute("ALTER TABLE rtdb_quotes ADD COLUMN d DATE, ADD COLUMN t TIME, ADD COLUMN dt60 " & db.TimestampType & ", ADD COLUMN tnow " & db.TimestampType & ", ADD COLUMN stamp " & db.TimestampType)
-                    For Each field In {({"d", "=DATE()"}), ({"t", "=TIME5()"}), ({"dt60", "=DATETIME60()"}), ({"tnow", "=TABLENOW()"}), ({"stamp", "=TIMESTAMP()"})}
+                    db.Execute("ALTER TABLE rtdb_quotes ADD COLUMN d DATE, ADD COLUMN t TIME, ADD COLUMN dt60 " & db.TimestampType & ", ADD COLUMN tnow " & db.TimestampType & ", ADD COLUMN stamp " & db.TimestampType & ", ADD COLUMN dt0 " & db.TimestampType)
+                    For Each field In {({"d", "=DATE()"}), ({"t", "=TIME5()"}), ({"dt60", "=DATETIME60()"}), ({"tnow", "=TABLENOW()"}), ({"stamp", "=TIMESTAMP()"}), ({"dt0", "=DATETIME0()"})}
                         db.Execute("INSERT INTO rtd_fields (TABLE_NAME, COLUMN_NAME, RTD_FORMULA) VALUES (@p0, @p1, @p2)", "rtdb_quotes", field(0), field(1))
                     Next
                     db.Execute("INSERT INTO rtd_tables (TABLE_NAME, TIME_ZONE) VALUES (@p0, @p1)", "rtdb_quotes", "+03:00")
@@ -252,6 +252,8 @@ Public Class JobTests
                     Assert.True(t.Seconds = 0 AndAlso t.Minutes Mod 5 = 0 AndAlso t >= tnow.TimeOfDay.Add(TimeSpan.FromSeconds(-1)) AndAlso t <= tnow.TimeOfDay.Add(TimeSpan.FromMinutes(5)), db.Name & " " & t.ToString() & " " & tnow.ToString("s"))
                     Dim dt60 = CDate(db.Scalar("SELECT dt60 FROM rtdb_quotes WHERE symbol = 'AAA'"))
                     Assert.True(dt60.Minute = 0 AndAlso dt60.Second = 0 AndAlso dt60 >= tnow.AddSeconds(-1) AndAlso dt60 <= tnow.AddHours(1), db.Name & " " & dt60.ToString("s") & " " & tnow.ToString("s"))
+                    Dim dt0 = CDate(db.Scalar("SELECT dt0 FROM rtdb_quotes WHERE symbol = 'AAA'"))
+                    Assert.True(dt0.Ticks Mod TimeSpan.TicksPerSecond = 0 AndAlso dt0 >= tnow.AddMinutes(-1) AndAlso dt0 <= tnow.AddSeconds(1), db.Name & " " & dt0.ToString("o") & " " & tnow.ToString("o"))
                 Next
             End Sub)
     End Sub

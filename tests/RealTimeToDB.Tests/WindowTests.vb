@@ -60,16 +60,19 @@ Public Class WindowTests
             Sub()
                 SetInstallDate(1)
                 Dim languages = Path.Combine(Path.GetDirectoryName(New Uri(GetType(FormRealTimeToDB).Assembly.CodeBase).LocalPath), "Languages")
-                Dim french = Path.Combine(languages, "RealTimeToDB-fr-FR.txt")
-                System.IO.File.WriteAllText(french, "FormRealTimeToDB.MenuItemFile.Text=&Fichier" & vbLf)
                 Try
                     Using form As New FormRealTimeToDB()
                         form.Show()
                         Application.DoEvents()
+                        ' The language files that ship (Languages/RealTimeToDB-fr.txt, -it.txt, -ru.txt).
                         form.MenuItemLanguageFrench.PerformClick()
                         Assert.Equal("&Fichier", form.MenuItemFile.Text)
                         Assert.True(form.MenuItemLanguageFrench.Checked)
                         Assert.Equal("fr-FR", FormRealTimeToDB.DisplayLanguage)
+                        form.MenuItemLanguageItalian.PerformClick()
+                        Assert.Equal("&Avvia i servizi", form.MenuItemServiceStart.Text)
+                        form.MenuItemLanguageRussian.PerformClick()
+                        Assert.Equal("Таблица", form.ColumnTable.HeaderText)
 
                         ' English also writes the interface texts out for translators (Languages/en_new.txt).
                         form.MenuItemLanguageEnglish.PerformClick()
@@ -80,15 +83,15 @@ Public Class WindowTests
                         form.Close()
                     End Using
                 Finally
-                    System.IO.File.Delete(french)
                     System.IO.File.Delete(Path.Combine(languages, "en_new.txt"))
                 End Try
             End Sub)
     End Sub
 
     ''' <summary>
-    ''' MinimizeToTray puts the window's icon in the tray, its menu's Exit closes the window (under
-    ''' xvfb-run no window manager minimizes a window, so the minimize itself is not seen here).
+    ''' MinimizeToTray puts the window's icon in the tray; Show restores the window with one manager
+    ''' (the window handle made anew makes Mono raise Load again); the menu's Exit closes the window
+    ''' (under xvfb-run no window manager minimizes a window, so the minimize itself is not seen here).
     ''' </summary>
     <Fact>
     Public Sub MinimizeToTray_TrayIconWithExit()
@@ -104,6 +107,13 @@ Public Class WindowTests
                     Assert.True(tray.Visible)
                     Assert.Equal(form.Text, tray.Text)
                     Assert.Equal({"&Exit", "", "&Show"}, tray.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(i) i.Text).ToArray())
+                    Dim manager = GetType(FormRealTimeToDB).GetField("Manager", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    Dim first = manager.GetValue(form)
+                    form.ShowInTaskbar = False
+                    Application.DoEvents()
+                    tray.ContextMenuStrip.Items(2).PerformClick()
+                    Application.DoEvents()
+                    Assert.Same(first, manager.GetValue(form))
                     tray.ContextMenuStrip.Items(0).PerformClick()
                     Application.DoEvents()
                     Assert.True(form.IsDisposed)
