@@ -129,13 +129,21 @@ Public Class RtdServerTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' An open PostgreSQL connection, with rte_prices made and the RtePg topic config written.
+    ''' </summary>
+    Private Shared Function OpenPgPrices() As Npgsql.NpgsqlConnection
+        Dim connectionString = Setting("BACKEND_PG")
+        Dim connection As New Npgsql.NpgsqlConnection(connectionString)
+        connection.Open()
+        CreatePrices(connection, "double precision")
+        WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
+        Return connection
+    End Function
+
     <Fact>
     Public Sub PostgreSqlTableTopics()
-        Dim connectionString = Setting("BACKEND_PG")
-        Using connection As New Npgsql.NpgsqlConnection(connectionString)
-            connection.Open()
-            CreatePrices(connection, "double precision")
-            WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
+        Using connection = OpenPgPrices()
             CheckTableTopics("RtePg", connection)
         End Using
     End Sub
@@ -153,16 +161,7 @@ Public Class RtdServerTests
 
     <Fact>
     Public Sub MissingTableAndColumnGiveErrors()
-        Dim connectionString = Setting("BACKEND_PG")
-        Using connection As New Npgsql.NpgsqlConnection(connectionString)
-            connection.Open()
-            CreatePrices(connection, "double precision")
-            WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
-            CheckErrors(connection)
-        End Using
-    End Sub
-
-    Private Shared Sub CheckErrors(connection As DbConnection)
+        Dim connection = OpenPgPrices()
         Dim host As New RtdHost()
         host.Start()
         Try
@@ -181,17 +180,13 @@ Public Class RtdServerTests
             Assert.True(RtdHost.IsNA(host.Connect(4, "RteNoSuchConfig", "rte_prices", "MSFT", "price")))
         Finally
             host.Server.ServerTerminate()
+            connection.Dispose()
         End Try
     End Sub
 
     <Fact>
     Public Sub DisconnectDataFreesTopic()
-        Dim connectionString = Setting("BACKEND_PG")
-        Using connection As New Npgsql.NpgsqlConnection(connectionString)
-            connection.Open()
-            CreatePrices(connection, "double precision")
-        End Using
-        WriteTableConfig("RtePg", "Npgsql", connectionString, "public")
+        OpenPgPrices().Dispose()
         Dim host As New RtdHost()
         host.Start()
         Try
