@@ -613,9 +613,11 @@ namespace RenlaLix
 
             int days = 0;
             long totVolume = 0;
+            int lineStart = start;
 
             while (start >= 0 && start < last)
             {
+                lineStart = start;
                 totVolume += GetVolume(text, start);
                 days++;
 
@@ -632,12 +634,12 @@ namespace RenlaLix
                 return -1;
             }
 
-            if (start > last)
+            if (lineStart > last)
             {
                 return -10;
             }
 
-            DateTime lastDate = Conversions.ToDate(GetDateTime(text.Substring(start + 1, 10)));
+            DateTime lastDate = Conversions.ToDate(GetDateTime(text.Substring(lineStart + 1, 10)));
 
             values["Date"] = lastDate;
             values["Day"] = days;
@@ -664,7 +666,7 @@ namespace RenlaLix
 
         #region GetVolume local function
 
-        private static int GetVolume(string text, int start)
+        private static long GetVolume(string text, int start)
         {
             //Find the 5th comma in a line, starting at the 'start' character position.
 
@@ -688,8 +690,8 @@ namespace RenlaLix
 
             //Parse and return the volume field.
 
-            int value;
-            if (Int32.TryParse(text.Substring(pos1 + 1, pos2 - pos1 - 1), NumberStyles.Integer, CultureInfo.InvariantCulture, out value))
+            long value;
+            if (Int64.TryParse(text.Substring(pos1 + 1, pos2 - pos1 - 1), NumberStyles.Integer, CultureInfo.InvariantCulture, out value))
             {
                 return value;
             }
