@@ -17,7 +17,7 @@ internal class ProviderHelper
         {
             return null;
         }
-        if (double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out result))
+        if (double.TryParse(value, NumberStyles.Number | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out result))
         {
             return result;
         }
