@@ -114,7 +114,7 @@ public class XmlHelper
         {
             try
             {
-                XmlTextReader reader = new XmlTextReader(fileName);
+                XmlTextReader reader = new XmlTextReader(fileName, File.OpenRead(fileName));
                 reader.DtdProcessing = DtdProcessing.Ignore;
                 return reader;
             }
@@ -191,6 +191,18 @@ public class XmlHelper
             try
             {
                 GetXmlValues(reader, values, columnTypes);
+            }
+            catch (XmlException exception)
+            {
+                ProjectData.SetProjectError(exception);
+                XmlException exception2 = exception;
+                ProjectData.ClearProjectError();
+            }
+            catch (IOException exception3)
+            {
+                ProjectData.SetProjectError(exception3);
+                IOException exception4 = exception3;
+                ProjectData.ClearProjectError();
             }
             finally
             {
