@@ -317,10 +317,12 @@ namespace RenlaLix {
             int pos = text.IndexOf('\n');
             int cnt = 0;
             long num2 = 0L;
+            int last = pos;
 
             while (pos >= 0 && pos < len) {
 
                 num2 = checked(num2 + GetVolume(text, pos));
+                last = pos;
 
                 cnt++;
 
@@ -335,7 +337,7 @@ namespace RenlaLix {
                 return -1;
             }
 
-            DateTime dateTime = GetDateTime(text.Substring(pos + 1, 9));
+            DateTime dateTime = GetDateTime(text.Substring(last + 1, 9));
                             
             values["Date"] = dateTime;
             values["Day"] = cnt;
@@ -359,6 +361,9 @@ namespace RenlaLix {
 
             start = pos + 1;
             pos = text.IndexOf('\n', pos + 1);
+            if (pos < 0) {
+                pos = text.Length;
+            }
 
             int volume;
 
@@ -417,7 +422,7 @@ namespace RenlaLix {
 
             int index = text.IndexOf('\n');
 
-            if (index < 0) {
+            if (index < 0 || index + 2 > text.Length) {
                 return DateTime.MinValue;
             }
 
