@@ -195,7 +195,7 @@ Friend Class ProviderHelper
            String.Equals(value, "NaN", StringComparison.Ordinal) OrElse
            String.Equals(value, "-", StringComparison.Ordinal) Then
             Return Nothing
-        ElseIf Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, number) Then
+        ElseIf Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, number) Then
             Return number
         ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, number) Then
             Return number / 100
