@@ -351,7 +351,7 @@ namespace RenlaLix {
             return 0;
         }
 
-        private static int GetVolume(string text, int start) {
+        private static long GetVolume(string text, int start) {
 
             int pos = start;
 
@@ -365,9 +365,9 @@ namespace RenlaLix {
                 pos = text.Length;
             }
 
-            int volume;
+            long volume;
 
-            if (!int.TryParse(text.Substring(start, pos - start), NumberStyles.Integer, CultureInfo.InvariantCulture, out volume)) {
+            if (!long.TryParse(text.Substring(start, pos - start), NumberStyles.Integer, CultureInfo.InvariantCulture, out volume)) {
                 return -1;
             }
 
