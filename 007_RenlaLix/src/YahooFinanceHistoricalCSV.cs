@@ -772,7 +772,7 @@ namespace RenlaLix
         {
 
             int pos = text.IndexOf('\n');
-            if (pos < 0)
+            if (pos < 0 || pos + 2 > text.Length)
             {
                 return null;
             }
