@@ -95,12 +95,17 @@ Public Class ProviderTests
     Public Sub YahooFinanceHistoricalCSV()
         Dim csv = Function(close As String) "Date,Open,High,Low,Close,Volume,Adj Close" & vbLf & "2026-12-11,10.00,11.00,9.50," & close & ",1000," & close & vbLf &
             "2026-12-10,9.00,10.00,8.50,10.00,900,10.00" & vbLf
-        Check({{"s=MSFT&", csv("10.50")}, {"s=IBM&", csv("12.00")}, {"s=NOPE&", "<html>" & vbLf & "<body>No data</body>" & vbLf & "</html>" & vbLf}}, Nothing,
+        ' SPY: a volume above Int32's range, and fewer days than 5 back to a date before the first date asked for.
+        Dim spy = "Date,Open,High,Low,Close,Volume,Adj Close" & vbLf & "2026-12-11,10.00,11.00,9.50,10.50,3000000000,10.50" & vbLf &
+            "2026-12-10,9.00,10.00,8.50,10.00,1000000000,10.00" & vbLf & "2000-01-03,1.00,1.00,1.00,1.00,2000,1.00" & vbLf
+        Check({{"s=MSFT&", csv("10.50")}, {"s=IBM&", csv("12.00")}, {"s=NOPE&", "<html>" & vbLf & "<body>No data</body>" & vbLf & "</html>" & vbLf}, {"s=SPY&", spy}}, Nothing,
               {New Object() {"YahooFinanceHistoricalCSV", "MSFT", "2026-12-11", "Close"},
                New Object() {"YahooFinanceHistoricalCSV", "MSFT", "2026-12-11", "Change"},
                New Object() {"YahooFinanceHistoricalCSV", "IBM", "2026-12-11", "Adj Close"},
-               New Object() {"YahooFinanceHistoricalCSV", "NOPE", "2026-12-11", "rtd_LastError"}},
-              {10.5, 0.5, 12.0, -10})
+               New Object() {"YahooFinanceHistoricalCSV", "NOPE", "2026-12-11", "rtd_LastError"},
+               New Object() {"YahooFinanceHistoricalCSV", "SPY", "2", "AverageVolume"},
+               New Object() {"YahooFinanceHistoricalCSV", "SPY", "5", "Day"}},
+              {10.5, 0.5, 12.0, -10, 2000000000.0, 3})
     End Sub
 
     <Fact>
@@ -111,8 +116,9 @@ Public Class ProviderTests
               {New Object() {"GoogleFinanceHistoricalCSV", "MSFT", "11-Dec-26", "Close"},
                New Object() {"GoogleFinanceHistoricalCSV", "MSFT", "11-Dec-26", "Prev Close"},
                New Object() {"GoogleFinanceHistoricalCSV", "IBM", "11-Dec-26", "Change"},
-               New Object() {"GoogleFinanceHistoricalCSV", "NOPE", "11-Dec-26", "rtd_LastError"}},
-              {10.5, 10.0, 2.0, -10})
+               New Object() {"GoogleFinanceHistoricalCSV", "NOPE", "11-Dec-26", "rtd_LastError"},
+               New Object() {"GoogleFinanceHistoricalCSV", "MSFT", "5", "Day"}},
+              {10.5, 10.0, 2.0, -10, 2})
     End Sub
 
     <Fact>
@@ -133,13 +139,16 @@ Public Class ProviderTests
     Public Sub YahooFinanceStocks()
         Dim stock = Function(sym As String, name As String, sector As String) "<?xml version=""1.0"" encoding=""UTF-8""?><query><results><stock symbol=""" & sym & """>" &
             "<CompanyName>" & name & "</CompanyName><start>1986-03-13</start><end>2026-12-14</end><Sector>" & sector & "</Sector></stock></results></query>"
+        ' CUT's page ends in the middle of a tag.
         Check({{"MSFT", stock("MSFT", "Microsoft Corporation", "Technology")}, {"IBM", stock("IBM", "International Business Machines", "Services")},
-               {"NOPE", "<?xml version=""1.0"" encoding=""UTF-8""?><query><results><stock symbol=""NOPE""/></results></query>"}}, Nothing,
+               {"NOPE", "<?xml version=""1.0"" encoding=""UTF-8""?><query><results><stock symbol=""NOPE""/></results></query>"},
+               {"CUT", stock("CUT", "Cut Corp", "Tech").Remove(150)}}, Nothing,
               {New Object() {"YahooFinanceStocks", "MSFT", "Sector"},
                New Object() {"YahooFinanceStocks", "MSFT", "Trade Start"},
                New Object() {"YahooFinanceStocks", "IBM", "Company Name"},
-               New Object() {"YahooFinanceStocks", "NOPE", "rtd_LastError"}},
-              {"Technology", #3/13/1986#, "International Business Machines", -10})
+               New Object() {"YahooFinanceStocks", "NOPE", "rtd_LastError"},
+               New Object() {"YahooFinanceStocks", "CUT", "Company Name"}},
+              {"Technology", #3/13/1986#, "International Business Machines", -10, "Cut Corp"})
     End Sub
 
     <Fact>
