@@ -552,39 +552,39 @@ namespace RenlaLix
                 {
                     return File.ReadAllText(fileName);
                 }
-                catch (FileNotFoundException exc_0)
+                catch (FileNotFoundException ex)
                 {
-                    ProjectData.SetProjectError(exc_0);
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
-                catch (DirectoryNotFoundException exc_1)
+                catch (DirectoryNotFoundException ex)
                 {
-                    ProjectData.SetProjectError(exc_1);
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
-                catch (NotSupportedException exc_2)
+                catch (NotSupportedException ex)
                 {
-                    ProjectData.SetProjectError(exc_2);
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
-                catch (UnauthorizedAccessException exc_3)
+                catch (UnauthorizedAccessException ex)
                 {
-                    ProjectData.SetProjectError(exc_3);
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
-                catch (SecurityException exc_4)
+                catch (SecurityException ex)
                 {
-                    ProjectData.SetProjectError(exc_4);
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
-                catch (IOException exc_5)
+                catch (IOException ex)
                 {
                     // File content cannot be read for some reason, assume that the file
                     // probably was being written by another process. Wait one tenth of a
                     // second, try again (up to three times), and mostly likely the completed
                     // file will be read on a subsequent try.
 
-                    ProjectData.SetProjectError(exc_5);
+                    ProjectData.SetProjectError(ex);
                     Thread.Sleep(100);
                     ProjectData.ClearProjectError();
                 }

@@ -89,40 +89,34 @@ internal class ProviderHelper
             {
                 return File.ReadAllText(fileName);
             }
-            catch (FileNotFoundException exception)
+            catch (FileNotFoundException ex)
             {
-                ProjectData.SetProjectError(exception);
-                FileNotFoundException ex = exception;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (DirectoryNotFoundException exception2)
+            catch (DirectoryNotFoundException ex)
             {
-                ProjectData.SetProjectError(exception2);
-                DirectoryNotFoundException exception3 = exception2;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (NotSupportedException exception4)
+            catch (NotSupportedException ex)
             {
-                ProjectData.SetProjectError(exception4);
-                NotSupportedException exception5 = exception4;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (UnauthorizedAccessException exception6)
+            catch (UnauthorizedAccessException ex)
             {
-                ProjectData.SetProjectError(exception6);
-                UnauthorizedAccessException exception7 = exception6;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (SecurityException exception8)
+            catch (SecurityException ex)
             {
-                ProjectData.SetProjectError(exception8);
-                SecurityException exception9 = exception8;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (IOException exception10)
+            catch (IOException ex)
             {
-                ProjectData.SetProjectError(exception10);
-                IOException exception11 = exception10;
+                ProjectData.SetProjectError(ex);
                 System.Threading.Thread.Sleep(100);
                 ProjectData.ClearProjectError();
             }
@@ -249,10 +243,9 @@ internal class ProviderHelper
             File.Delete(fileName);
             DeletedDataFiles.Add(fileName);
         }
-        catch (Exception exception)
+        catch (Exception ex)
         {
-            ProjectData.SetProjectError(exception);
-            Exception exception2 = exception;
+            ProjectData.SetProjectError(ex);
             ProjectData.ClearProjectError();
         }
         return -10;

@@ -76,31 +76,27 @@ public class XmlHelper
                 values[name] = RuntimeHelpers.GetObjectValue(valueType);
             }
         }
-        catch (NullReferenceException exception)
+        catch (NullReferenceException ex)
         {
-            ProjectData.SetProjectError(exception);
-            NullReferenceException exception2 = exception;
+            ProjectData.SetProjectError(ex);
             ProjectData.ClearProjectError();
             values[name] = null;
         }
-        catch (ArgumentNullException exception3)
+        catch (ArgumentNullException ex)
         {
-            ProjectData.SetProjectError(exception3);
-            ArgumentNullException exception4 = exception3;
+            ProjectData.SetProjectError(ex);
             ProjectData.ClearProjectError();
             values[name] = null;
         }
-        catch (FormatException exception5)
+        catch (FormatException ex)
         {
-            ProjectData.SetProjectError(exception5);
-            FormatException exception6 = exception5;
+            ProjectData.SetProjectError(ex);
             ProjectData.ClearProjectError();
             values[name] = null;
         }
-        catch (OverflowException exception7)
+        catch (OverflowException ex)
         {
-            ProjectData.SetProjectError(exception7);
-            OverflowException exception8 = exception7;
+            ProjectData.SetProjectError(ex);
             ProjectData.ClearProjectError();
             values[name] = null;
         }
@@ -118,40 +114,34 @@ public class XmlHelper
                 reader.DtdProcessing = DtdProcessing.Ignore;
                 return reader;
             }
-            catch (FileNotFoundException exception)
+            catch (FileNotFoundException ex)
             {
-                ProjectData.SetProjectError(exception);
-                FileNotFoundException ex = exception;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (DirectoryNotFoundException exception2)
+            catch (DirectoryNotFoundException ex)
             {
-                ProjectData.SetProjectError(exception2);
-                DirectoryNotFoundException exception3 = exception2;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (NotSupportedException exception4)
+            catch (NotSupportedException ex)
             {
-                ProjectData.SetProjectError(exception4);
-                NotSupportedException exception5 = exception4;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (UnauthorizedAccessException exception6)
+            catch (UnauthorizedAccessException ex)
             {
-                ProjectData.SetProjectError(exception6);
-                UnauthorizedAccessException exception7 = exception6;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (SecurityException exception8)
+            catch (SecurityException ex)
             {
-                ProjectData.SetProjectError(exception8);
-                SecurityException exception9 = exception8;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (IOException exception10)
+            catch (IOException ex)
             {
-                ProjectData.SetProjectError(exception10);
-                IOException exception11 = exception10;
+                ProjectData.SetProjectError(ex);
                 System.Threading.Thread.Sleep(100);
                 ProjectData.ClearProjectError();
             }
@@ -192,16 +182,14 @@ public class XmlHelper
             {
                 GetXmlValues(reader, values, columnTypes);
             }
-            catch (XmlException exception)
+            catch (XmlException ex)
             {
-                ProjectData.SetProjectError(exception);
-                XmlException exception2 = exception;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
-            catch (IOException exception3)
+            catch (IOException ex)
             {
-                ProjectData.SetProjectError(exception3);
-                IOException exception4 = exception3;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
             finally

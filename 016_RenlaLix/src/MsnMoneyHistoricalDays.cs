@@ -250,7 +250,6 @@ namespace RenlaLix
                                     catch (Exception ex)
                                     {
                                         ProjectData.SetProjectError(ex);
-                                        Exception ex2 = ex;
                                         ProjectData.ClearProjectError();
                                     }
                                     return -10;
@@ -352,37 +351,31 @@ namespace RenlaLix
                     catch (FileNotFoundException ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        FileNotFoundException ex2 = ex;
                         ProjectData.ClearProjectError();
                     }
-                    catch (DirectoryNotFoundException ex3)
+                    catch (DirectoryNotFoundException ex)
                     {
-                        ProjectData.SetProjectError(ex3);
-                        DirectoryNotFoundException ex4 = ex3;
+                        ProjectData.SetProjectError(ex);
                         ProjectData.ClearProjectError();
                     }
-                    catch (NotSupportedException ex5)
+                    catch (NotSupportedException ex)
                     {
-                        ProjectData.SetProjectError(ex5);
-                        NotSupportedException ex6 = ex5;
+                        ProjectData.SetProjectError(ex);
                         ProjectData.ClearProjectError();
                     }
-                    catch (UnauthorizedAccessException ex7)
+                    catch (UnauthorizedAccessException ex)
                     {
-                        ProjectData.SetProjectError(ex7);
-                        UnauthorizedAccessException ex8 = ex7;
+                        ProjectData.SetProjectError(ex);
                         ProjectData.ClearProjectError();
                     }
-                    catch (System.Security.SecurityException ex9)
+                    catch (System.Security.SecurityException ex)
                     {
-                        ProjectData.SetProjectError(ex9);
-                        System.Security.SecurityException ex10 = ex9;
+                        ProjectData.SetProjectError(ex);
                         ProjectData.ClearProjectError();
                     }
-                    catch (IOException ex11)
+                    catch (IOException ex)
                     {
-                        ProjectData.SetProjectError(ex11);
-                        IOException ex12 = ex11;
+                        ProjectData.SetProjectError(ex);
                         Thread.Sleep(100);
                         ProjectData.ClearProjectError();
                     }
