@@ -31,7 +31,7 @@ internal class ProviderHelper
     internal static object GetInteger(string value)
     {
         int result = 0;
-        long num2 = 0L;
+        long longResult = 0L;
         if (string.IsNullOrEmpty(value) || (((string.Equals(value, "N/A", StringComparison.Ordinal) || string.Equals(value, "NaN", StringComparison.Ordinal)) || string.Equals(value, "-", StringComparison.Ordinal))))
         {
             return null;
@@ -40,23 +40,23 @@ internal class ProviderHelper
         {
             return result;
         }
-        if (long.TryParse(value, (NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite) | (NumberStyles.AllowLeadingSign | NumberStyles.AllowThousands), CultureInfo.InvariantCulture, out num2))
+        if (long.TryParse(value, (NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite) | (NumberStyles.AllowLeadingSign | NumberStyles.AllowThousands), CultureInfo.InvariantCulture, out longResult))
         {
-            return num2;
+            return longResult;
         }
         return value;
     }
 
     internal static object GetNumberValue(string value)
     {
-        double num;
+        double number;
         if (string.IsNullOrEmpty(value))
         {
             return value;
         }
-        if (TryParseNumber(value, out num))
+        if (TryParseNumber(value, out number))
         {
-            return num;
+            return number;
         }
         return value;
     }
@@ -77,12 +77,11 @@ internal class ProviderHelper
 
     internal static string GetFileText(string fileName)
     {
-        int num2;
         if (string.IsNullOrEmpty(fileName))
         {
             return null;
         }
-        int num = 0;
+        int attempt = 0;
         do
         {
             try
@@ -120,10 +119,9 @@ internal class ProviderHelper
                 System.Threading.Thread.Sleep(100);
                 ProjectData.ClearProjectError();
             }
-            num2 = num + 1;
-            num = num2;
+            attempt++;
         }
-        while (num2 <= 2);
+        while (attempt <= 2);
         return null;
     }
 
@@ -146,28 +144,28 @@ internal class ProviderHelper
             while (enumerator.MoveNext())
             {
                 string field = enumerator.Current;
-                object obj2 = null;
-                if (values.TryGetValue(field, out obj2) && (obj2 != null))
+                object value = null;
+                if (values.TryGetValue(field, out value) && (value != null))
                 {
-                    if (obj2 is string)
+                    if (value is string)
                     {
-                        double num;
-                        if (TryParseNumber(Conversions.ToString(obj2), out num))
+                        double number;
+                        if (TryParseNumber(Conversions.ToString(value), out number))
                         {
                             if (field.IndexOf(' ') < 0)
                             {
-                                values[field + "$"] = num;
+                                values[field + "$"] = number;
                             }
-                            values[field + " $"] = num;
+                            values[field + " $"] = number;
                         }
                     }
-                    else if ((obj2 is double) || (obj2 is int))
+                    else if ((value is double) || (value is int))
                     {
                         if (field.IndexOf(' ') < 0)
                         {
-                            values[field + "$"] = obj2;
+                            values[field + "$"] = value;
                         }
-                        values[field + " $"] = obj2;
+                        values[field + " $"] = value;
                     }
                 }
             }
@@ -182,10 +180,10 @@ internal class ProviderHelper
             KeyValuePair<string, object> pair = array[i];
             if (pair.Key.IndexOf(' ') > 0)
             {
-                string str = pair.Key.Replace(" ", "");
-                if (!values.ContainsKey(str))
+                string name = pair.Key.Replace(" ", "");
+                if (!values.ContainsKey(name))
                 {
-                    values[str] = pair.Value;
+                    values[name] = pair.Value;
                 }
             }
         }
@@ -199,11 +197,11 @@ internal class ProviderHelper
             KeyValuePair<string, object> pair = array[i];
             if (pair.Value is string)
             {
-                double num2;
-                if (TryParseNumber(Conversions.ToString(pair.Value), out num2))
+                double number;
+                if (TryParseNumber(Conversions.ToString(pair.Value), out number))
                 {
-                    values[pair.Key + "$"] = num2;
-                    values[pair.Key + " $"] = num2;
+                    values[pair.Key + "$"] = number;
+                    values[pair.Key + " $"] = number;
                 }
             }
             else if ((pair.Value is double) || (pair.Value is int))
@@ -253,35 +251,35 @@ internal class ProviderHelper
 
     internal static bool TryParseNumber(string value, out double v)
     {
-        double num = 1.0;
+        double multiplier = 1.0;
         if (value.EndsWith("B", StringComparison.Ordinal))
         {
-            num = 1000000000.0;
+            multiplier = 1000000000.0;
             value = value.Remove(value.Length - 1);
         }
         else if (value.EndsWith("M", StringComparison.Ordinal))
         {
-            num = 1000000.0;
+            multiplier = 1000000.0;
             value = value.Remove(value.Length - 1);
         }
         else if (value.EndsWith("K", StringComparison.Ordinal))
         {
-            num = 1000.0;
+            multiplier = 1000.0;
             value = value.Remove(value.Length - 1);
         }
         else if (value.EndsWith("T", StringComparison.Ordinal))
         {
-            num = 1000000000000.0;
+            multiplier = 1000000000000.0;
             value = value.Remove(value.Length - 1);
         }
         else if (value.EndsWith("%", StringComparison.Ordinal))
         {
-            num = 0.01;
+            multiplier = 0.01;
             value = value.Remove(value.Length - 1);
         }
         if (double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out v))
         {
-            v *= num;
+            v *= multiplier;
             return true;
         }
         return false;

@@ -4,7 +4,6 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.Security;
 using System.Xml;
 
@@ -16,64 +15,64 @@ public class XmlHelper
         {
             name = name.Substring(1, name.Length - 2);
         }
-        string str = null;
-        object valueType = null;
+        string columnType = null;
+        object typedValue = null;
         try
         {
-            if (columnTypes.TryGetValue(name, out str))
+            if (columnTypes.TryGetValue(name, out columnType))
             {
                 if (string.Equals(value, "N/A", StringComparison.Ordinal) || string.Equals(value, "NaN", StringComparison.Ordinal))
                 {
-                    valueType = null;
+                    typedValue = null;
                 }
                 else if (value != null)
                 {
-                    switch (str)
+                    switch (columnType)
                     {
                         case "String":
-                            valueType = value;
+                            typedValue = value;
                             break;
                         case "Integer":
                             value = value.Replace(",", "");
-                            long num;
-                            if (long.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out num))
+                            long number;
+                            if (long.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, out number))
                             {
-                                valueType = num;
+                                typedValue = number;
                             }
                             else
                             {
-                                valueType = XmlConvert.ToInt32(value);
+                                typedValue = XmlConvert.ToInt32(value);
                             }
                             break;
                         case "Double":
-                            valueType = XmlConvert.ToDouble(value);
+                            typedValue = XmlConvert.ToDouble(value);
                             break;
                         case "Percent":
-                            valueType = XmlConvert.ToDouble(value.Replace("%", "")) / 100.0;
+                            typedValue = XmlConvert.ToDouble(value.Replace("%", "")) / 100.0;
                             break;
                         case "DateTime":
-                            valueType = XmlConvert.ToDateTime(value, "M/d/yyyy");
+                            typedValue = XmlConvert.ToDateTime(value, "M/d/yyyy");
                             break;
                         case "DateTimeSQL":
-                            valueType = XmlConvert.ToDateTime(value, "yyyy-MM-dd");
+                            typedValue = XmlConvert.ToDateTime(value, "yyyy-MM-dd");
                             break;
                         case "TimeSpan":
-                            valueType = DateTime.MinValue.Date.Add(XmlConvert.ToDateTime(value, "h:mmtt").TimeOfDay);
+                            typedValue = DateTime.MinValue.Date.Add(XmlConvert.ToDateTime(value, "h:mmtt").TimeOfDay);
                             break;
                         default:
-                            valueType = value;
+                            typedValue = value;
                             break;
                     }
                 }
-                else if (Operators.CompareString(str, "String", false) == 0)
+                else if (Operators.CompareString(columnType, "String", false) == 0)
                 {
-                    valueType = string.Empty;
+                    typedValue = string.Empty;
                 }
                 else
                 {
-                    valueType = null;
+                    typedValue = null;
                 }
-                values[name] = RuntimeHelpers.GetObjectValue(valueType);
+                values[name] = typedValue;
             }
         }
         catch (NullReferenceException ex)
@@ -104,8 +103,7 @@ public class XmlHelper
 
     internal static XmlTextReader GetXmlTextReader(string fileName)
     {
-        int num;
-        int num2 = 0;
+        int attempt = 0;
         do
         {
             try
@@ -145,10 +143,9 @@ public class XmlHelper
                 System.Threading.Thread.Sleep(100);
                 ProjectData.ClearProjectError();
             }
-            num = num2 + 1;
-            num2 = num;
+            attempt++;
         }
-        while (num <= 2);
+        while (attempt <= 2);
         return null;
     }
 
