@@ -307,26 +307,26 @@ namespace RenlaLix {
 
         private static int GetAggregates(string text, IList<string> keys, IDictionary<string, object> values) {
 
-            int num;
+            int count;
 
-            if (!int.TryParse(keys[1], NumberStyles.Integer, CultureInfo.InvariantCulture, out num)) {
+            if (!int.TryParse(keys[1], NumberStyles.Integer, CultureInfo.InvariantCulture, out count)) {
                 return -1;
             }
 
             int len = text.Length - 11;
             int pos = text.IndexOf('\n');
             int cnt = 0;
-            long num2 = 0L;
+            long totVolume = 0L;
             int last = pos;
 
             while (pos >= 0 && pos < len) {
 
-                num2 = checked(num2 + GetVolume(text, pos));
+                totVolume = checked(totVolume + GetVolume(text, pos));
                 last = pos;
 
                 cnt++;
 
-                if (cnt == num) {
+                if (cnt == count) {
                     break;
                 }
 
@@ -342,11 +342,11 @@ namespace RenlaLix {
             values["Date"] = dateTime;
             values["Day"] = cnt;
 
-            if (cnt < num) {
+            if (cnt < count) {
                 return 0;
             }
 
-            values["AverageVolume"] = (double)num2 / (double)cnt;
+            values["AverageVolume"] = (double)totVolume / cnt;
 
             return 0;
         }
@@ -466,10 +466,10 @@ namespace RenlaLix {
 
         private static object GetDouble(string value) {
 
-            double value2;
+            double result;
 
-            if (double.TryParse(value, NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, out value2)) {
-                return value2;
+            if (double.TryParse(value, NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, out result)) {
+                return result;
             }
 
             return null;
@@ -477,10 +477,10 @@ namespace RenlaLix {
 
         private static object GetInteger(string value) {
 
-            int value2;
+            int result;
 
-            if (int.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out value2)) {
-                return value2;
+            if (int.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out result)) {
+                return result;
             }
 
             return null;
@@ -492,10 +492,10 @@ namespace RenlaLix {
                 value = value.Substring(0, value.Length - 1);
             }
 
-            DateTime value2 = default(DateTime);
+            DateTime result = default(DateTime);
 
-            if (DateTime.TryParseExact(value, "d-MMM-yy", CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, out value2)) {
-                return value2;
+            if (DateTime.TryParseExact(value, "d-MMM-yy", CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, out result)) {
+                return result;
             }
 
             return DateTime.MinValue;

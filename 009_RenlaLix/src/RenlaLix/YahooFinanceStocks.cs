@@ -40,10 +40,10 @@ namespace RenlaLix
                 return -1;
             }
             XmlHelper.GetXmlValues(fileName, values, ColumnTypes);
-            int num = ProviderHelper.CheckFileValues(fileName, values);
-            if (num != 1)
+            int result = ProviderHelper.CheckFileValues(fileName, values);
+            if (result != 1)
             {
-                return num;
+                return result;
             }
             values["Symbol"] = keys[0];
             return 0;
