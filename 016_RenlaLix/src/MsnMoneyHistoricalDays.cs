@@ -172,7 +172,7 @@ namespace RenlaLix
         {
             if (synonyms != null)
             {
-                for (int i = 0, loopTo = unchecked (MsnMoneyHistoricalBase.ColumnSynonyms.GetLength(0) - 1); i <= loopTo; i = unchecked (i + 1))
+                for (int i = 0; i <= ColumnSynonyms.GetLength(0) - 1; i++)
                 {
                     synonyms[ColumnSynonyms[i, 1]] = ColumnSynonyms[i, 0];
                 }
@@ -282,7 +282,7 @@ namespace RenlaLix
             }
             else
             {
-                for (int i = 0, loopTo = unchecked (list.Count - 1); i <= loopTo; i = unchecked (i + 1))
+                for (int i = 0; i <= list.Count - 1; i++)
                 {
                     if (DateTime.Compare(list[i].TradeDate, dt) <= 0)
                     {
@@ -316,7 +316,7 @@ namespace RenlaLix
                         values["Volume"] = data.Volume;
                         if (ndx != list.Count - 1)
                         {
-                            ParsedRow prevData = list[unchecked (ndx + 1)];
+                            ParsedRow prevData = list[ndx + 1];
                             values["PrevDate"] = prevData.TradeDate;
                             values["PrevOpen"] = prevData.Open;
                             values["PrevHigh"] = prevData.High;
@@ -395,14 +395,14 @@ namespace RenlaLix
             int count = 0;
             foreach (ParsedRow data in list)
             {
-                totalVolume = unchecked (totalVolume + data.Volume);
-                count = unchecked (count + 1);
+                totalVolume = totalVolume + data.Volume;
+                count = count + 1;
                 if (count == amount)
                     break;
             }
             if (count == 0)
                 return -1;
-            values["Date"] = list[unchecked (count - 1)].TradeDate;
+            values["Date"] = list[count - 1].TradeDate;
             values["Day"] = count;
             if (count < amount)
                 return 0;
@@ -449,11 +449,11 @@ namespace RenlaLix
                 while ((pos >= 0) && ((pos < end) && (ndx < 6)))
                 {
                     amt = Math.Min(text.IndexOf(',', pos), end);
-                    values[ndx] = text.Substring(pos, unchecked (amt - pos)).Trim();
+                    values[ndx] = text.Substring(pos, amt - pos).Trim();
                     if ((ndx != 1) || !values[ndx].Equals("true"))
                     {
                         if (!values[ndx].Equals("false"))
-                            ndx = unchecked (ndx + 1);
+                            ndx = ndx + 1;
                     }
                     pos = text.IndexOf(':', pos) + 1;
                 }
