@@ -634,11 +634,6 @@ namespace RenlaLix
                 return -1;
             }
 
-            if (lineStart > last)
-            {
-                return -10;
-            }
-
             DateTime lastDate = Conversions.ToDate(GetDateTime(text.Substring(lineStart + 1, 10)));
 
             values["Date"] = lastDate;
