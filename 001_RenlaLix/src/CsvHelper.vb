@@ -114,7 +114,7 @@ Public Class CsvHelper
         ' Items with a slash or colon are expected in quotes, so the first and last characters are
         ' dropped before parsing.
         If hasSlash Then
-            If value = "N/A" Then Return Nothing
+            If value = "N/A" OrElse value = """N/A""" Then Return Nothing
 
             Dim v As DateTime
             If DateTime.TryParseExact(value.Substring(1, value.Length - 2), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, v) Then
