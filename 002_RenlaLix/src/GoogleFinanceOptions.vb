@@ -187,7 +187,7 @@ Public Class GoogleFinanceOptions
     ''' a neighbour is strictly lower or higher.
     ''' </summary>
     Private Shared Sub FindNeighborStrikes(text As String, optionIndex As Integer, values As IDictionary(Of String, Object))
-        Dim pivotStrike As Double = CDbl(values("strike"))
+        Dim pivotStrike As Double = CDbl(values("Strike"))
         values("Strike-0") = pivotStrike
         values("Strike+0") = pivotStrike
 
@@ -196,7 +196,7 @@ Public Class GoogleFinanceOptions
             ' The offset of 9 skips the 8-character ",strike:" token plus the opening quote.
             Dim index2 As Integer = text.IndexOf(ChrW(&H22), index + 9)
             Dim strike As Double
-            If Double.TryParse(text.Substring(index + 9, index2 - index - 10), strike) AndAlso strike < pivotStrike Then
+            If Double.TryParse(text.Substring(index + 9, index2 - index - 9), strike) AndAlso strike < pivotStrike Then
                 values("Strike-1") = strike
             End If
         End If
@@ -208,7 +208,7 @@ Public Class GoogleFinanceOptions
         If index > 0 Then
             Dim index2 As Integer = text.IndexOf(ChrW(&H22), index + 9)
             Dim strike As Double
-            If Double.TryParse(text.Substring(index + 9, index2 - index - 10), strike) AndAlso strike > pivotStrike Then
+            If Double.TryParse(text.Substring(index + 9, index2 - index - 9), strike) AndAlso strike > pivotStrike Then
                 values("Strike+1") = strike
             End If
         End If
@@ -274,7 +274,7 @@ Public Class GoogleFinanceOptions
             pivot = CDbl(values("Strike"))
             ' Picks the closer neighbour. A tie goes to the higher strike, for example 100 between
             ' 95 and 105 gives 105.
-            If pivot - letter < higher - pivot Then
+            If uIndex < 0 OrElse pivot - letter < higher - pivot Then
                 values("Strike~0") = letter
             Else
                 values("Strike~0") = higher
