@@ -42,7 +42,7 @@ Public Class OptionHelper
     ''' <summary>
     ''' The layout is symbol, six yyMMdd digits, a type letter and the strike digits.
     ''' </summary>
-    Friend Shared Sub ParseOptionCode(optionCode As String, ByRef symbol As String, ByRef expDate As Date, ByRef strike As Double, ByRef optionType As String)
+    Friend Shared Sub ParseOptionCode(ByRef optionCode As String, ByRef symbol As String, ByRef expDate As Date, ByRef strike As Double, ByRef optionType As String)
         If String.IsNullOrEmpty(optionCode) Then
             Return
         End If
@@ -84,6 +84,7 @@ Public Class OptionHelper
 
         If optionCode.StartsWith(ChrW(&H5E), StringComparison.Ordinal) Then
             optionCode = optionCode.Substring(1)
+            symbol = symbol.Substring(1)
         End If
     End Sub
 
