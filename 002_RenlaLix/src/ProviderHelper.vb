@@ -24,8 +24,8 @@ Friend Class ProviderHelper
         If values.Count = 0 Then
             If Not DeletedDataFiles.Contains(fileName) Then
                 Try
-                    File.Delete(fileName)
                     DeletedDataFiles.Add(fileName)
+                    File.Delete(fileName)
                 Catch ex As Exception
                 End Try
                 Return -10
