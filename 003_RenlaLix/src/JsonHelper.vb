@@ -63,7 +63,7 @@ Friend NotInheritable Class JsonHelper
         Dim rawValues As New Dictionary(Of String, String)
         ParseJsonToDictionary(json, rawValues, removePrefixes)
         For Each kvp As KeyValuePair(Of String, String) In rawValues
-            values(kvp.Key) = GetJsonTypedValue(kvp.Value)
+            values(kvp.Key) = GetJsonTypedValue(kvp.Value.Trim)
         Next
     End Sub
 
