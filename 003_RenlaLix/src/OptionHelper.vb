@@ -24,7 +24,11 @@ Public Class OptionHelper
         If Not Double.TryParse(keys(1), NumberStyles.Float, CultureInfo.InvariantCulture, tempDate) Then
           Return
         Else
-          expDate = Date.FromOADate(tempDate)
+          Try
+            expDate = Date.FromOADate(tempDate)
+          Catch ex As ArgumentException
+            Return
+          End Try
         End If
       End If
 
@@ -81,8 +85,8 @@ Public Class OptionHelper
             If symbol.Length > 1 AndAlso symbol.StartsWith(".", StringComparison.Ordinal) Then
               symbol = symbol.Substring(1)
             End If
-            If optionCode.StartsWith("^", StringComparison.Ordinal) Then
-              optionCode = optionCode.Substring(1)
+            If symbol.Length > 1 AndAlso symbol.StartsWith("^", StringComparison.Ordinal) Then
+              symbol = symbol.Substring(1)
             End If
           End If
         End If
