@@ -210,9 +210,9 @@ Friend Class ProviderHelper
             String.Equals(value, "NaN", StringComparison.Ordinal) OrElse
             String.Equals(value, "-", StringComparison.Ordinal)) Then
             Return Nothing
-        ElseIf (Double.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, v)) Then
+        ElseIf (Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, v)) Then
             ' Parsed
-        ElseIf (Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, v)) Then
+        ElseIf (Double.TryParse(value.Replace("%", ""), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, v)) Then
             v = v / 100
         Else
             Return value
