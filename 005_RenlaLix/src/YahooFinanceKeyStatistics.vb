@@ -210,7 +210,7 @@ Public Class YahooFinanceKeyStatistics
         {"financialData_ebitda_raw", "EBITDA $"},
         {"financialData_freeCashflow_fmt", "Levered Free Cash Flow"},
         {"financialData_freeCashflow_raw", "Levered Free Cash Flow $"},
-        {"financialData_grossMargins_raw", "Operating Margin"},
+        {"financialData_operatingMargins_raw", "Operating Margin"},
         {"financialData_grossProfits_fmt", "Gross Profit"},
         {"financialData_grossProfits_raw", "Gross Profit $"},
         {"financialData_operatingCashflow_fmt", "Operating Cash Flow"},
