@@ -54,7 +54,7 @@ Public Class YahooFinanceFinancials
     ''' Cache file name, e.g. symbol "ABC" with "CashFlow" gives "ABC-cf_q.htm".
     ''' </summary>
     Public Function GetDataKey(keys As System.Collections.Generic.IList(Of String)) As String Implements IDataProvider.GetDataKey
-        If keys Is Nothing OrElse keys.Count = 0 OrElse keys.Count > 3 OrElse String.IsNullOrEmpty(keys(0)) Then Return Nothing
+        If keys Is Nothing OrElse keys.Count < 2 OrElse keys.Count > 3 OrElse String.IsNullOrEmpty(keys(0)) Then Return Nothing
 
         Dim reportType As String = GetReportType(keys(1))
 
@@ -68,7 +68,7 @@ Public Class YahooFinanceFinancials
     ''' "&amp;annual".
     ''' </summary>
     Public Function GetDataUrl(keys As System.Collections.Generic.IList(Of String)) As String Implements IDataProvider.GetDataUrl
-        If keys Is Nothing OrElse keys.Count = 0 OrElse keys.Count > 3 OrElse String.IsNullOrEmpty(keys(0)) Then Return Nothing
+        If keys Is Nothing OrElse keys.Count < 2 OrElse keys.Count > 3 OrElse String.IsNullOrEmpty(keys(0)) Then Return Nothing
 
         Dim format As String
         Select Case GetReportType(keys(1))
@@ -98,7 +98,7 @@ Public Class YahooFinanceFinancials
     ''' otherwise. Setting rtd_StaticValues to 1 marks a result that a retry will not change.
     ''' </summary>
     Public Function GetDataFromFile(keys As System.Collections.Generic.IList(Of String), values As System.Collections.Generic.IDictionary(Of String, Object), fileName As String) As Integer Implements IDataProvider.GetDataFromFile
-        If keys Is Nothing OrElse keys.Count = 0 OrElse keys.Count > 3 OrElse values Is Nothing OrElse String.IsNullOrEmpty(fileName) Then Return -1
+        If keys Is Nothing OrElse keys.Count < 2 OrElse keys.Count > 3 OrElse values Is Nothing OrElse String.IsNullOrEmpty(fileName) Then Return -1
 
         Try
             Dim data As String = GetFileText(fileName)
@@ -210,7 +210,7 @@ Public Class YahooFinanceFinancials
             If startField AndAlso index > currentOffset + 1 Then
                 buf.Append(Trim(text.Substring(currentOffset + 1, index - currentOffset - 1)))
             End If
-            Dim tag As String = text.Substring(index, 4).ToLowerInvariant()
+            Dim tag As String = text.Substring(index, Math.Min(4, text.Length - index)).ToLowerInvariant()
             Select Case tag
                 Case "<td ", "<td>", "<th ", "<th>"
                     buf.Clear()
