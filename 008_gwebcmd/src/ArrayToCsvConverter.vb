@@ -67,7 +67,7 @@ Public Class ArrayToCsvConverter
 			For column As Integer = 0 To outputColumns.Count - 1
 				Dim value As Object = outputColumns(column).Name
 				Dim index As Integer = outputColumns(column).Index
-				' Added columns have index -1, so their names are quoted only when they contain
+				' Added columns have a negative index, so their names are quoted only when they contain
 				' the separator.
 				If (index >= 0 AndAlso columnFormats(index) = format_text) OrElse
 					(value IsNot Nothing AndAlso CStr(value).IndexOf(Separator, StringComparison.Ordinal) >= 0) Then
@@ -84,7 +84,7 @@ Public Class ArrayToCsvConverter
 		' Output data
 		For row As Integer = data.FirstRow + If(hasHeader, 1, 0) To data.LastRow
 			' Each output column takes its value from the data row, or for an added column the
-			' same AddData value on every row.
+			' same AddData value on every row, or for an added row number column the row number.
 			For column As Integer = 0 To outputColumns.Count - 1
 				Dim value As Object
 				Dim index As Integer = outputColumns(column).Index
@@ -94,6 +94,9 @@ Public Class ArrayToCsvConverter
 					' A null in a text column becomes two quote chars; in other columns it adds
 					' nothing between the separators.
 					value = FormatValue(value, columnFormats(index))
+				ElseIf index = -2 Then
+					' Added row number column
+					value = (row - data.FirstRow + If(hasHeader, 0, 1)).ToString(CultureInfo.InvariantCulture)
 				Else
 					' Add header or add data column
 					value = outputColumns(column).Value
@@ -189,7 +192,7 @@ Public Class ArrayToCsvConverter
 				End If
 			Else
 				If AddRowNumber Then
-					outputColumns.Add(New ColumnInfo() With {.Name = "_RowNum", .Index = 0})
+					outputColumns.Add(New ColumnInfo() With {.Name = "_RowNum", .Index = -2})
 				End If
 			End If
 
