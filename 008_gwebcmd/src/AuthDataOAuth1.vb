@@ -93,7 +93,7 @@ Friend Class AuthDataOAuth1
 
         If index >= 0 Then
             Dim v = value.Substring(index + term.Length)
-            If v.IndexOf("&"c) > 0 Then v = v.Substring(0, v.IndexOf("&"c))
+            If v.IndexOf("&"c) >= 0 Then v = v.Substring(0, v.IndexOf("&"c))
             Return v
         Else
             value = Nothing
