@@ -336,12 +336,12 @@ Friend Class AuthDataOAuth2
         ' ASCII is enough because every value was passed through Uri.EscapeDataString.
         Dim bytes = System.Text.Encoding.ASCII.GetBytes(postData)
         webReq.ContentLength = bytes.Length
-        Using requestStream = webReq.GetRequestStream()
-            requestStream.Write(bytes, 0, bytes.Length)
-        End Using
         Dim responseText As String = Nothing
         Dim webResp As WebResponse = Nothing
         Try
+            Using requestStream = webReq.GetRequestStream()
+                requestStream.Write(bytes, 0, bytes.Length)
+            End Using
             webResp = webReq.GetResponse()
             Using responseStream = webResp.GetResponseStream()
                 responseText = New StreamReader(responseStream).ReadToEnd()
@@ -350,6 +350,9 @@ Friend Class AuthDataOAuth2
             End Using
         Catch ex As WebException
             If DebugSwitch.Enabled Then
+            End If
+            If Not ex.Response Is Nothing Then
+                ex.Response.Close()
             End If
             Return Nothing
         Finally
