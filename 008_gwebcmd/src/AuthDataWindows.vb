@@ -109,7 +109,9 @@ Friend Class AuthDataWindows
                 Throw
             End If
         End Try
-        Select Case resp.StatusCode
+        Dim status = resp.StatusCode
+        resp.Close()
+        Select Case status
             Case HttpStatusCode.OK, HttpStatusCode.Found, HttpStatusCode.MethodNotAllowed, HttpStatusCode.NotImplemented
                 Return True
             Case HttpStatusCode.Unauthorized
