@@ -130,7 +130,7 @@ Public Class CsvReader
 			If Me.OutputState = CsvReaderState.ColumnEnd Then
 				' After a column the next one begins at ColumnStart without a new RowStart.
 				Me.OutputState = CsvReaderState.ColumnStart
-			ElseIf Me.CurrentState = CsvReaderState.FileEnd Then
+			ElseIf Me.CurrentState = CsvReaderState.FileEnd AndAlso Me.ColumnStart >= Me.Text.Length Then
 				Me.OutputState = CsvReaderState.FileEnd
 			ElseIf Me.OutputState = CsvReaderState.RowEnd Then
 				Me.OutputState = CsvReaderState.RowStart
@@ -153,7 +153,7 @@ Public Class CsvReader
 			Dim result = value.Trim()
 			If result = "" OrElse result = Me.QuotedDelimiter Then
 				result = Nothing
-			ElseIf result.StartsWith(CStr(Me.StringDelimiter), StringComparison.Ordinal) AndAlso result.EndsWith(CStr(Me.StringDelimiter), StringComparison.Ordinal) Then
+			ElseIf result.Length > 1 AndAlso result.StartsWith(CStr(Me.StringDelimiter), StringComparison.Ordinal) AndAlso result.EndsWith(CStr(Me.StringDelimiter), StringComparison.Ordinal) Then
 				result = result.Substring(1, result.Length - 2)
 				result = result.Replace(Me.QuotedDelimiter, CStr(Me.StringDelimiter))
 			Else
@@ -199,7 +199,7 @@ Public Class CsvReader
 			Select Case Me.Text.Chars(index)
 
 				Case Me.ColumnSeparatorFirstChar
-					If Not inString AndAlso (Me.ColumnSeparator.Length <= 1 OrElse (index < Me.Text.Length - Me.ColumnSeparator.Length AndAlso
+					If Not inString AndAlso (Me.ColumnSeparator.Length <= 1 OrElse (index <= Me.Text.Length - Me.ColumnSeparator.Length AndAlso
 																		 Me.Text.Substring(index, Me.ColumnSeparator.Length) = Me.ColumnSeparator)) Then
 
 						Me.CurrentState = CsvReaderState.ColumnEnd
