@@ -107,7 +107,15 @@ Friend NotInheritable Class Discoverer
                 ' on each call.
                 If (Not TestedServiceUrlsByMetadata.Contains(path)) Then
                     'checking whether the $metadata exists. 
-                    Dim statusCode = GetUrlResponseText(path + "$metadata", accept, Nothing, 5000, responseText, False)
+                    Dim statusCode As Integer
+                    Try
+                        statusCode = GetUrlResponseText(path + "$metadata", accept, Nothing, 5000, responseText, False)
+                    Catch ex As ArgumentException
+                        ' The server answered with a charset that cannot be decoded, so this
+                        ' path is treated as having no metadata and the walk goes on.
+                        responseText = Nothing
+                        statusCode = CInt(HttpStatusCode.UnsupportedMediaType)
+                    End Try
                     'Consider it as metadata Uri if the edmx element presents.
                     If (statusCode = 200 AndAlso responseText.IndexOf("edmx:Edmx", StringComparison.OrdinalIgnoreCase) > 0) Then
                         Return path
@@ -171,9 +179,11 @@ Friend NotInheritable Class Discoverer
                     If (statusCode < 100) Then
                         Return result
                     End If
-                    ' Matching paths are recorded too, so a later call over the same paths
-                    ' gets Nothing from this probe.
-                    TestedServiceUrlsByServiceDocument.Add(path)
+                    ' Only paths without a match are recorded, so a later call over the same
+                    ' paths still finds the service document.
+                    If (result <> path) Then
+                        TestedServiceUrlsByServiceDocument.Add(path)
+                    End If
                 End If
 
                 path = path.Substring(0, path.Substring(0, path.Length - 1).LastIndexOf("/"c) + 1)
@@ -202,7 +212,12 @@ Friend NotInheritable Class Discoverer
         '* 401-403 (somehow the metata exists but not public) can not be used to consider $metadata exists.
         Dim accept As String = "application/atom+xml,application/xml"
 
-        Dim statusCode = GetUrlResponseText(metadataUrl, accept, Nothing, 10000, result, useAuthData)
+        Dim statusCode As Integer
+        Try
+            statusCode = GetUrlResponseText(metadataUrl, accept, Nothing, 10000, result, useAuthData)
+        Catch ex As ArgumentException
+            Return False
+        End Try
         'Consider it as metadata Uri if the edmx element presents.
         If (statusCode = 200 AndAlso result.IndexOf("edmx:Edmx", StringComparison.OrdinalIgnoreCase) > 0) Then
             Return True
