@@ -57,7 +57,7 @@ End Sub
 Friend Shared Sub GetIeNextLink(ByVal doc As Object, ByVal url As String, ByRef nextUrl As String)
 	Dim links As New List(Of PageLink)
 
-	For Each link As Object In CType(CallByName(doc, "anchors", CallType.Get), IEnumerable(Of Object))
+	For Each link As Object In CType(CallByName(doc, "anchors", CallType.Get), System.Collections.IEnumerable)
 		Dim href As String = GetAttributeText(link, "href")
 		Dim value As String = Trim(CStr(CallByName(link, "innerText", CallType.Get)))
 		If Not String.IsNullOrEmpty(href) AndAlso Not String.IsNullOrEmpty(value) Then links.Add(New PageLink With {.Href = href, .Value = value})
@@ -79,7 +79,7 @@ Private Shared Function ParseNextLink(ByVal url As String, ByVal links As List(O
 	If Not String.IsNullOrEmpty(url) Then
 		Try
 			Dim u As New Uri(url)
-			host = url.Substring(0, url.IndexOf(u.Host, StringComparison.Ordinal) + u.Host.Length) & "/"
+			host = u.GetLeftPart(UriPartial.Authority) & "/"
 		Catch ex As Exception
 		End Try
 	End If
