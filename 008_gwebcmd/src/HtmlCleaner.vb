@@ -406,6 +406,10 @@ Public NotInheritable Class HtmlCleaner
 
                                     ' ------ closing tag
 
+                                    If level < 0 Then
+                                        Throw New InvalidOperationException(String.Format(CultureInfo.InvariantCulture, "HtmlCleaner: closing tag without open tag: {0}", currentTag))
+                                    End If
+
                                     If Not String.Equals(tagstack(level), currentTag, StringComparison.OrdinalIgnoreCase) Then
 
                                         ' =========================================================
@@ -584,13 +588,17 @@ Public NotInheritable Class HtmlCleaner
                     End If
 
 
-                ' Line breaks in text and tags are removed without a replacement space, so words
-                ' on adjacent lines join. Scripts, comments and quoted values keep them.
+                ' Line breaks in text are removed without a replacement space, so words on
+                ' adjacent lines join. In tags they become a space. Scripts, comments and quoted
+                ' values keep them.
                 Case ControlChars.Lf, ControlChars.Cr
 
                     Select Case state
-                        Case ParserState.IsValue, ParserState.IsTag
+                        Case ParserState.IsValue
                             sb.Remove(position, 1)
+                            Continue While
+                        Case ParserState.IsTag
+                            sb(position) = " "c
                             Continue While
                     End Select
 
@@ -649,7 +657,7 @@ Public NotInheritable Class HtmlCleaner
                     ElseIf endPos < 0 OrElse endPos > startPos + item.Length + 4 Then
 
                         ' No single or double quote found
-                        endPos = strTag.IndexOf(" "c, startPos + item.Length + 4) - 1
+                        endPos = strTag.IndexOfAny(New Char() {" "c, ">"c}, startPos + item.Length + 1) - 1
                     Else
                         ' A quote within four characters of the name, but not preceded by only
                         ' '=': the attribute is left alone.
