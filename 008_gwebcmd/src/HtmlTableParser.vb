@@ -75,7 +75,7 @@ Friend Class HtmlTableParser
             Dim colInd As Integer = -1
             For Each cell As HtmlTableParser.HtmlNodeCell In row.Cells
                 Dim val As String = cell.Value
-                If Not String.IsNullOrEmpty(val) Then
+                If ii < table.OutputIndexes.Count AndAlso Not String.IsNullOrEmpty(val) Then
                     ' OutputIndexes has one entry per column after colspan expansion. ii therefore
                     ' moves by ColSpan, and a spanning cell's value lands only in its first
                     ' column. -1 means the column is not in the grid.
@@ -312,7 +312,7 @@ Friend Class HtmlTableParser
                             sb.Append(tab)
                             sb.Append("    ")
                         Else
-                            sb.Append(cell.HeaderValue)
+                            sb.Append(cell.HeaderValue.Replace("<", "&lt;").Replace(">", "&gt;"))
                         End If
                         sb.Append("</")
                         sb.Append(cellTag)
@@ -577,7 +577,7 @@ Friend Class HtmlTableParser
                     Return Me.CloseRow(startIndex).CloseTable(startIndex).AddTable(startIndex)
                 Case Else
                     Dim table As New HtmlNodeTable(Me, startIndex)
-                    table.Number = Me.Doc.Tables.Count
+                    table.Number = Me.Doc.DocTables.Count
                     Me.Doc.DocTables.Add(table)
                     Select Case Me.NodeType
                         Case HtmlNodeType.Root : DirectCast(Me, HtmlNodeDoc).Tables.Add(table)
