@@ -178,7 +178,7 @@ Friend NotInheritable Class IeCmd
                     parserParameters("RootPath") = taskFile.StringValue(rowIndex, rootPathIndex)
                 End If
                 If savePages = 0 AndAlso pages >= 0 Then
-                    pages = taskFile.IntegerValue(rowIndex, pagesIndex)
+                    pages = If(pagesIndex > 0, taskFile.IntegerValue(rowIndex, pagesIndex), 1)
                 End If
                 If Not LoadUrl(url, downloadFileName, csvFileName, outputEncoding, actions, pages, wait, delay, formatter, parserParameters, ieObj, ieTab) Then
                     Environment.ExitCode = 3 'Fail to download page
@@ -261,7 +261,7 @@ Friend NotInheritable Class IeCmd
             Dim text As String = Nothing
             If Not OpenPage(ie, ieTab, url, text, wait) Then
                 Console.WriteLine(My.Resources.NotFound, url.Substring(0, If(url.Length > 50, 50, url.Length)))
-                Exit For
+                Return False
             End If
             If pageNumber = 1 Then
                 ' Actions such as form filling and keys run only on the first page. Later pages
@@ -343,6 +343,9 @@ Friend NotInheritable Class IeCmd
         GetOpenedUrls(urls)
 
         If ie Is Nothing OrElse ieTab Is Nothing Then
+            If ie IsNot Nothing Then
+                ie.Quit()
+            End If
             ie = GetIE()
             ie.Navigate2(url)
             ie.Visible = True
@@ -420,10 +423,10 @@ Friend NotInheritable Class IeCmd
             Return fileName
         End If
         Dim pos As Integer = fileName.LastIndexOf("."c)
-        ' With no dot in the name, or a dot only before the first backslash, the number is
+        ' With no dot in the name, or a dot only before the last backslash, the number is
         ' appended. For example, "dir.v1\out" becomes "dir.v1\out-03", and "out.html" becomes
         ' "out-03.html".
-        If pos < 0 OrElse pos < fileName.IndexOf("\"c) Then
+        If pos < 0 OrElse pos < fileName.LastIndexOf("\"c) Then
             Return String.Format(CultureInfo.InvariantCulture, "{0}-{1:D2}", fileName, pageNumber)
         End If
         Return fileName.Insert(pos, String.Format(CultureInfo.InvariantCulture, "-{0:D2}", pageNumber))
