@@ -35,16 +35,16 @@ Friend NotInheritable Class OAuthBase
             Return [String].Empty
         End If
         Dim result = New StringBuilder()
-        Dim valueChars = value.ToCharArray()
-        For Each c In valueChars
+        Dim valueBytes = Encoding.UTF8.GetBytes(value)
+        For Each b In valueBytes
             ' Only RFC 3986 unreserved characters pass through unchanged.
-            If "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(c) <> -1 Then
-                result.Append(c)
+            If "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(ChrW(b)) <> -1 Then
+                result.Append(ChrW(b))
             Else
                 ' Hex digits are uppercase, as the OAuth signature base requires: a space gives
                 ' "%20" and "*" gives "%2A".
                 result.Append("%" & _
-                              [String].Format(CultureInfo.InvariantCulture, "{0:X2}", [Convert].ToInt32(c)))
+                              [String].Format(CultureInfo.InvariantCulture, "{0:X2}", b))
             End If
         Next
         Return result.ToString()
@@ -65,10 +65,10 @@ Friend NotInheritable Class OAuthBase
         While percentIndex >= 0 AndAlso percentIndex < value.Length - 2
             Dim partToConvert = value.Substring(percentIndex, 3)
             Dim charToReplace = CStr(Chr(Integer.Parse(partToConvert.Substring(1), NumberStyles.HexNumber, CultureInfo.InvariantCulture)))
-            ' Replace changes every copy of the same escape at once, and then the search starts
-            ' again from the first "%" left. For example, "a%3Db%3D" becomes "a=b=" in one pass.
-            value = value.Replace(partToConvert, charToReplace)
-            percentIndex = value.IndexOf("%"c)
+            ' Only this escape is replaced, and the search goes on after the decoded character,
+            ' so a decoded "%" is never read again. For example, "a%3Db%3D" becomes "a=b=".
+            value = value.Substring(0, percentIndex) & charToReplace & value.Substring(percentIndex + 3)
+            percentIndex = value.IndexOf("%"c, percentIndex + 1)
         End While
         Return value
     End Function
@@ -120,11 +120,11 @@ Friend NotInheritable Class OAuthBase
         ' remove the initial '&' from the parameter list
         parameterString.Remove(0, 1)
 
-        ' Whole "name=value" pieces are sorted, so repeated names come out ordered by their
-        ' encoded value. There must be at least one piece, or the Remove above fails on an empty
-        ' builder.
+        ' Pieces are sorted by name and then by value in byte order, so repeated names come out
+        ' ordered by their encoded value. There must be at least one piece, or the Remove above
+        ' fails on an empty builder.
         Dim sortedPieces = parameterString.ToString().Split("&"c)
-        Array.Sort(sortedPieces)
+        Array.Sort(sortedPieces, AddressOf ComparePieces)
 
         normalizedParameters = [String].Join("&", sortedPieces)
 
@@ -142,6 +142,18 @@ Friend NotInheritable Class OAuthBase
         signatureBase.Append(UrlEncode(normalizedParameters))
 
         Return signatureBase.ToString()
+    End Function
+
+    Private Shared Function ComparePieces(x As String, y As String) As Integer
+        Dim xEq = x.IndexOf("="c)
+        Dim yEq = y.IndexOf("="c)
+        Dim xName = If(xEq < 0, x, x.Substring(0, xEq))
+        Dim yName = If(yEq < 0, y, y.Substring(0, yEq))
+        Dim result = String.CompareOrdinal(xName, yName)
+        If result <> 0 Then
+            Return result
+        End If
+        Return String.CompareOrdinal(If(xEq < 0, String.Empty, x.Substring(xEq + 1)), If(yEq < 0, String.Empty, y.Substring(yEq + 1)))
     End Function
 
     Private Shared Function GetNormalizedUrl(url As Uri) As String
