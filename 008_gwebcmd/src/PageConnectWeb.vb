@@ -352,7 +352,9 @@ Public Class PageConnectWeb
         .Connection.HasMetadata = t.HasMetadata
         .Connection.AuthProvider = t.AuthProvider
         .Connection.Scope = t.Scope
-        .Connection.Accept = t.Accept
+        If t.Accept IsNot Nothing Then
+          .Connection.Accept = t.Accept
+        End If
       End With
 
       Me.StatusCode = t.StatusCode
@@ -445,7 +447,10 @@ Public Class PageConnectWeb
     ' since DiscoverOnUrlChange won't rediscover a cached URL.
     If e.Error Is Nothing AndAlso Not e.Cancelled Then
       Dim t As TestedUrlData = CType(e.Result, TestedUrlData)
-      UpdateFormByTestedData(t)
+      Dim current As TestedUrlData = Nothing
+      If TestedUrls.TryGetValue(t.Url, current) AndAlso current Is t Then
+        UpdateFormByTestedData(t)
+      End If
     End If
     Dim worker As BackgroundWorker = CType(sender, BackgroundWorker)
     If worker IsNot Nothing Then
@@ -525,12 +530,13 @@ Public Class PageConnectWeb
     End If
 
     ' Store the test result so later URL, service, provider or scope edits compare against it
-    ' instead of rediscovering.
-    Dim t As TestedUrlData = Nothing
-    If Not TestedUrls.TryGetValue(Url, t) Then
-      t = New TestedUrlData(Url, GetUrlForTest(Url))
-      TestedUrls.Add(Url, t)
-    End If
+    ' instead of rediscovering. A new entry is stored so a discovery still running for this URL
+    ' keeps its own object and its late result is dropped.
+    Dim t As TestedUrlData = New TestedUrlData(Url, readyUrl)
+    Dim scopeList(Me.Scopes.Count - 1) As String
+    Me.Scopes.CopyTo(scopeList, 0)
+    t.Scopes = scopeList
+    TestedUrls(Url) = t
     With connectionData
       t.ServiceUrl = .Connection.ServiceUrl
       t.HasMetadata = .Connection.HasMetadata
@@ -629,7 +635,7 @@ Public Class PageConnectWeb
         AndAlso (String.Equals(t.AuthProvider, provider, StringComparison.Ordinal) OrElse (String.IsNullOrEmpty(t.AuthProvider) AndAlso String.IsNullOrEmpty(provider))) _
         AndAlso (String.Equals(t.Scope, scope) OrElse (String.IsNullOrEmpty(t.Scope) AndAlso String.IsNullOrEmpty(scope))) _
         AndAlso t.StatusCode = 200
-      Me.HasNextStep = t.HasMetadata
+      Me.HasNextStep = t.HasMetadata AndAlso Not Me.NextStepDisabled AndAlso Not IsODataCommand(serviceUrl, url)
     Else
       Me.StepComplete = False
     End If
