@@ -146,6 +146,7 @@ Public Class ParserHTML
         ' value attribute. Entries come out in document order as (value, date).
         Do While optionStart > 0
             Dim textEnd As Integer = text.IndexOf("</option>", optionStart, StringComparison.Ordinal)
+            If textEnd < 0 Then Exit Do
             Dim optionLink As String = text.Substring(optionStart, textEnd - optionStart + "</option>".Length)
             ' The first '>' after "<option" ends the opening tag. The inner text lies between it
             ' and "</option>".
@@ -154,7 +155,7 @@ Public Class ParserHTML
             If optionLink.IndexOf("""/q/op?s=", StringComparison.Ordinal) > 0 AndAlso codeStart > 0 AndAlso Date.TryParse(text.Substring(codeStart + 1, textEnd - codeStart - 1), dateValue) Then
                 codeStart = optionLink.IndexOf("""/q/op?s=", StringComparison.Ordinal)
                 Dim code As String = optionLink.Substring(codeStart + 9)
-                code = code.Substring(0, code.IndexOf("&"c))
+                code = code.Substring(0, code.IndexOfAny(New Char() {"&"c, """"c}))
 
                 codeStart = optionLink.IndexOf("value=""", StringComparison.Ordinal)
                 If codeStart > 0 Then
