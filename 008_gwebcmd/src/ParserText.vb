@@ -36,6 +36,10 @@ Public Class ParserText
         ' Splitting on CR and LF separately with RemoveEmptyEntries turns CRLF into one break,
         ' but it also drops blank lines, so row numbers count only non-blank lines.
         Dim strs = text.Split(Environment.NewLine.ToCharArray(), System.StringSplitOptions.RemoveEmptyEntries)
+        If strs.Length = 0 Then
+            arr = Nothing
+            Return
+        End If
         Dim possibleSeparators As New HashSet(Of Integer)
 
         Dim strLine As String = strs(0)
@@ -50,7 +54,7 @@ Public Class ParserText
             ' Iterate over a snapshot, because removing from the set while enumerating it
             ' directly would throw.
             For Each sep In possibleSeparators.ToArray()
-                If strLine(sep) <> " " Then
+                If sep < strLine.Length AndAlso strLine(sep) <> " " Then
                     possibleSeparators.Remove(sep)
                 End If
             Next sep
@@ -124,7 +128,8 @@ Public Class ParserText
 
         ' fill in data
         For r2 = 1 To strs.Length - 1
-            strLine = strs(r2)
+            ' A line shorter than the header is padded with spaces, so its missing fields are empty.
+            strLine = strs(r2).PadRight(strs(0).Length)
 
             R += 1
             C = rs - 1
