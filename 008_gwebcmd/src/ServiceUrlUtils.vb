@@ -150,7 +150,7 @@ Friend NotInheritable Class UrlUtils
         ' The first entry found anywhere in url wins, so file order decides between
         ' overlapping entries. The entry is returned with a trailing slash.
         For Each entry As String In ServiceUrls
-            If (url.IndexOf(entry, StringComparison.OrdinalIgnoreCase) >= 0) Then
+            If (Not String.IsNullOrWhiteSpace(entry) AndAlso url.IndexOf(entry, StringComparison.OrdinalIgnoreCase) >= 0) Then
                 serviceUrl = entry
                 If (Not serviceUrl.EndsWith("/", StringComparison.Ordinal)) Then
                     serviceUrl = serviceUrl & "/"
