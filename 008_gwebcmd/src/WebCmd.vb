@@ -170,9 +170,9 @@ Friend NotInheritable Class WebCmd
             suffix = name & suffix
         Else
             If Not name.StartsWith("http", System.StringComparison.Ordinal) Then
-                suffix = name.Substring(0, 79 - status.Length - 4) & "... " & status
+                suffix = name.Substring(0, Math.Max(0, 79 - status.Length - 4)) & "... " & status
             Else
-                Dim start = 79 - status.Length - 4
+                Dim start = Math.Max(0, 79 - status.Length - 4)
 
                 suffix = name.Substring(0, start) & "... " & status
             End If
@@ -606,15 +606,16 @@ Friend NotInheritable Class WebCmd
 
             ' Pages come from the row only when none was given. After a row yields a negative
             ' count, later rows keep it.
-            If pages2 = 0 AndAlso pages >= 0 Then
+            If pages2 = 0 AndAlso pages >= 0 AndAlso bcPages > 0 Then
                 pages = tf.IntegerValue(i2, bcPages)
             End If
 
             Dim outputFileName As String = CommandLine.GetOutputFileName(downloadFileName, csvFileName)
             Dim isFirstFile = LoadWebToCSV(url, postData, parameters, pages, noLogon, reLogon, delay, downloadFileName, outputFileName, outputEncoding, formatter, parserParameters)
-            ' Once a row succeeds with a command-line download file name, later rows append to the
-            ' CSV instead of replacing it. Append is never reset within the loop.
-            If isFirstFile AndAlso formatter IsNot Nothing AndAlso Not String.IsNullOrEmpty(outputFileName2) Then
+            ' Once a row succeeds with a command-line download file name, or with a command-line CSV
+            ' name that every row writes as it is, later rows append to the CSV instead of replacing
+            ' it. Append is never reset within the loop.
+            If isFirstFile AndAlso formatter IsNot Nothing AndAlso (Not String.IsNullOrEmpty(outputFileName2) OrElse (Not String.IsNullOrEmpty(csvFileName2) AndAlso String.Equals(outputFileName, csvFileName2))) Then
                 formatter.Append = True
             End If
         Next
