@@ -63,7 +63,7 @@ Public NotInheritable Class WebDataLoad
         End If
         ' Same 1000-character window as the XML check. An unrecognized charset name yields
         ' Nothing.
-        Dim re As Regex = New Regex("<meta [^<]*?charset=([^""']+)")
+        Dim re As Regex = New Regex("<meta [^<]*?charset=[""']?([^""']+)")
         Dim textMatch As Match = re.Match(text.Substring(0, If(text.Length > 1000, 1000, text.Length)))
         Try
             If textMatch.Success Then
@@ -158,9 +158,10 @@ Public NotInheritable Class WebDataLoad
             ' Headers and ContentLength must be set before GetRequestStream. HttpWebRequest
             ' rejects header changes once the body stream is open.
             request.ContentLength = data.Length
-            Dim requestStream As Stream = request.GetRequestStream()
-            requestStream.Write(data, 0, data.Length)
-            requestStream.Close()
+            Using requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(data, 0, data.Length)
+                requestStream.Close()
+            End Using
         End If
     End Sub
 
