@@ -74,8 +74,11 @@ Public Class WebObjectConnection
          Return Me._AuthData
       End Get
       Set(ByVal value As String)
-         ' The only setter that never raises PropertyChanged.
-         Me._AuthData = value
+         ' Raises PropertyChanged only for an ordinal change of value.
+         If Not String.Equals(Me._AuthData, value, StringComparison.Ordinal) Then
+            Me._AuthData = value
+            Me.NotifyPropertyChanged("AuthData")
+         End If
       End Set
    End Property
 
