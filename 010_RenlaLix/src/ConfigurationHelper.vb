@@ -118,9 +118,12 @@ Friend NotInheritable Class ConfigurationHelper
         Try
             Dim setting As KeyValueConfigurationElement = settings.Item(name)
             If setting Is Nothing Then Return defaultValue
-            ' A Nothing value converts to 0, not the default. An out-of-range number throws
-            ' OverflowException, which is not caught.
+            ' A Nothing value converts to 0, not the default. An out-of-range number gives the
+            ' default.
             Return Convert.ToInt32(setting.Value, CultureInfo.InvariantCulture)
+        Catch ex As OverflowException
+            ' The value was outside the Integer range.
+            Return defaultValue
         Catch ex As FormatException
             ' The element was found, but the value was not in the correct format to be converted.
             Return defaultValue
