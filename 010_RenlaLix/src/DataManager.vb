@@ -131,7 +131,15 @@ Friend MustInherit Class DataManager
         If e.Argument IsNot Nothing Then
             Dim table As RtdTable = DirectCast(e.Argument, RtdTable)
             ' DoLoad gets the worker so it can poll CancellationPending during a long download.
-            DoLoad(table, CType(sender, System.ComponentModel.BackgroundWorker))
+            Try
+                DoLoad(table, CType(sender, System.ComponentModel.BackgroundWorker))
+            Catch
+                ' The completion handler cannot read Result after a failure, so clear InQueue here.
+                SyncLock RunLock
+                    table.InQueue = False
+                End SyncLock
+                Throw
+            End Try
         End If
     End Sub
 
