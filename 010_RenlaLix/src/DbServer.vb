@@ -199,6 +199,8 @@ Imports System.Globalization
                     errorCode = CType(CallByName(ex, "Number", CallType.Get), Integer)
                 Catch e As ArgumentException
                     Return False
+                Catch e As MissingMemberException
+                    Return False
                 End Try
                 ' Reference: http://technet.microsoft.com/en-us/library/cc645603.aspx
                 If errorCode = 2627 Then ' Return True for a primary key violation or a unique index violation
