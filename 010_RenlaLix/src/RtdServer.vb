@@ -142,9 +142,9 @@ Public Class RtdServer
                 Case "RTD_SERVER_LASTCLOSEDTRADEDATE"
                     Return GetLastTradeDate(TimeZoneInfo.ConvertTime(DateTime.Now, TimeZoneInfo.Local, RtdConfiguration.TimeZone)).Date
                 Case "RTD_SERVER_PREVCLOSEDTRADEDATE"
-                    ' Starts one day earlier than the case above. For example, on a Wednesday
+                    ' Starts from the trade day the case above returns. For example, on a Wednesday
                     ' this gives Monday while LASTCLOSEDTRADEDATE gives Tuesday.
-                    Return GetLastTradeDate(TimeZoneInfo.ConvertTime(DateTime.Now, TimeZoneInfo.Local, RtdConfiguration.TimeZone).AddDays(-1)).Date
+                    Return GetLastTradeDate(GetLastTradeDate(TimeZoneInfo.ConvertTime(DateTime.Now, TimeZoneInfo.Local, RtdConfiguration.TimeZone))).Date
                 Case Else
                     'Invalid property name
                     GetNewValues = False
@@ -454,6 +454,7 @@ Public Class RtdServer
                 RtdTrace.TraceUpdateNotify()
             End If
         Catch ex As Exception
+            NeedUpdate = True
         Finally
             SyncLock NotifyLock
                 IsUpdating = False
