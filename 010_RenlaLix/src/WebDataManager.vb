@@ -329,7 +329,9 @@ Friend Class WebDataManager
                     'HttpWebResponse may contain more info about the error
                     res = CType(ex.Response, HttpWebResponse)
                     message = ex.Message
-                    Return CInt(res.StatusCode)
+                    Dim statusCode As Integer = CInt(res.StatusCode)
+                    res.Close()
+                    Return statusCode
                 Else
                     message = ex.Message
                     'WebExceptionStatus may contain more info about the error
@@ -360,6 +362,7 @@ Friend Class WebDataManager
                     File.WriteAllText(fileName, data) ' for now keep this way
                     Exit For
                 Catch ex As IOException
+                    If i = 4 Then Throw
                     Thread.Sleep(100)
                 End Try
             Next
@@ -378,6 +381,12 @@ Friend Class WebDataManager
             message = ex.Message
             completeCode = -3
         Catch ex As NotSupportedException
+            message = ex.Message
+            completeCode = -3
+        Catch ex As ArgumentException
+            message = ex.Message
+            completeCode = -3
+        Catch ex As IOException
             message = ex.Message
             completeCode = -3
         End Try
