@@ -84,7 +84,7 @@ Public NotInheritable Class YahooTwoPhaseOAuth1
             Return Nothing
         End If
         e = e.Substring(i + term.Length)
-        If e.IndexOf("&"c) > 0 Then
+        If e.IndexOf("&"c) >= 0 Then
             e = e.Substring(0, e.IndexOf("&"c))
         End If
         Return e
