@@ -129,7 +129,11 @@ Public Class dbConnect
     Private Shared Function GetFactoryManual(ByVal configFilename As String, ByVal providerName As String) As System.Data.Common.DbProviderFactory
         Dim foundProvider As String = Nothing
         Dim document As New System.Xml.XmlDocument
-        document.Load(configFilename)
+        Try
+            document.Load(configFilename)
+        Catch ioEx As System.IO.IOException
+            Return Nothing
+        End Try
         For Each n As System.Xml.XmlNode In document.SelectNodes("//system.data/DbProviderFactories/add")
             If n.SelectSingleNode("@invariant").Value = providerName Then
                 foundProvider = n.SelectSingleNode("@type").Value
