@@ -19,9 +19,9 @@ Public Class HtmlDataProvider
             filename.Replace(c, "%" & Asc(c).ToString("x2", CultureInfo.InvariantCulture))
         Next
 
-        ' Stays under the 260-character Windows path limit. Longer names fall back to a
-        ' fixed-length hash.
-        If System.IO.Path.Combine(dir, filename.ToString).Length < 260 Then
+        ' Stays under the 260-character Windows path limit once the caller adds its four-character
+        ' extension. Longer names fall back to a fixed-length hash.
+        If System.IO.Path.Combine(dir, filename.ToString).Length + 4 < 260 Then
             Return filename.ToString
         End If
 
