@@ -353,6 +353,7 @@ Public Class GoogleFinanceFinancials
       End Select
 
       lastGreaterThan = text.IndexOf(">"c, index + 1)
+      If lastGreaterThan < 0 Then Exit Do
       index = text.IndexOf("<"c, lastGreaterThan + 1)
     Loop
   End Sub
