@@ -52,7 +52,7 @@ Partial Friend Class FormAbout
         End If
 
         Dim isoLang As String = LocalizationManager.CultureInfo.TwoLetterISOLanguageName
-        If isoLang = "ru" Then
+        If isoLang <> "ru" Then
             PictureBoxLogo.Image = My.Resources.logo_en
         End If
 
