@@ -239,16 +239,20 @@ Partial Public Class FormRealTimeToDB
                 LastMessage = e.Message
             End SyncLock
             Dim s As String = DateTime.Now.ToString("HH:mm:ss", CultureInfo.CurrentCulture) & " " & e.Message & vbCrLf
-            MessageQueue.Enqueue(s)
+            SyncLock MessageQueue
+                MessageQueue.Enqueue(s)
+            End SyncLock
             ' Messages raised on other threads are only queued here; they reach the log the next
             ' time a message is raised on the UI thread, which flushes the whole queue in order.
             If System.Threading.Thread.CurrentThread.ManagedThreadId <> MainThreadId Then
                 Return
             End If
             If Not TextBoxLog Is Nothing AndAlso Not TextBoxLog.IsDisposed Then
-                While MessageQueue.Count > 0
-                    TextBoxLog.AppendText(MessageQueue.Dequeue())
-                End While
+                SyncLock MessageQueue
+                    While MessageQueue.Count > 0
+                        TextBoxLog.AppendText(MessageQueue.Dequeue())
+                    End While
+                End SyncLock
             End If
         Catch ex As Exception
         End Try
@@ -273,7 +277,7 @@ Partial Public Class FormRealTimeToDB
                 ButtonServiceStop.Enabled = MenuItemServiceStop.Enabled
                 ButtonDatabaseReload.Enabled = MenuItemDatabaseReload.Enabled
                 ButtonDatabaseSave.Enabled = MenuItemDatabaseSave.Enabled
-                Me.Text = InitialText & " - " & Manager.InstanceName
+                Me.Text = InitialText & If(String.IsNullOrEmpty(Manager.InstanceName), "", " - " & Manager.InstanceName)
                 If Not Me.TrayIcon Is Nothing Then
                     Me.TrayIcon.Text = Me.Text
                 End If
