@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.Globalization
+Imports System.Runtime.CompilerServices
 Imports System.IO
 Imports System.Text
 Imports System.Xml
@@ -14,6 +15,10 @@ Public NotInheritable Class LocalizationManager
     ''' Texts read from the current language file take precedence over dicDefault.
     ''' </summary>
     Private Shared dicLoaded As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>
+    ''' Keys of unnamed column headers, taken from their text when first seen.
+    ''' </summary>
+    Private Shared columnHeaderKeys As New ConditionalWeakTable(Of Object, String)()
 
     Private Sub New()
     End Sub
@@ -227,9 +232,14 @@ Public NotInheritable Class LocalizationManager
         If String.IsNullOrEmpty(key) Then
             Select Case control.GetType().ToString()
                 Case "System.Windows.Forms.ColumnHeader"
-                    ' Unnamed column headers are keyed by their current text, e.g.
+                    ' Unnamed column headers are keyed by their text when first seen, e.g.
                     ' "MainForm.ColumnHeaderName.Text".
-                    fullKey = formName & ".ColumnHeader" & control.Text & "." & propertyName
+                    Dim headerKey As String = Nothing
+                    If Not columnHeaderKeys.TryGetValue(control, headerKey) Then
+                        headerKey = formName & ".ColumnHeader" & control.Text & "." & propertyName
+                        columnHeaderKeys.Add(control, headerKey)
+                    End If
+                    fullKey = headerKey
             End Select
         End If
 
@@ -459,8 +469,7 @@ Public NotInheritable Class LocalizationManager
                     ' it was cloned from. The dictionary maps clone id to source id.
                     If value Is Nothing AndAlso cloneName IsNot Nothing AndAlso Not String.Equals(cloneName, name, StringComparison.Ordinal) Then
                         ' for clone check the clone name
-                        name = cloneName
-                        value = GetValue(String.Format(CultureInfo.InvariantCulture, "{0}.{1}.{2}", _RibbonName, name, propertyName))
+                        value = GetValue(String.Format(CultureInfo.InvariantCulture, "{0}.{1}.{2}", _RibbonName, cloneName, propertyName))
                     End If
                     If value IsNot Nothing Then
                         att.Value = CStr(value).Replace("""", "&quot;")
