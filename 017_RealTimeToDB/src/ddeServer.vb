@@ -77,16 +77,19 @@ Partial Friend Class ddeServer
         ParentWorkCompleted = workCompletedAction
 
         MaxUpdateRows = ConfigurationHelper.GetAppSettingsInteger(service & "MaxUpdateRows", -1)
-        ' Integer division turns milliseconds into seconds, so 2500 becomes 2. A missing time
-        ' setting gives -1 \ 1000 = 0, not -1, so it does not trigger the reset below.
-        MinUpdateTime = ConfigurationHelper.GetAppSettingsInteger(service & "MinUpdateTime", -1) \ 1000
-        MaxUpdateTime = ConfigurationHelper.GetAppSettingsInteger(service & "MaxUpdateTime", -1) \ 1000
+        ' Integer division, after the check below, turns milliseconds into seconds, so 2500
+        ' becomes 2. A missing time setting stays -1, so it triggers the reset below.
+        MinUpdateTime = ConfigurationHelper.GetAppSettingsInteger(service & "MinUpdateTime", -1)
+        MaxUpdateTime = ConfigurationHelper.GetAppSettingsInteger(service & "MaxUpdateTime", -1)
         ' All three settings are used together or not at all: any negative value sets every one of
         ' them to -1.
         If MaxUpdateRows < 0 OrElse MinUpdateTime < 0 OrElse MaxUpdateTime < 0 Then
             MaxUpdateRows = -1
             MinUpdateTime = -1
             MaxUpdateTime = -1
+        Else
+            MinUpdateTime = MinUpdateTime \ 1000
+            MaxUpdateTime = MaxUpdateTime \ 1000
         End If
     End Sub
 
@@ -319,7 +322,10 @@ Partial Friend Class ddeServer
                 dictItem.Item(cell.Item) = cells
                 cells.Add(cell)
                 If rdTrace.TraceDDE.Enabled Then rdTrace.TraceDdeAddItem(cell.Topic, cell.Item, cells.Count)
-                If Not StartAdvise(client, cell) Then Return False
+                If Not StartAdvise(client, cell) Then
+                    dictItem.Remove(cell.Item)
+                    Return False
+                End If
 
                 cell.Connected = True
             Else
