@@ -485,8 +485,8 @@ Friend Class rdColumn
         Else
             If iCommaIdx <> value.LastIndexOf(","c) Then
                 fp = New System.Globalization.NumberFormatInfo() With {
-                    .NumberDecimalSeparator = ",",
-                    .NumberGroupSeparator = "."}
+                    .NumberDecimalSeparator = ".",
+                    .NumberGroupSeparator = ","}
             ElseIf iCommaIdx <> value.Length - 4 Then
                 fp = New System.Globalization.NumberFormatInfo() With {
                     .NumberDecimalSeparator = ",",
