@@ -415,10 +415,10 @@ Public Class rdManager
       End If
     Next
 
+    ' The start paths left Interval at 100 ms, so it is restored from settings before periodic
+    ' refresh begins. The timer starts only if at least one table began loading.
+    Me.RefreshTimer.Interval = ConfigurationHelper.GetAppSettingsInteger("RefreshTimerInterval", DefaultRefreshTimerInterval)
     If loadingStarted Then
-      ' The start paths left Interval at 100 ms, so it is restored from settings before periodic
-      ' refresh begins. The timer starts only if at least one table began loading.
-      Me.RefreshTimer.Interval = ConfigurationHelper.GetAppSettingsInteger("RefreshTimerInterval", DefaultRefreshTimerInterval)
       StartTimer()
     End If
     NotifyPropertyChanged("StartEnabled")
