@@ -120,8 +120,8 @@ Friend Class rdServer
         MaxUpdateRows = ConfigurationHelper.GetAppSettingsInteger(progID & "MaxUpdateRows", -1)
         ' The settings are in milliseconds and the integer division truncates to whole
         ' seconds, so 2500 gives 2 and anything under 1000 gives 0.
-        MinUpdateTime = ConfigurationHelper.GetAppSettingsInteger(progID & "MinUpdateTime", -1) \ 1000
-        MaxUpdateTime = ConfigurationHelper.GetAppSettingsInteger(progID & "MaxUpdateTime", -1) \ 1000
+        MinUpdateTime = ConfigurationHelper.GetAppSettingsInteger(progID & "MinUpdateTime", -1)
+        MaxUpdateTime = ConfigurationHelper.GetAppSettingsInteger(progID & "MaxUpdateTime", -1)
         ' Keys are the ProgID plus a suffix, for example "galtario.rtd" gives
         ' "galtario.rtdIsDynamicCalls".
         IsDynamicCalls = ConfigurationHelper.GetAppSettingsBoolean(progID & "IsDynamicCalls", False)
@@ -132,6 +132,9 @@ Friend Class rdServer
             MaxUpdateRows = -1
             MinUpdateTime = -1
             MaxUpdateTime = -1
+        Else
+            MinUpdateTime \= 1000
+            MaxUpdateTime \= 1000
         End If
 
         Worker = New rdBackground(AddressOf DoWork, AddressOf WorkCompleted)
@@ -164,6 +167,7 @@ Friend Class rdServer
                         End If
                     Next
                 Catch ex As Exception
+                    AppMessage.Add("CreateObject", "CreateObject {0} Exception: {1}", fn, ex.Message)
                 End Try
             End If
         End If
@@ -433,13 +437,15 @@ Friend Class rdServer
         SyncLock CriticalLock
             If RTD Is Nothing Then Return
             Try
-                ' Only a running server is told to terminate. Topics and RTD are left as they
-                ' are.
+                ' Only a running server is told to terminate. Topics are left as they are,
+                ' and RTD is dropped.
                 If Status > 0 Then RTD.ServerTerminate()
 
             Catch ex As Exception
                 ErrorMessage = ex.Message
             End Try
+            Status = 0
+            RTD = Nothing
         End SyncLock
     End Sub
 
