@@ -1083,6 +1083,7 @@ Public Class rdTable
         End If
         ' Terminating drops the cells without unsubscribing them.
         If State = TableState.Terminating Then
+            DoTerminateTable()
             Cells = Nothing
         ElseIf State = TableState.Reconnecting Then
             DoConnectTable()
