@@ -18,7 +18,7 @@ Friend Class rdTopicManager
     Friend Function AddTopic(topic As IRDTopic) As Integer
         If topic Is Nothing Then Return Nothing
 
-        ' Only the ID counter and insertion are done under CriticalLock.
+        ' The ID counter, insertion, removal and clearing are done under CriticalLock.
         SyncLock CriticalLock
             LastTopicID += 1
             topic.TopicID = LastTopicID
@@ -31,7 +31,9 @@ Friend Class rdTopicManager
         Return Topics.TryGetValue(topicID, topic)
     End Function
     Friend Sub RemoveTopic(topicID As Integer)
-        Topics.Remove(topicID)
+        SyncLock CriticalLock
+            Topics.Remove(topicID)
+        End SyncLock
     End Sub
 
     Friend Function GetTopics() As IRDTopic()
@@ -41,11 +43,13 @@ Friend Class rdTopicManager
     Friend Sub ClearTopics()
         ' A snapshot is iterated, and every topic's ID is reset to 0 before the dictionary is
         ' cleared.
-        For Each t In Topics.Values.ToArray()
-            If t Is Nothing Then Continue For
-            t.TopicID = Nothing
-        Next
-        Topics.Clear()
+        SyncLock CriticalLock
+            For Each t In Topics.Values.ToArray()
+                If t Is Nothing Then Continue For
+                t.TopicID = Nothing
+            Next
+            Topics.Clear()
+        End SyncLock
     End Sub
 
 End Class
