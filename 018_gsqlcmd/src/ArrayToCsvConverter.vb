@@ -320,7 +320,7 @@ Public Class ArrayToCsvConverter
                 If (TypeOf o Is String) Then
                     ' Text is a header value
                 ElseIf (TypeOf o Is Double) Then
-                    If (CDbl(o) = CInt(o)) Then
+                    If (CDbl(o) = Math.Truncate(CDbl(o))) Then
                         ' Same size as a year (4 digits) is considered to be a header
                         Select Case CDbl(o).ToString("G", CultureInfo.InvariantCulture).Length
                             Case 1, 2, 4
