@@ -631,7 +631,7 @@ Friend Class CommandLine
 
         ' The match is case-sensitive, so "<META" is not found. content="text/html;
         ' charset=windows-1252" yields "windows-1252".
-        Dim pattern As New Regex("<meta [^<]*?charset=([^""']+)")
+        Dim pattern As New Regex("<meta [^<]*?charset=[""']?([^""']+)")
         Dim m As Match = pattern.Match(text.Substring(0, If(text.Length > 1000, 1000, text.Length)))
         Try
             If m.Success Then Return System.Text.Encoding.GetEncoding(m.Groups(1).Value)
