@@ -97,6 +97,7 @@ Friend NotInheritable Class CommandLineFunctions
 
     ' All the remaining functions need the file to exist
     If Not File.Exists(fileName) Then
+      If Not IsFileExistsFunction(value) Then Return value
       Return Nothing
     End If
 
@@ -133,6 +134,16 @@ Friend NotInheritable Class CommandLineFunctions
     Else
       Return value
     End If
+  End Function
+
+
+  Private Shared Function IsFileExistsFunction(ByVal value As String) As Boolean
+    For Each name As String In New String() {"FileDateTime(", "FileDate(", "FileTime(", _
+        "FileDateTimeUtc(", "FileDateUtc(", "FileTimeUtc(", _
+        "FileDateTimeNyse(", "FileDateNyse(", "FileTimeNyse(", "FileText("}
+      If value.StartsWith(name, StringComparison.OrdinalIgnoreCase) Then Return True
+    Next
+    Return False
   End Function
 
 
