@@ -215,7 +215,7 @@ Public Class CsvReader
                     ' otherwise its first character is field text.
                     If Not inQuote AndAlso (
                         Me.ColumnSeparator.Length <= 1 OrElse
-                        index < Me.Text.Length - Me.ColumnSeparator.Length AndAlso
+                        index <= Me.Text.Length - Me.ColumnSeparator.Length AndAlso
                         Me.Text.Substring(index, Me.ColumnSeparator.Length) = Me.ColumnSeparator) Then
                         Me.CurrentState = CsvReaderState.ColumnEnd
                         Me.ColumnEnd = index
