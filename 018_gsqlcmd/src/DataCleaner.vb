@@ -205,16 +205,16 @@ Friend NotInheritable Class DataCleaner
                 ElseIf String.Equals(s, "nan", StringComparison.Ordinal) Then
                     dataArray(columnIndex, rowIndex) = Nothing
                 ElseIf s.IndexOf(","c) > 0 Then
-                    ' The chosen culture is used only when a comma appears after the first
-                    ' character, so "1,234.5" gives 1234.5 under the comma-group format; other
-                    ' values parse with the invariant culture.
+                    ' Values with a comma after the first character parse with NumberStyles.Any,
+                    ' so "1,234.5" gives 1234.5 under the comma-group format; other values parse
+                    ' with the chosen culture and NumberStyles.Number.
                     Dim d As Double
                     If Double.TryParse(s, System.Globalization.NumberStyles.Any, culture, d) Then
                         dataArray(columnIndex, rowIndex) = d
                     End If
                 Else
                     Dim d As Double
-                    If Double.TryParse(s, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, d) Then
+                    If Double.TryParse(s, System.Globalization.NumberStyles.Number, culture, d) Then
                         dataArray(columnIndex, rowIndex) = d
                     End If
                 End If
