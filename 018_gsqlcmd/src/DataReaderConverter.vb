@@ -72,7 +72,7 @@ Public Class DataReaderToCsvConverter : Implements IDataReaderConverter
                 sb.Append("_RowNum")
                 sb.Append(Me.Separator)
             End If
-            If Not String.IsNullOrEmpty(Me.AddHeader) Then
+            If Not String.IsNullOrEmpty(Me.AddHeader) AndAlso Not Me.SkipHeaderOutput Then
                 sb.Append(Me.AddHeader)
                 sb.Append(Me.Separator)
             End If
@@ -163,9 +163,10 @@ Public Class DataReaderToCsvConverter : Implements IDataReaderConverter
                             tmpVal = "0x" & BitConverter.ToString(CType(tmpVal, Byte())).Replace("-", "")
                         Case "System.DateTime"
                             Dim dateVal As Date = CType(tmpVal, Date)
-                            ' Date-only columns, and any value whose time is midnight, use
-                            ' DateFormat. That falls back to DateTimeFormat when it is empty.
-                            If timeColumn(i) = 1 OrElse dateVal.TimeOfDay = TimeSpan.Zero Then
+                            ' Date-only columns, and any value outside a time-only column whose
+                            ' time is midnight, use DateFormat. That falls back to DateTimeFormat
+                            ' when it is empty.
+                            If timeColumn(i) = 1 OrElse (timeColumn(i) <> 2 AndAlso dateVal.TimeOfDay = TimeSpan.Zero) Then
                                 tmpVal = dateVal.ToString(Me.DateFormat, Globalization.CultureInfo.InvariantCulture)
                             ElseIf timeColumn(i) = 2 OrElse dateVal.Date = Date.MinValue Then
                                 tmpVal = dateVal.ToString(Me.TimeFormat, Globalization.CultureInfo.InvariantCulture)
