@@ -198,11 +198,11 @@ Public Class DataReaderToXmlConverter
 				colEnd(ord) = "</" & Separator & ">"
 			Next
 		Else
-			' In XML mode each column name becomes the element name, so a value is written as
-			' <Name>value</Name> and the Separator value is not used.
+			' In XML mode each column name, encoded as a valid XML name, becomes the element name,
+			' so a value is written as <Name>value</Name> and the Separator value is not used.
 			For ord As Integer = 0 To colCount - 1
-				colStart(ord) = "<" & reader.GetName(ord) & ">"
-				colEnd(ord) = "</" & reader.GetName(ord) & ">"
+				colStart(ord) = "<" & System.Xml.XmlConvert.EncodeLocalName(reader.GetName(ord)) & ">"
+				colEnd(ord) = "</" & System.Xml.XmlConvert.EncodeLocalName(reader.GetName(ord)) & ">"
 			Next
 		End If
 
