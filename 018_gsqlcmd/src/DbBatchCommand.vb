@@ -100,7 +100,8 @@ Public Class DbBatchCommand
 		If _RowCount = 0 Then
 			' Init data
 			ReDim _Data(0 To _Parameters.Count - 1, 0 To _Capacity - 1)
-		ElseIf _RowCount + 1 = _Capacity Then
+		End If
+		If _RowCount + 1 >= _Capacity Then
 			' Growth happens one row before the array is full. For example, with capacity 10 it
 			' grows to 110 when the row count reaches 9.
 			_Capacity += 100
@@ -151,7 +152,7 @@ Public Class DbBatchCommand
 	End Sub
 
 	Public Function GetSqlCommand(row As Integer) As String
-		If row < 0 OrElse row > _Capacity - 1 Then
+		If row < 0 OrElse row > _RowCount - 1 Then
 			Return Nothing
 		End If
 		Dim valueParams As New List(Of String)
