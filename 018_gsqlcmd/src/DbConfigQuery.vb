@@ -50,7 +50,7 @@ Friend NotInheritable Class DbConfigQuery
         Dim query30 As New StringBuilder
         Dim query20 As New StringBuilder
         Dim query50 As StringBuilder = query20
-        Dim count As Integer = 0
+        Dim counts As New Dictionary(Of StringBuilder, Integer)
 
         While dataReader.Read
             If dataReader.IsDBNull(1) OrElse dataReader.IsDBNull(2) Then Continue While
@@ -64,7 +64,10 @@ Friend NotInheritable Class DbConfigQuery
                     query50 = query20
             End Select
 
+            Dim count As Integer = 0
+            counts.TryGetValue(query50, count)
             count += 1
+            counts(query50) = count
 
             If count = 2 Then
                 query50.Insert(0, "(SELECT * FROM ")
