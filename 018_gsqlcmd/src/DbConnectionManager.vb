@@ -60,7 +60,7 @@ Friend NotInheritable Class DbConnectionManager
     ''' This map and Connections are always updated together under ConnectionLock, so every shared
     ''' connection is reachable both by its key and by its object.
     ''' </summary>
-    Private Shared ConnectionsByStrings As New Dictionary(Of String, DbConnection)(StringComparer.OrdinalIgnoreCase)
+    Private Shared ConnectionsByStrings As New Dictionary(Of String, DbConnection)(StringComparer.Ordinal)
 
     Private Shared Connections As New Dictionary(Of DbConnection, ConnectionData)()
 
@@ -106,7 +106,7 @@ Friend NotInheritable Class DbConnectionManager
 
             ' The key uses the connection string as passed in, before timeout and defaults are
             ' added, so callers differing only in timeout share one connection. The null char
-            ' keeps provider name and string apart, and the key is compared without regard to
+            ' keeps provider name and string apart, and the key is compared with regard to
             ' case.
             Dim workingConnectionStringID As String = provider.ProviderName + vbNullChar + connectionString
             Dim workingConnection As DbConnection = Nothing
@@ -390,7 +390,7 @@ Friend NotInheritable Class DbConnectionManager
 
         ' A timeout of -1 leaves the string unchanged. Example: SqlServerNet, "Data Source=x",
         ' timeout 30 gives "Data Source=x;Connection Timeout=30".
-        If connectionTimeout > -1 AndAlso connectionString.IndexOf("Connection Timeout=", StringComparison.OrdinalIgnoreCase) < 0 Then
+        If connectionTimeout > -1 AndAlso connectionString.IndexOf("Connection Timeout=", StringComparison.OrdinalIgnoreCase) < 0 AndAlso connectionString.IndexOf("Connect Timeout=", StringComparison.OrdinalIgnoreCase) < 0 Then
             Select Case provider.ProviderType
                 Case DbProviderType.SqlServerNet
                     connectionString = String.Format(CultureInfo.InvariantCulture, "{0};Connection Timeout={1}", connectionString, connectionTimeout)
@@ -467,9 +467,9 @@ Friend NotInheritable Class DbConnectionManager
     End Function
 
     Private Shared Function CorrectConnectionCertificate(connection As DbConnection) As Boolean
-        ' ";Encrypt=Yes" appears here too, so a certificate failure can also turn encryption off
-        ' when no TrustServerCertificate setting is found.
-        For Each workingString As String In New String() {";TrustServerCertificate=True", ";Encrypt=Yes", ";SSCE:Encrypt Database=True"}
+        ' Only the TrustServerCertificate setting is removed here, so a certificate failure never
+        ' turns encryption off.
+        For Each workingString As String In New String() {";TrustServerCertificate=True"}
             If connection.ConnectionString.IndexOf(workingString, StringComparison.Ordinal) > 0 Then
                 connection.ConnectionString = connection.ConnectionString.Replace(workingString, "")
                 Return True
