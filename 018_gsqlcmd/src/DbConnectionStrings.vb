@@ -708,13 +708,13 @@ Public NotInheritable Class DbConnectionStrings
                 End Select
             Case Else
                 Select Case provider.ProviderType
-                    ' CE .NET decides on the password alone, while CE OLE DB decides on userName
-                    ' but writes only the password.
+                    ' CE .NET and CE OLE DB both decide on the password alone and write only the
+                    ' password.
                     Case DbProviderType.SqlServerCeNet
                         myConnInfo = If(String.IsNullOrEmpty(password), "", _
                                         String.Format(CultureInfo.InvariantCulture, ";Password={0}", password))
                     Case DbProviderType.SqlServerCeOleDb
-                        myConnInfo = If(String.IsNullOrEmpty(userName), "", _
+                        myConnInfo = If(String.IsNullOrEmpty(password), "", _
                                         String.Format(CultureInfo.InvariantCulture, ";SSCE:Database Password={0}", password))
                     Case DbProviderType.DB2Net
                         myConnInfo = If(String.IsNullOrEmpty(userName), ";Integrated Security=SSPI", _
