@@ -66,7 +66,7 @@ Public NotInheritable Class DbDataReaders
         Next
 
         Dim lstatus As LoadOption = LoadOption.OverwriteChanges
-        dt.Load(reader, lstatus)
+        dt.Load(reader, lstatus, AddressOf DbDataReaderLoadHandler)
 
     End Sub
 
