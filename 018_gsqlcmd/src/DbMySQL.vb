@@ -149,9 +149,9 @@ Friend Module DbMySQL
 	Friend Function ParseParamList(ByVal paramList As String) As IList(Of ParameterData)
 		Dim result As New List(Of ParameterData)
 
-		' paramList must not be Nothing. Tabs and carriage returns become spaces because
+		' paramList must not be Nothing. Tabs and line breaks become spaces because
 		' ParseDeclaration splits on spaces.
-		Dim tmp As String = paramList.Trim().Replace(vbCr, " ").Replace(vbCrLf, " ").Replace(vbTab, " ")
+		Dim tmp As String = paramList.Trim().Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " ")
         Dim pos As Integer = 0
         Dim openBracket As Integer = tmp.IndexOf("("c)
         Dim closeBracket As Integer = tmp.IndexOf(")"c)
@@ -163,8 +163,8 @@ Friend Module DbMySQL
                 result.Add(ParseDeclaration(tmp.Substring(pos, comma - pos).Trim(), result.Count + 1))
                 pos = comma + 1
                 comma = tmp.IndexOf(","c, comma + 1)
-                openBracket = tmp.IndexOf("("c, comma + 1)
-                closeBracket = tmp.IndexOf(")"c, comma + 1)
+                openBracket = tmp.IndexOf("("c, pos)
+                closeBracket = tmp.IndexOf(")"c, pos)
 
             ElseIf comma > openBracket AndAlso comma < closeBracket Then
                 comma = tmp.IndexOf(","c, closeBracket + 1)
