@@ -34,10 +34,12 @@ Public Class DbObjectConnection
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ExcelConnectionString"))
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("DatabaseConnectionString"))
                 Else
-                    ' Any other property change invalidates both cached strings, so the next read
-                    ' of ExcelConnectionString or DatabaseConnectionString rebuilds them from
-                    ' current values.
-                    ResetConnectionString()
+                    ' Any other property change, apart from a DatabaseConnectionString notification,
+                    ' invalidates both cached strings, so the next read of ExcelConnectionString or
+                    ' DatabaseConnectionString rebuilds them from current values.
+                    If Not String.Equals(propertyName, "DatabaseConnectionString", StringComparison.Ordinal) Then
+                        ResetConnectionString()
+                    End If
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ExcelConnectionString"))
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("DatabaseConnectionString"))
@@ -45,7 +47,8 @@ Public Class DbObjectConnection
             End If
         Else
             ' Unit Testing
-            If Not Me.ConnectionStringChanging AndAlso Not String.Equals(propertyName, "ExcelConnectionString", StringComparison.Ordinal) Then
+            If Not Me.ConnectionStringChanging AndAlso Not String.Equals(propertyName, "ExcelConnectionString", StringComparison.Ordinal) _
+               AndAlso Not String.Equals(propertyName, "DatabaseConnectionString", StringComparison.Ordinal) Then
                 ' With no listeners attached, the same cache-reset rule still applies, so cached
                 ' strings stay consistent with the properties.
                 ResetConnectionString()
