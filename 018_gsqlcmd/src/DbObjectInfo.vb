@@ -148,7 +148,7 @@ Public Class DbObjectInfo
                 Return ObjectName
             ElseIf ObjectType.IsHttp Then
                 ' cleanup SAP.T000.json?ObjectName=CODE.CODE&$format=json
-                If ObjectName.IndexOf("?"c) > 0 AndAlso ObjectName.IndexOf("http", StringComparison.Ordinal) > 0 Then
+                If ObjectName.IndexOf("?"c) > 0 AndAlso ObjectName.IndexOf("http", StringComparison.Ordinal) <> 0 Then
                     Return ObjectName.Substring(0, ObjectName.IndexOf("?"c))
                 Else
                     Return ObjectName
