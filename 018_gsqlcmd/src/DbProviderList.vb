@@ -145,7 +145,11 @@ Friend NotInheritable Class DbProviderList
         End Select
 
         For i = 1 To subkeys.Length - 1
-            baseKey = baseKey.OpenSubKey(subkeys(i))
+            Dim parentKey As RegistryKey = baseKey
+            baseKey = parentKey.OpenSubKey(subkeys(i))
+            If i > 1 Then
+                parentKey.Close()
+            End If
 
             ' A missing key at any level yields an empty list rather than an exception.
             If baseKey Is Nothing Then
