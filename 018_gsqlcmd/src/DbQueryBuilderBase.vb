@@ -31,15 +31,16 @@ Public Class DbQueryBuilderBase
         If TotalQuery.Length = 0 Then
             Return String.Empty
         End If
+        Dim script As New StringBuilder(TotalQuery.ToString())
         If HasInsertIdentity AndAlso String.IsNullOrEmpty(QueryObject) = False Then
             ' Identity insert is switched on before and off after the whole script, and only
             ' when a target object is set.
-            TotalQuery.Insert(0, String.Format(CultureInfo.InvariantCulture, Server.InsertIdentityOnFormat, QueryObject))
-            TotalQuery.Append(String.Format(CultureInfo.InvariantCulture, Server.InsertIdentityOffFormat, QueryObject))
+            script.Insert(0, String.Format(CultureInfo.InvariantCulture, Server.InsertIdentityOnFormat, QueryObject))
+            script.Append(String.Format(CultureInfo.InvariantCulture, Server.InsertIdentityOffFormat, QueryObject))
         End If
-        ' This edits TotalQuery in place, so a second call wraps and terminates it again.
-        TotalQuery.Append(Server.ScriptGroupTerminator)
-        Return Server.QueryPreamble & TotalQuery.ToString()
+        ' This edits a copy, so TotalQuery stays as it is between calls.
+        script.Append(Server.ScriptGroupTerminator)
+        Return Server.QueryPreamble & script.ToString()
     End Function
 
     ''' <summary>
