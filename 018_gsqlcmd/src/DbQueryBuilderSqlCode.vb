@@ -70,8 +70,9 @@ Public NotInheritable Class DbQueryBuilderSqlCode : Implements IDbQueryBuilderPr
 		' applied.
 		If parameters.Count = 0 Then Return commandText
 
-		Dim sb As New System.Text.StringBuilder(commandText)
+		Dim query As String = commandText
 		Dim value As Object = Nothing
+		Dim sqlValue As String
 		Dim canonicName As String
 
 		For Each parameterFull As String In parameters
@@ -79,13 +80,14 @@ Public NotInheritable Class DbQueryBuilderSqlCode : Implements IDbQueryBuilderPr
 
 			' A missing key and a Nothing value both become the literal NULL.
 			If values.TryGetValue(canonicName, value) AndAlso value IsNot Nothing Then
-				sb = sb.Replace(parameterFull, server.DataTypes.ExcelValueToSqlValueByType(value))
+				sqlValue = server.DataTypes.ExcelValueToSqlValueByType(value)
 			Else
-				sb = sb.Replace(parameterFull, "NULL")
+				sqlValue = "NULL"
 			End If
+			' Whole names only, so a name that is a prefix of another is not replaced inside it.
+			query = Regex.Replace(query, Regex.Escape(parameterFull) & "(?![\w@$#])", Function(m As Match) sqlValue)
 		Next
 
-		Dim query As String = sb.ToString()
 		' replace isnull(null, val) right after null parameters
 		query = DbSqlParser.ReplaceSqlIsNull(query)
 		Return query
