@@ -264,6 +264,7 @@ Public Class DbQueryBuilderTableBase
         Dim insertFieldValues As New StringBuilder()
         Dim merge_onCmd As New StringBuilder()
         Dim whColumn As String = Nothing
+        Dim firstWhColumn As String = Nothing
         Dim hasWhere As Boolean = False
         Dim requireIdentityValue As Boolean = False
 
@@ -341,6 +342,7 @@ Public Class DbQueryBuilderTableBase
 
                 'MERGE WHERE
                 If (field.IsWhereField) Then
+                    If (firstWhColumn Is Nothing) Then firstWhColumn = field.SqlName
                     If (merge_onCmd.Length > 0) Then merge_onCmd.Append(" AND ")
                     If (String.Equals(sqlValue, "NULL", StringComparison.Ordinal)) Then
                         'We proved in first checking that if field is required then query can be executed
@@ -381,7 +383,11 @@ Public Class DbQueryBuilderTableBase
                             End If
                         End If
                         If (update_whCmd.Length > 0) Then update_whCmd.Append(" AND ")
-                        update_whCmd.AppendFormat(CultureInfo.InvariantCulture, "{0} = {1}", .SqlName, sqlValue)
+                        If (isNull) Then
+                            update_whCmd.AppendFormat(CultureInfo.InvariantCulture, "{0} IS NULL", .SqlName)
+                        Else
+                            update_whCmd.AppendFormat(CultureInfo.InvariantCulture, "{0} = {1}", .SqlName, sqlValue)
+                        End If
                     End If
                 End If
 
@@ -397,15 +403,16 @@ Public Class DbQueryBuilderTableBase
         If (Not hasWhere) Then Exit Sub
 
         If (isInsertedByRow) Then
+            If (whColumn Is Nothing) Then whColumn = firstWhColumn
             insertCommand = String.Format(CultureInfo.InvariantCulture, insertCommandFormat, merge_whCmd.ToString(), insertFieldNames.ToString(), insertFieldValues.ToString(), merge_onCmd.ToString(), whColumn)
         Else
             ' Without by-row insert only this row's SELECT is returned, for use as the row source
             ' {0}.
             insertCommand = merge_whCmd.ToString()
         End If
-        ' The update is dropped when an identity WHERE field is NULL in this row, or when no
-        ' update template was made.
-        If Not String.IsNullOrEmpty(updateCommandFormat) AndAlso Not requireIdentityValue Then
+        ' The update is dropped when an identity WHERE field is NULL in this row, when the row
+        ' has nothing to set, or when no update template was made.
+        If Not String.IsNullOrEmpty(updateCommandFormat) AndAlso Not requireIdentityValue AndAlso update_setCmd.Length > 0 Then
             If (isUpdatedByRow) Then updateCommand = String.Format(CultureInfo.InvariantCulture, updateCommandFormat, update_setCmd.ToString(), update_whCmd.ToString())
         End If
     End Sub
