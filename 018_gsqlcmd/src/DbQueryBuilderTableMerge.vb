@@ -242,7 +242,9 @@ Public Class DbQueryBuilderTableMerge
         Next FieldIndex
 
         ' The update template takes the set list as {0} and the where list as {1}.
-        Me.UpdateBatchCommand.SqlCommandFormat = String.Format(CultureInfo.InvariantCulture, Me.UpdateCommandFormat, SetCommandFormat.ToString(), WhereCommandFormat.ToString())
+        If Not String.IsNullOrEmpty(Me.UpdateCommandFormat) Then
+            Me.UpdateBatchCommand.SqlCommandFormat = String.Format(CultureInfo.InvariantCulture, Me.UpdateCommandFormat, SetCommandFormat.ToString(), WhereCommandFormat.ToString())
+        End If
     End Sub
 
     Public Overloads Function Query() As String Implements IDbQueryBuilder.Query
@@ -335,7 +337,7 @@ Public Class DbQueryBuilderTableMerge
         ' 101, 201 and so on, before the current row is added. With 1 it never writes early, and 0
         ' makes Mod throw.
         If Me.TotalCount Mod Me.GroupSize = 1 AndAlso Me.TotalCount > 1 Then
-            If Not Me.IsUpdatedByRow Then
+            If Not Me.IsUpdatedByRow AndAlso Not String.IsNullOrEmpty(Me.UpdateCommandFormat) Then
                 Me.TotalQuery.AppendFormat(CultureInfo.InvariantCulture, Me.UpdateCommandFormat, Me.SelectSQL.ToString())
             End If
             Me.TotalQuery.Append(Me.Server.ScriptGroupTerminator)
