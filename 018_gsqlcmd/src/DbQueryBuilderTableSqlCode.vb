@@ -93,7 +93,7 @@ Public Class DbQueryBuilderTableSqlCode : Implements IDbQueryBuilderTableProcedu
 				End If
 
 				' remove unused constant parameters
-				Me.CommandText = Me.CommandText.Replace(parameterNames(i), sqlValue)
+				Me.CommandText = Regex.Replace(Me.CommandText, Regex.Escape(parameterNames(i)) & "(?![\w@$#])", Function(m As Match) sqlValue)
 			End If
 		Next
 	End Sub
