@@ -66,8 +66,8 @@ Public Class DbServerDB2
             ElseIf field.IsPrimaryKey Then
                 sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, "    ""{0}"" {1} NOT NULL,", field.FieldName, field.DataType))
             Else
-                ' Every column line ends with a comma. The constraint line always follows, so
-                ' the last comma stays valid.
+                ' Every column line ends with a comma. The constraint line follows when there is
+                ' a key; otherwise the last comma is removed below.
                 sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, "    ""{0}"" {1},", field.FieldName, field.DataType))
             End If
 
@@ -82,7 +82,14 @@ Public Class DbServerDB2
 
         ' The constraint is named from the table alone. Table ORDERS gives PK_ORDERS in any
         ' schema.
-        sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, " CONSTRAINT ""PK_{0}"" PRIMARY KEY ({1})", name, primarykeys.ToString()))
+        If primarykeys.Length > 0 Then
+            sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, " CONSTRAINT ""PK_{0}"" PRIMARY KEY ({1})", name, primarykeys.ToString()))
+        Else
+            Dim tail As String = "," & Environment.NewLine
+            If sqls.Length >= tail.Length AndAlso sqls.ToString(sqls.Length - tail.Length, tail.Length) = tail Then
+                sqls.Remove(sqls.Length - tail.Length, 1)
+            End If
+        End If
 
         sqls.AppendLine(");")
         sqls.AppendLine()
