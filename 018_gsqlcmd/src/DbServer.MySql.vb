@@ -83,9 +83,16 @@ Public Class DbServerMySQL
             End If
         Next
 
-        ' The unnamed key line always follows the column lines and makes their trailing commas
-        ' valid.
-        sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", primarykeys.ToString()))
+        ' When there is a key, the unnamed key line follows the column lines and makes their
+        ' trailing commas valid. Without a key, the last trailing comma is removed.
+        If primarykeys.Length > 0 Then
+            sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", primarykeys.ToString()))
+        Else
+            Dim lastComma As Integer = sqls.Length - Environment.NewLine.Length - 1
+            If lastComma >= 0 AndAlso sqls.Chars(lastComma) = ","c Then
+                sqls.Remove(lastComma, 1)
+            End If
+        End If
         sqls.AppendLine(");")
         sqls.AppendLine()
 
