@@ -68,9 +68,13 @@ Public Class DbServerPostgreSQL
          End If
       Next
 
-      ' Every column line above ends with a comma, and this clause is always written last so the
-      ' column list has no trailing comma.
-      ddl.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", pk.ToString)) ' field names
+      ' Every column line above ends with a comma. When there is a key, this clause is written last
+      ' so the column list has no trailing comma; otherwise the last column's comma is removed.
+      If pk.Length > 0 Then
+         ddl.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", pk.ToString)) ' field names
+      ElseIf ddl.ToString.EndsWith("," & Environment.NewLine, StringComparison.Ordinal) Then
+         ddl.Remove(ddl.Length - Environment.NewLine.Length - 1, 1)
+      End If
       ddl.AppendLine(");")
       ddl.AppendLine()
       ddl.AppendLine(String.Format(CultureInfo.InvariantCulture, "-- print Table {0}.{1} has been created;", schema, name))
