@@ -35,8 +35,8 @@ Public Class DbServerNuoDB
         s.AppendLine(String.Format(CultureInfo.InvariantCulture, "CREATE TABLE ""{0}"".""{1}"" (", schema, name))
 
         Dim peDef As String = Nothing
-        ' Every column line ends with a comma because the PRIMARY KEY clause always follows
-        ' it.
+        ' Every column line ends with a comma. The last one is dropped below when no PRIMARY
+        ' KEY clause follows it.
         For Each fi As IDbCreateTableFieldInfo In fields
             If Not String.IsNullOrEmpty(fi.FieldName) Then
                 ' Identity wins over row-guid and primary key when writing the column. All
@@ -63,7 +63,14 @@ Public Class DbServerNuoDB
             End If
         Next
 
-        s.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", peSql.ToString()))
+        If peSql.Length > 0 Then
+            s.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", peSql.ToString()))
+        Else
+            Dim trimAt As Integer = s.Length - Environment.NewLine.Length - 1
+            If trimAt >= 0 AndAlso s(trimAt) = ","c Then
+                s.Remove(trimAt, 1)
+            End If
+        End If
         s.AppendLine(");")
         s.AppendLine()
         s.AppendLine(String.Format(CultureInfo.InvariantCulture, "-- print Table {0}.{1} has been created;", schema, name))
@@ -170,7 +177,7 @@ Public Class DbServerNuoDB
         DataTypes.AddDataType("date", DbExcelType.DateType, System.Data.DbType.Date, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd")
 
         DataTypes.AddDataType("timestamp", DbExcelType.DateTimeType, System.Data.DbType.DateTime, "{0}({3})", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd HH:mm:ss")
-        DataTypes.AddDataType("timestamp{6}", DbExcelType.DateTimeType, System.Data.DbType.DateTime, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd HH:mm:ss")
+        DataTypes.AddDataType("timestamp(6)", DbExcelType.DateTimeType, System.Data.DbType.DateTime, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd HH:mm:ss")
         ' Timestamps with a given precision are read as text, like the time variants above.
         DataTypes.AddDataType("timestamp(1)", DbExcelType.DateTimeType, System.Data.DbType.DateTime, "{0}", "CAST(""{0}"" AS VARCHAR(255)) AS ""{0}""", True, "'{0}'", "yyyy-MM-dd HH:mm:ss.fffffff")
         DataTypes.AddDataType("timestamp(2)", DbExcelType.DateTimeType, System.Data.DbType.DateTime, "{0}", "CAST(""{0}"" AS VARCHAR(255)) AS ""{0}""", True, "'{0}'", "yyyy-MM-dd HH:mm:ss.fffffff")
