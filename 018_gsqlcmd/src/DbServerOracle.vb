@@ -59,7 +59,16 @@ Public Class DbServerOracle
 			End If
 		Next
 		' The constraint name is PK_ plus the table name, without the schema.
-		codeBuilder.AppendLine(String.Format(CultureInfo.InvariantCulture, " CONSTRAINT ""PK_{0}"" PRIMARY KEY ({1})", name, primaryKeyBuilder.ToString()))
+		If primaryKeyBuilder.Length > 0 Then
+			codeBuilder.AppendLine(String.Format(CultureInfo.InvariantCulture, " CONSTRAINT ""PK_{0}"" PRIMARY KEY ({1})", name, primaryKeyBuilder.ToString()))
+		Else
+			' Without key columns there is no constraint, so the comma after the last column goes.
+			Dim lineEnd As String = "," & Environment.NewLine
+			If codeBuilder.ToString().EndsWith(lineEnd, StringComparison.Ordinal) Then
+				codeBuilder.Length -= lineEnd.Length
+				codeBuilder.AppendLine()
+			End If
+		End If
 		codeBuilder.AppendLine(");")
 		codeBuilder.AppendLine()
 		codeBuilder.AppendLine(String.Format(CultureInfo.InvariantCulture, "prompt Table {0}.{1} has been created", schema, name))
@@ -194,7 +203,7 @@ Public Class DbServerOracle
 
 		ColumnNameFormat = """{0}"""
 
-		DataTypes.AddDataType("FLOAT", DbExcelType.DoubleType, DbType.Single, "{0}", ColumnNameFormat, True, "{0}", "G")
+		DataTypes.AddDataType("FLOAT", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", "G")
 		DataTypes.AddDataType("BINARY_FLOAT", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", "G")
 		DataTypes.AddDataType("BINARY_DOUBLE", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", "G")
 		DataTypes.AddDataType("NUMBER", DbExcelType.DoubleType, DbType.Decimal, "{0}({2},{3})", ColumnNameFormat, True, "{0}", "G")
@@ -268,7 +277,7 @@ Public Class DbServerOracle
 		DataTypes.AddDataType("INTERVAL YEAR(9) TO MONTH", DbExcelType.StringType, DbType.Object, "{0}", ColumnNameFormat, True, "'{0}'")
 		DataTypes.AddDataType("REF CURSOR", DbExcelType.RefCursor, DbType.Object, "{0}", ColumnNameFormat, False, "'{0}'")
 		DataTypes.AddDataType("BLOB", DbExcelType.ImageType, DbType.Binary, "{0}")
-		DataTypes.AddDataType("LANG RAW", DbExcelType.NotSupported, DbType.Binary, "{0}")
+		DataTypes.AddDataType("LONG RAW", DbExcelType.NotSupported, DbType.Binary, "{0}")
 		DataTypes.AddDataType("BFILE", DbExcelType.NotSupported, DbType.Object, "{0}")
 		DataTypes.AddDataType("INTERVAL DAY TO SECOND", DbExcelType.NotSupported, DbType.Object, "{0}")
 	End Sub
