@@ -59,10 +59,12 @@ Public Class DbServerSqlServer
         Next
         ' Every column line ends in a comma, so the clustered key must come last. Schema dbo
         ' and table Items give [PK_Items_dbo].
-        sql.AppendFormat("  CONSTRAINT [PK_{1}_{0}] PRIMARY KEY CLUSTERED", schema, name)
-        sql.AppendLine(" (")
-        sql.AppendLine(pk.ToString)
-        sql.AppendLine("  )")
+        If pk.Length > 0 Then
+            sql.AppendFormat("  CONSTRAINT [PK_{1}_{0}] PRIMARY KEY CLUSTERED", schema, name)
+            sql.AppendLine(" (")
+            sql.AppendLine(pk.ToString)
+            sql.AppendLine("  )")
+        End If
         sql.AppendLine(")")
 
         ' The table must exist before the ALTER TABLE below runs, so the CREATE TABLE batch is
@@ -98,7 +100,7 @@ Public Class DbServerSqlServer
         Me.IsPasswordRequired = True
         Me.IsServerNameCaseSensitive = False
         Me.IsSqlDB = True
-        Me.IsStoredProcedureSupported = False
+        Me.IsStoredProcedureSupported = True
         Me.IsSchemaRequired = True
         Me.IsSchemaSupported = True
         Me.IsDatabaseObjectInUppercase = False
