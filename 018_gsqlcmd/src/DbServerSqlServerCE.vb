@@ -52,10 +52,17 @@ Public Class DbServerSqlServerCE
         Next
         ' Every column line ends in a comma, so the key constraint must come last in the
         ' column list.
-        sql.AppendFormat(" CONSTRAINT [PK_{0}] PRIMARY KEY", name).AppendLine()
-        sql.AppendLine(" (")
-        sql.AppendLine(pk.ToString)
-        sql.AppendLine(" )")
+        ' Without key fields no constraint is written and the comma after the last column
+        ' is dropped.
+        If pk.Length > 0 Then
+            sql.AppendFormat(" CONSTRAINT [PK_{0}] PRIMARY KEY", name).AppendLine()
+            sql.AppendLine(" (")
+            sql.AppendLine(pk.ToString)
+            sql.AppendLine(" )")
+        Else
+            Dim tail As String = "," & Environment.NewLine
+            If sql.ToString.EndsWith(tail, StringComparison.Ordinal) Then sql.Remove(sql.Length - tail.Length, 1)
+        End If
         sql.AppendLine(");")
         sql.AppendLine()
         sql.AppendFormat("-- print Table [{0}] has been created;", name).AppendLine()
@@ -101,13 +108,13 @@ Public Class DbServerSqlServerCE
         Me.ExecuteProcedureFormat = ""
         Me.ScriptBatchTerminator = ";"
         Me.ScriptPrintCommand = "-- print"
-        ' Each generated row statement and each IDENTITY_INSERT switch is followed by its own
-        ' GO line.
-        Me.InsertRowFormat = "INSERT INTO {0} ({1}) VALUES ({2});" & vbCrLf & "GO" & vbCrLf
-        Me.UpdateRowFormat = "UPDATE {0} SET {1} WHERE {2};" & vbCrLf & "GO" & vbCrLf
-        Me.DeleteRowFormat = "DELETE FROM {0} WHERE {1};" & vbCrLf & "GO" & vbCrLf
-        Me.InsertIdentityOnFormat = "SET IDENTITY_INSERT {0} ON;" & vbCrLf & "GO" & vbCrLf
-        Me.InsertIdentityOffFormat = "SET IDENTITY_INSERT {0} OFF;" & vbCrLf & "GO" & vbCrLf
+        ' Each generated row statement and each IDENTITY_INSERT switch ends with its own
+        ' ";" batch terminator.
+        Me.InsertRowFormat = "INSERT INTO {0} ({1}) VALUES ({2});" & vbCrLf
+        Me.UpdateRowFormat = "UPDATE {0} SET {1} WHERE {2};" & vbCrLf
+        Me.DeleteRowFormat = "DELETE FROM {0} WHERE {1};" & vbCrLf
+        Me.InsertIdentityOnFormat = "SET IDENTITY_INSERT {0} ON;" & vbCrLf
+        Me.InsertIdentityOffFormat = "SET IDENTITY_INSERT {0} OFF;" & vbCrLf
         Me.PrintTotalFormat = "-- print Processed {0} total records" & vbCrLf
         Me.InformationSchemaObjectParameterFormatString = "'{0}' AS SPECIFIC_SCHEMA, '{1}' AS SPECIFIC_NAME, {2} AS ORDINAL_POSITION, '{3}' AS PARAMETER_NAME, '{4}' AS DATA_TYPE"
         Me.IsCommandTimeoutSupported = False
