@@ -230,6 +230,7 @@ Public NotInheritable Class DbSqlConnect
 
         Try
             Dim currentConnection As DbConnection = Nothing
+            Dim restoreUseTransaction As Boolean = False
             Try
                 ' True when the caller supplies no handler.
                 Dim removeInfoMessageHandler As Boolean = infoMessageHandler Is Nothing
@@ -254,17 +255,17 @@ Public NotInheritable Class DbSqlConnect
 
                         'Prepare commands
                         Dim commands As IList(Of DbExecuteCommand) = PrepareCommands(provider, query, batchCommands)
-                        If commands Is Nothing OrElse commands.Count = 0 Then
+                        If (commands Is Nothing OrElse commands.Count = 0) AndAlso (batchCommands Is Nothing OrElse batchCommands.Count = 0) Then
                             Return
                         End If
 
                         ' Oracle: if the only command is "commit", then the use of a transaction has to be avoided (it would result
                         ' in an error like "Client does not participate in distributed transaction" when the transaction is committed).
-                        If UseTransaction AndAlso commands.Count = 1 AndAlso commands(0).CommandText.EndsWith("COMMIT", StringComparison.OrdinalIgnoreCase) Then
-                            ' This assigns the shared property, so transactions stay off for every
-                            ' later call in the process until a caller sets UseTransaction back to
-                            ' True.
+                        If UseTransaction AndAlso commands IsNot Nothing AndAlso commands.Count = 1 AndAlso commands(0).CommandText.EndsWith("COMMIT", StringComparison.OrdinalIgnoreCase) Then
+                            ' This assigns the shared property for the rest of this call. The
+                            ' Finally below sets it back to True.
                             UseTransaction = False
+                            restoreUseTransaction = True
                         End If
 
                         ' This timing covers only opening the connection. The log line is written
@@ -321,6 +322,7 @@ Public NotInheritable Class DbSqlConnect
 
             Finally
                 ' This runs on every path, including the early Returns and exceptions.
+                If restoreUseTransaction Then UseTransaction = True
                 DbConnectionManager.CloseConnection(currentConnection)
             End Try
 
