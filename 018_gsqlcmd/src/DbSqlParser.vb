@@ -141,7 +141,7 @@ Public NotInheritable Class DbSqlParser
                         If prefix.IndexOf(quote, StringComparison.Ordinal) >= 0 Then
                             foundQuote = True
                             Dim prefix2 As String = prefix.Replace(quote, "")
-                            If quote = "[" Then quote = prefix2.Replace("]", "")
+                            If quote = "[" Then prefix2 = prefix2.Replace("]", "")
                             If (prefix.Length - prefix2.Length) Mod 2 = 0 Then
                                 from = -1
                             Else
@@ -521,6 +521,7 @@ Public NotInheritable Class DbSqlParser
         If s.IndexOf("["c) < p AndAlso s.IndexOf("]"c) > p Then
             p = s.IndexOf(" "c, s.IndexOf("]"c))
         End If
+        If p < 0 Then Exit Sub
 
         s = s.Substring(p + 1).TrimStart()
         If s.Length = 0 Then Exit Sub
@@ -657,7 +658,7 @@ Public NotInheritable Class DbSqlParser
                 If field.StartsWith("[", StringComparison.Ordinal) OrElse field.StartsWith("""", StringComparison.Ordinal) OrElse field.StartsWith("`", StringComparison.Ordinal) Then
                     field = field.Substring(1, field.Length - 2)
                 End If
-                values.Add(field, cmp & p.Substring(r + rValue).Trim())
+                values(field) = cmp & p.Substring(r + rValue).Trim()
             End If
             p = Nothing
         Next
