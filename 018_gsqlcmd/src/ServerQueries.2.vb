@@ -492,7 +492,7 @@ Friend Class DbServerQueriesSqlServerCE
         Return My.Resources.ServerQueries.SqlCeGetQueryForQueryList
     End Function 'GetQueryForQueryList
     Public Function GetQueryForQueryListTranslated() As String Implements IDbServerQueries.GetQueryForQueryListTranslated
-        Return My.Resources.ServerQueries.GetQueryForQueryListTranslated
+        Return My.Resources.ServerQueries.SqlCeGetQueryForQueryListTranslated
     End Function 'GetQueryForQueryListTranslated
 
     ''' <summary>

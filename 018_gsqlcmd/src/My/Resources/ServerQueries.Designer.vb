@@ -465,11 +465,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up the query text GetQueryForQueryListTranslated.
+        '''  Looks up the query text SqlCeGetQueryForQueryListTranslated.
         '''</summary>
-        Friend Shared ReadOnly Property GetQueryForQueryListTranslated() As String
+        Friend Shared ReadOnly Property SqlCeGetQueryForQueryListTranslated() As String
             Get
-                Return ResourceManager.GetString("GetQueryForQueryListTranslated", resourceCulture)
+                Return ResourceManager.GetString("SqlCeGetQueryForQueryListTranslated", resourceCulture)
             End Get
         End Property
         
