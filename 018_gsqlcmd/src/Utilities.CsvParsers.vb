@@ -83,7 +83,7 @@ Public Class ParserCsv
         Else
             ' CRLF must be tried before CR and LF, since both occur inside it.
             For Each separator As String In {vbCrLf, vbCr, vbLf}
-                If text.IndexOf(separator, StringComparison.Ordinal) > 0 Then Return separator
+                If text.IndexOf(separator, StringComparison.Ordinal) >= 0 Then Return separator
             Next
             Return Nothing
         End If
