@@ -281,7 +281,7 @@ Friend Class AuthDataOAuth2
         Dim accessTokenIndex = url.IndexOf(term, StringComparison.OrdinalIgnoreCase)
         If (accessTokenIndex >= 0) Then
             Dim token = url.Substring(accessTokenIndex + term.Length)
-            If token.IndexOf("&"c) > 0 Then
+            If token.IndexOf("&"c) >= 0 Then
                 token = token.Substring(0, token.IndexOf("&"c))
             End If
             Return token
