@@ -165,7 +165,13 @@ Friend NotInheritable Class Discoverer
             While (path.Length >= host.Length)
                 If (Not TestedServiceUrlsByServiceDocument.Contains(path)) Then
                     'checking whether the service document exists. The request may be redirected to a login page.
-                    Dim statusCode = GetUrlResponseText(path, accept, Nothing, 5000, responseText, False)
+                    Dim statusCode As Integer
+                    Try
+                        statusCode = GetUrlResponseText(path, accept, Nothing, 5000, responseText, False)
+                    Catch ex As ArgumentException
+                        responseText = Nothing
+                        statusCode = CInt(HttpStatusCode.UnsupportedMediaType)
+                    End Try
                     'Records the path if service document is found
                     If (statusCode = 200 AndAlso responseText IsNot Nothing) Then
                         'Service document starts with {"odata.metadata":...} (for application/json and application/json;odata=verbose)
