@@ -212,6 +212,8 @@ Imports System.Globalization
                     errorCode = CType(CallByName(ex, "NativeError", CallType.Get), Integer)
                 Catch e As ArgumentException
                     Return False
+                Catch e As MissingMemberException
+                    Return False
                 End Try
                 ' Reference: http://technet.microsoft.com/en-us/library/cc645603.aspx
                 If errorCode = 25016 Then ' Return True for a primary key violation or a unique index violation
@@ -234,6 +236,8 @@ Imports System.Globalization
                 Try
                     errorCode = CType(CallByName(ex, "Number", CallType.Get), Integer)
                 Catch e As ArgumentException
+                    Return False
+                Catch e As MissingMemberException
                     Return False
                 End Try
                 ' Reference: http://dev.mysql.com/doc/refman/5.5/en/error-messages-server.html
@@ -267,7 +271,12 @@ Imports System.Globalization
                 ' The code is a five-character SQLSTATE string, not an integer.
                 ' Current Npgsql throws its subclass PostgresException for server errors.
                 If exType = "Npgsql.NpgsqlException" OrElse exType = "Npgsql.PostgresException" Then
-                    Dim code As String = CStr(CallByName(ex, "Code", CallType.Get))
+                    Dim code As String = Nothing
+                    Try
+                        code = CStr(CallByName(ex, "Code", CallType.Get))
+                    Catch e As MissingMemberException
+                        Return False
+                    End Try
                     If code = "23505" Then ' Return True for a primary key violation or a unique index violation
                         Return True
                     End If
