@@ -43,18 +43,18 @@ Friend NotInheritable Class OAuthBase
 
         Dim result As New StringBuilder()
 
-        ' Checks every character in the specified string and take action based on it
-        For Each symbol As Char In value
-            ' Characters in UnreservedChars pass through unchanged. Every other character becomes
-            ' "%" plus its character code in uppercase hex, so a space gives "%20" and "/" gives
+        ' Checks every UTF-8 byte of the specified string and take action based on it
+        For Each symbol As Byte In Encoding.UTF8.GetBytes(value)
+            ' Characters in UnreservedChars pass through unchanged. Every other byte becomes
+            ' "%" plus its code in uppercase hex, so a space gives "%20" and "/" gives
             ' "%2F".
-            If UnreservedChars.IndexOf(symbol) <> -1 Then
+            If UnreservedChars.IndexOf(ChrW(symbol)) <> -1 Then
                 ' The character is an unreserved character, no encoding is needed.
-                result.Append(symbol)
+                result.Append(ChrW(symbol))
             Else
-                ' The character is a normal character, it will be encoded as its hexadecimal character code
+                ' The byte is part of a normal character, it will be encoded as its hexadecimal code
                 result.Append("%" + [String].Format(CultureInfo.InvariantCulture, "{0:X2}", _
-                                                     Convert.ToInt32(symbol)))
+                                                     symbol))
             End If
         Next
 
@@ -153,11 +153,10 @@ Friend NotInheritable Class OAuthBase
         ' Every entry was written with a leading "&", and this drops the first one.
         result.Remove(0, 1)
 
-        ' Sorts the parameters. The sort order differs from the one proposed in the protocol
-        ' but makes no difference in the computed signature. But it increases the chances
-        ' of hitting a cache in any proxy server in the path.
+        ' Sorts the parameters by name and then by value in byte order, as the protocol
+        ' requires: the server signs them in that order.
         Dim unsortedParameters() As String = result.ToString().Split("&"c)
-        Array.Sort(unsortedParameters)
+        Array.Sort(unsortedParameters, AddressOf CompareParameters)
 
         normalizedParameters = [String].Join("&", unsortedParameters)
 
@@ -172,6 +171,18 @@ Friend NotInheritable Class OAuthBase
         signatureBase.AppendFormat("{0}", UrlEncode(normalizedParameters))
 
         Return signatureBase.ToString()
+    End Function
+
+    Private Shared Function CompareParameters(x As String, y As String) As Integer
+        Dim xEq = x.IndexOf("="c)
+        Dim yEq = y.IndexOf("="c)
+        Dim xName = If(xEq < 0, x, x.Substring(0, xEq))
+        Dim yName = If(yEq < 0, y, y.Substring(0, yEq))
+        Dim result = String.CompareOrdinal(xName, yName)
+        If result <> 0 Then
+            Return result
+        End If
+        Return String.CompareOrdinal(If(xEq < 0, String.Empty, x.Substring(xEq + 1)), If(yEq < 0, String.Empty, y.Substring(yEq + 1)))
     End Function
 
     ''' <summary>
