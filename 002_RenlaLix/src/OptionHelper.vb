@@ -20,7 +20,11 @@ Public Class OptionHelper
                 If Not Double.TryParse(keys(1), NumberStyles.Float, CultureInfo.InvariantCulture, d) Then
                     Return
                 End If
-                expDate = Date.FromOADate(d)
+                Try
+                    expDate = Date.FromOADate(d)
+                Catch ex As ArgumentException
+                    Return
+                End Try
             End If
 
             If String.Equals(keys(3), "C", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(keys(3), "CALL", StringComparison.OrdinalIgnoreCase) Then
