@@ -147,7 +147,7 @@ Friend NotInheritable Class JsonHelper
 
     ''' <summary>
     ''' Builds nested Dictionary and List(Of Object) values. Leaves stay raw token strings,
-    ''' including quotes and whitespace, and are not typed.
+    ''' including quotes, and are not typed.
     ''' </summary>
     Friend Shared Function ParseJson(json As String) As Object
         If String.IsNullOrEmpty(json) Then Return Nothing
@@ -170,7 +170,7 @@ Friend NotInheritable Class JsonHelper
                         valueStart = ii + 1
                     Case ","c, "]"c, "}"c
                         If valueStart > 0 Then
-                            currentValue = json.Substring(valueStart, ii - valueStart)
+                            currentValue = json.Substring(valueStart, ii - valueStart).Trim
                             If TypeOf (items(items.Count - 1)) Is IDictionary(Of String, Object) Then
                                 CType(items(items.Count - 1), IDictionary(Of String, Object))(currentKey) = currentValue
                             ElseIf TypeOf (items(items.Count - 1)) Is List(Of Object) Then
