@@ -16,10 +16,8 @@ Friend Class ProviderHelper
         If values.Count = 0 Then
             If Not DeletedDataFiles.Contains(fileName) Then
                 Try
-                    File.Delete(fileName)
-                    ' The file is marked only after a successful delete, so a failed delete is
-                    ' tried again on the next empty result while -10 is still returned.
                     DeletedDataFiles.Add(fileName)
+                    File.Delete(fileName)
                 Catch ex As Exception
                     'error while deleting outdated data file
                 End Try

@@ -146,13 +146,12 @@ Public Class GoogleFinanceOptions
         End Select
 
         ' The chain lacks the section for this type. The first time, the file is deleted and -10
-        ' is returned. If the deletion was already recorded, only static values are returned. A
-        ' failed delete is not recorded, so it is retried on the next call.
+        ' is returned. If the deletion was already recorded, only static values are returned.
         If startIndex < 0 Then
             If Not DeletedDataFiles.Contains(fileName) Then
                 Try
-                    File.Delete(fileName)
                     DeletedDataFiles.Add(fileName)
+                    File.Delete(fileName)
                 Catch ex As Exception
                 End Try
                 Return -10

@@ -137,13 +137,12 @@ Public Class YahooFinanceFinancials
             End If
 
             ' Fewer than five values, Symbol included, counts as a bad download. The first time,
-            ' the file is deleted and -10 asks for a new download; a repeat is marked static. A
-            ' failed delete is ignored and still returns -10.
+            ' the file is deleted and -10 asks for a new download; a repeat is marked static.
             If values.Count < 5 Then
                 If Not DeletedDataFiles.Contains(fileName) Then
                     Try
-                        System.IO.File.Delete(fileName)
                         DeletedDataFiles.Add(fileName)
+                        System.IO.File.Delete(fileName)
                     Catch ex As Exception
 
                     End Try

@@ -238,8 +238,8 @@ internal class ProviderHelper
         }
         try
         {
-            File.Delete(fileName);
             DeletedDataFiles.Add(fileName);
+            File.Delete(fileName);
         }
         catch (Exception ex)
         {

@@ -179,8 +179,8 @@ namespace RenlaLix {
                     if (!DeletedDataFiles.Contains(fileName)) {
 
                         try {
-                            File.Delete(fileName);
                             DeletedDataFiles.Add(fileName);
+                            File.Delete(fileName);
                         }
                         catch (Exception) {
                         }
@@ -206,8 +206,8 @@ namespace RenlaLix {
 
                 if (!DeletedDataFiles.Contains(fileName)) {
                     try {
-                        File.Delete(fileName);                       
                         DeletedDataFiles.Add(fileName);
+                        File.Delete(fileName);                       
                     }
                     catch (Exception) {
                     }

@@ -153,13 +153,12 @@ Public Class GoogleFinanceFinancials
       End If
 
       ' The first short result for a file deletes it and returns -10. A second short result for
-      ' the same name gives up. If the delete fails, the name is not marked, so the next call
-      ' tries again.
+      ' the same name gives up.
       If values.Count < 5 Then
         If Not DeletedDataFiles.Contains(fileName) Then
           Try
-            File.Delete(fileName)
             DeletedDataFiles.Add(fileName)
+            File.Delete(fileName)
           Catch ex As Exception
           End Try
 

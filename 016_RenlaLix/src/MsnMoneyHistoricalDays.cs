@@ -244,8 +244,8 @@ namespace RenlaLix
                                 {
                                     try
                                     {
-                                        File.Delete(fileName);
                                         DeletedDataFiles.Add(fileName);
+                                        File.Delete(fileName);
                                     }
                                     catch (Exception ex)
                                     {
