@@ -195,7 +195,7 @@ Friend Class ProviderHelper
             Return Nothing
         ElseIf Double.TryParse(value, NumberStyles.Number Or NumberStyles.AllowExponent, CultureInfo.InvariantCulture, number) Then
             Return number
-        ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Float, CultureInfo.InvariantCulture, number) Then
+        ElseIf Double.TryParse(value.Replace("%", ""), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, number) Then
             Return number / 100
         Else
             Return value
