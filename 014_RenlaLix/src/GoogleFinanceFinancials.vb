@@ -322,8 +322,8 @@ Public Class GoogleFinanceFinancials
       End If
 
       ' Tags are matched on their first four characters, so "<tab" catches table but not tbody,
-      ' and "<thead" matches nothing. A "<" within the last three characters throws.
-      Dim tagName As String = text.Substring(index, 4).ToLowerInvariant()
+      ' and "<thead" matches nothing.
+      Dim tagName As String = text.Substring(index, Math.Min(4, text.Length - index)).ToLowerInvariant()
       Select Case tagName
         Case "<td ", "<td>", "<th ", "<th>"
           cellValue.Clear()
