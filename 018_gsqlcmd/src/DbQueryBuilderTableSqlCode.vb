@@ -120,7 +120,7 @@ Public Class DbQueryBuilderTableSqlCode : Implements IDbQueryBuilderTableProcedu
 						value = Me.Server.DataTypes.ExcelValueToSqlValueByType(data(row, .TableColumn))
 					End If
 				End If
-				sql = sql.Replace(.Name, value)
+				sql = Regex.Replace(sql, Regex.Escape(.Name) & "(?![\w@$#])", Function(m As Match) value)
 			End With
 		Next
 
