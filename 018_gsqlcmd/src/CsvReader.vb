@@ -167,7 +167,7 @@ Public Class CsvReader
             Dim v As String = value.Trim()
             If v = "" OrElse v = QuotedDelimiter Then
                 v = Nothing
-            ElseIf v.StartsWith(CStr(StringDelimiter), StringComparison.Ordinal) AndAlso
+            ElseIf v.Length > 1 AndAlso v.StartsWith(CStr(StringDelimiter), StringComparison.Ordinal) AndAlso
                 v.EndsWith(CStr(StringDelimiter), StringComparison.Ordinal) Then
                 v = v.Substring(1, v.Length - 2)
                 v = v.Replace(QuotedDelimiter, CStr(StringDelimiter))
