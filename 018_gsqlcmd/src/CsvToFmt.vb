@@ -59,7 +59,7 @@ Public NotInheritable Class CsvToFmt
     For c As Integer = k To fileData.GetLength(0) - 1
       ' With no data rows the inner loop never runs, so every column stays marked as quoted.
       qc(c) = True ' Assume true and look for any column values that are not
-      If fileData(c, 0) IsNot Nothing AndAlso TypeOf fileData(c, 0) Is String AndAlso _
+      If fileData(c, 0) IsNot Nothing AndAlso TypeOf fileData(c, 0) Is String AndAlso CStr(fileData(c, 0)).Length > 1 AndAlso _
           CStr(fileData(c, 0)).StartsWith("""", StringComparison.Ordinal) AndAlso _
           CStr(fileData(c, 0)).EndsWith("""", StringComparison.Ordinal) Then
         ' The header name loses its quotes here because it is written into the format file as the
