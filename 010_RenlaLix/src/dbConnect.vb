@@ -274,10 +274,10 @@ Public Class dbConnect
                 ElseIf Not providerName.StartsWith("System.Data.SqlServerCe", StringComparison.OrdinalIgnoreCase) Then
                     timeoutString = "Connection Timeout="
                 End If
-                ' The key is appended only when its text is absent, so a timeout already in the
-                ' string wins. For example, "Server=a" with a timeout of 30 becomes
+                ' The key is appended only when neither timeout key is present, so a timeout already
+                ' in the string wins. For example, "Server=a" with a timeout of 30 becomes
                 ' "Server=a;Connection Timeout=30".
-                If (timeoutString IsNot Nothing) AndAlso (csb.IndexOf(timeoutString, StringComparison.OrdinalIgnoreCase) < 0) Then
+                If (timeoutString IsNot Nothing) AndAlso (csb.IndexOf("Connection Timeout=", StringComparison.OrdinalIgnoreCase) < 0) AndAlso (csb.IndexOf("Connect Timeout=", StringComparison.OrdinalIgnoreCase) < 0) Then
                     csb = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0};{1}{2}", csb, timeoutString, ConnectionTimeout)
                 End If
             End If
