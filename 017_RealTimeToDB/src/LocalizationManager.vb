@@ -269,7 +269,7 @@ Public NotInheritable Class LocalizationManager
         If String.IsNullOrEmpty(key) Then
             Select Case control.GetType().ToString()
                 Case "System.Windows.Forms.ColumnHeader"
-                    fullKey = formName & ".ColumnHeader" & control.Text & "." & propertyName
+                    If Not columnHeaderKeys.TryGetValue(control, fullKey) Then fullKey = formName & ".ColumnHeader" & control.Text & "." & propertyName
             End Select
         End If
 
