@@ -18,8 +18,9 @@ Public Class ProviderTests
               {New Object() {"GoogleFinanceOptions", "XYZ", "2026-12-18", "105", "C", "Strike-1"},
                New Object() {"GoogleFinanceOptions", "XYZ", "2026-12-18", "105", "C", "Exp Date"},
                New Object() {"GoogleFinanceOptions", "ABC", "2026-12-18", "50", "C", "Strike+1"},
-               New Object() {"GoogleFinanceOptions", "NOPE", "2026-12-18", "10", "C", "rtd_LastError"}},
-              {100.0, #12/18/2026#, 55.0, -10})
+               New Object() {"GoogleFinanceOptions", "NOPE", "2026-12-18", "10", "C", "rtd_LastError"},
+               New Object() {"GoogleFinanceOptions", "XYZ", "20261218", "105", "C", "Strike"}},
+              {100.0, #12/18/2026#, 55.0, -10, "#N/A"})
     End Sub
 
     <Fact>
@@ -58,8 +59,9 @@ Public Class ProviderTests
                New Object() {"YahooFinanceFinancials", "MSFT", "BalanceSheet", "2", "Cash And Cash Equivalents"},
                New Object() {"YahooFinanceFinancials", "MSFT", "BalanceSheet", "Net Receivables"},
                New Object() {"YahooFinanceFinancials", "IBM", "IncomeStatement", "Total Revenue"},
-               New Object() {"YahooFinanceFinancials", "NOPE", "BalanceSheet", "rtd_LastError"}},
-              {1234, 1100, -500.0, 7000, -1})
+               New Object() {"YahooFinanceFinancials", "NOPE", "BalanceSheet", "rtd_LastError"},
+               New Object() {"YahooFinanceFinancials", "MSFT", "Total Revenue"}},
+              {1234, 1100, -500.0, 7000, -1, "#N/A"})
     End Sub
 
     <Fact>

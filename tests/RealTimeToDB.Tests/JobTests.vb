@@ -68,6 +68,9 @@ Public Class JobTests
                 Assert.Equal({2, 2}, Count("SELECT COUNT(*) FROM rtdb_quotes WHERE rtd_version = '4.0' AND updated IS NOT NULL"))
                 WaitForCount("SELECT COUNT(*) FROM rtdb_history WHERE updated IS NOT NULL AND (symbol = 'AAA' AND rtd_price = 10.5 OR symbol = 'BBB' AND rtd_price = 20.25)", 2)
 
+                ' The first DDE number the column saves has thousands commas; BBB's requested value is saved with it.
+                DdeMemoryService.SetValue("RTDBDDE", "quotes", "AAA.last", "1,234,567")
+                WaitForCount("SELECT COUNT(*) FROM rtdb_quotes WHERE symbol = 'AAA' AND dde_last = 1234567 OR symbol = 'BBB' AND dde_last = 2.5", 2)
                 For Each db In Databases
                     db.Execute("UPDATE rtdb_source SET price = @p0 WHERE symbol = @p1", 12.5, "AAA")
                 Next

@@ -25,7 +25,7 @@ Public Class RtdServerTests
     ''' DataProviders/&lt;name&gt;.config: the connection string and DefaultSchema of a database
     ''' table topic.
     ''' </summary>
-    Private Shared Sub WriteTableConfig(name As String, providerName As String, connectionString As String, defaultSchema As String)
+    Private Shared Sub WriteTableConfig(name As String, providerName As String, connectionString As String, defaultSchema As String, Optional nextRequestDelay As String = Nothing)
         File.WriteAllText(Path.Combine(ProviderDirectory, name & ".config"),
             "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf &
             "<configuration>" & vbLf &
@@ -34,6 +34,7 @@ Public Class RtdServerTests
             "  </connectionStrings>" & vbLf &
             "  <appSettings>" & vbLf &
             "    <add key=""DefaultSchema"" value=""" & defaultSchema & """ />" & vbLf &
+            If(nextRequestDelay Is Nothing, "", "    <add key=""NextRequestDelay"" value=""" & nextRequestDelay & """ />" & vbLf) &
             "  </appSettings>" & vbLf &
             "</configuration>" & vbLf)
     End Sub
@@ -170,7 +171,10 @@ Public Class RtdServerTests
             host.Connect(3, "RtePg", "rte_prices", "MSFT", "2024-01-02", "price")
             host.Connect(5, "RtePg", "rte_prices", "MSFT", "2024-01-02", "rtd_LastError")
             host.Connect(6, "RtePg", "rte_prices", "MSFT", "2024-01-02", "rtd_LastMessage")
-            Assert.True(host.WaitFor(Function() Equals(host.Values(1), "The table does not exist in a database") AndAlso Equals(host.Values(3), 20.0)), Describe(host))
+            ' A setting beyond the Integer range falls back to its default.
+            WriteTableConfig("RteBig", "Npgsql", Setting("BACKEND_PG"), "public", "5000000000")
+            host.Connect(7, "RteBig", "rte_prices", "MSFT", "2024-01-02", "price")
+            Assert.True(host.WaitFor(Function() Equals(host.Values(1), "The table does not exist in a database") AndAlso Equals(host.Values(3), 20.0) AndAlso Equals(host.Values(7), 20.0)), Describe(host))
             ' A row query that fails hands its error on to the rtd_ cells.
             Execute(connection, "DROP TABLE rte_prices")
             Assert.True(host.WaitFor(Function() Equals(host.Values(5), -2)), Describe(host))

@@ -75,6 +75,9 @@ Public Class DatabaseJobTests
         Dim code = Run(NewWorkFolder(), output, "prepare", "Npgsql;Host=127.0.0.1", "SELECT * FROM t WHERE name = :name AND d < :d", "/Set=name=Plum;d=DATE()")
         Assert.Equal(0, code)
         Assert.Equal("SELECT * FROM t WHERE name = 'Plum' AND d < '" & Date.Today.ToString("yyyy-MM-dd") & "'", output.Trim())
+        ' A name that begins with another parameter's name keeps its own value.
+        Assert.Equal(0, Run(NewWorkFolder(), output, "prepare", "Npgsql;Host=127.0.0.1", "SELECT :id, :id2", "/Set=id=Plum;id2=Pear"))
+        Assert.Equal("SELECT 'Plum', 'Pear'", output.Trim())
     End Sub
 
     <Fact>
@@ -149,6 +152,9 @@ Public Class DatabaseJobTests
     Public Sub MergeUpdatesAndInserts(ByVal server As String)
         Assert.Equal("1;""Apple"";1.50" & vbLf & "2;""Pear"";9.00" & vbLf & "5;""Kiwi"";0.50",
                      ApplyCsv(server, "merge", "id;name;price" & vbLf & "2;Pear;9" & vbLf & "5;Kiwi;0.5" & vbLf))
+        ' A CSV of the key column alone has nothing to set: known keys stay, new ones are added.
+        Assert.Equal("1;""Apple"";1.50" & vbLf & "2;""Pear"";2.25" & vbLf & "7;"""";",
+                     ApplyCsv(server, "merge", "id" & vbLf & "1" & vbLf & "7" & vbLf))
     End Sub
 
     <Theory>

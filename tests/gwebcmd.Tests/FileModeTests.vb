@@ -12,11 +12,14 @@ Public Class FileModeTests
         Dim work = NewWorkFolder()
         File.WriteAllText(Path.Combine(work, "a.json"), "[{""id"":1,""name"":""Alpha""},{""id"":2,""name"":""Beta""}]")
         File.WriteAllText(Path.Combine(work, "b.txt"), "id,name" & vbCrLf & "3,Gamma" & vbCrLf)
+        ' No header row, and a first-row number beyond the Integer range.
+        File.WriteAllText(Path.Combine(work, "c.txt"), "5551234567,3" & vbCrLf & "5559876543,12" & vbCrLf)
         Directory.CreateDirectory(Path.Combine(work, "out"))
         Dim output As String = Nothing
         Assert.Equal(0, Run(work, output, "texttocsv", "*.*", "out\*.csv", "/QuoteChar=", "/Add=source=web"))
         Assert.Equal({"source;id;name", "web;1;Alpha", "web;2;Beta"}, File.ReadAllLines(Path.Combine(work, "out", "a.csv")))
         Assert.Equal({"source;id;name", "web;3;Gamma"}, File.ReadAllLines(Path.Combine(work, "out", "b.csv")))
+        Assert.Contains("5559876543;12", File.ReadAllText(Path.Combine(work, "out", "c.csv")))
     End Sub
 
     <Fact>
@@ -26,6 +29,10 @@ Public Class FileModeTests
         Dim output As String = Nothing
         Assert.Equal(0, Run(work, output, "texttocsv", "stock.txt", "stock.csv"))
         Assert.Equal({"""Name"";Qty;Price", """Apple"";3;1.5", """Pear"";12;0.75"}, File.ReadAllLines(Path.Combine(work, "stock.csv")))
+        ' A line that ends before the last column gets an empty field there.
+        File.WriteAllText(Path.Combine(work, "short.txt"), "Name   Qty Price" & vbLf & "Apple    3 1.50" & vbLf & "Kiwi     7" & vbLf)
+        Assert.Equal(0, Run(work, output, "texttocsv", "short.txt", "short.csv"))
+        Assert.Equal({"""Name"";Qty;Price", """Apple"";3;1.5", """Kiwi"";7;"""""}, File.ReadAllLines(Path.Combine(work, "short.csv")))
     End Sub
 
     <Fact>
@@ -40,10 +47,11 @@ Public Class FileModeTests
     <Fact>
     Public Sub CleanHtml_CutsScriptsAndComments()
         Dim work = NewWorkFolder()
-        File.WriteAllText(Path.Combine(work, "p.htm"), Page)
+        File.WriteAllText(Path.Combine(work, "p.htm"), Page.Replace("<p>", "<p" & vbLf & "class=""intro"">"))
         Dim output As String = Nothing
         Assert.Equal(0, Run(work, output, "cleanhtml", "p.htm", "p.txt", "/CutComments"))
         Dim text = File.ReadAllText(Path.Combine(work, "p.txt"))
+        Assert.Contains("<p class=""intro"">Intro</p>", text)
         Assert.Contains("<td>AAA</td>", text)
         Assert.DoesNotContain("var x", text)
         Assert.DoesNotContain("note", text)

@@ -62,7 +62,7 @@ Public Class WebModeTests
     <Fact>
     Public Sub WebToCsv_HtmlTable_WritesRows()
         Using server As New LocalWebServer()
-            server.Add("table.html", "text/html; charset=utf-8", TablePage)
+            server.Add("table.html", "text/html; charset=utf-8", TablePage.Replace("<td>20.25</td>", "<td>20.25</td><td>note</td>"))
             Dim work = NewWorkFolder()
             Dim output As String = Nothing
             Assert.Equal(0, Run(work, output, "webtocsv", server.BaseUrl & "table.html", "prices.csv", "/Separator=,", "/AddRowNum"))
@@ -108,6 +108,12 @@ Public Class WebModeTests
             Assert.Equal(0, Run(work, output, "webtocsv", "@tasks.csv", "/QuoteChar="))
             Assert.Equal({"Symbol;Price", "AAA;10.5", "BBB;20.25"}, File.ReadAllLines(Path.Combine(work, "t1.csv")))
             Assert.Equal({"id;name", "1;Alpha", "2;Beta"}, File.ReadAllLines(Path.Combine(work, "t2.csv")))
+            ' With a CSV name on the command line, every row goes into that one file.
+            File.WriteAllText(Path.Combine(work, "pages.csv"), "URL;FileName" & vbCrLf &
+                              server.BaseUrl & "table.html;p1.htm" & vbCrLf &
+                              server.BaseUrl & "table.html;p2.htm" & vbCrLf)
+            Assert.Equal(0, Run(work, output, "webtocsv", "@pages.csv", "all.csv", "/QuoteChar="))
+            Assert.Equal({"Symbol;Price", "AAA;10.5", "BBB;20.25", "AAA;10.5", "BBB;20.25"}, File.ReadAllLines(Path.Combine(work, "all.csv")))
         End Using
     End Sub
 
