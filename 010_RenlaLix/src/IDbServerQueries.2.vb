@@ -1,3 +1,0 @@
-Friend Interface IDbServerQueries
-    Function GetFields() As String
-End Interface
