@@ -361,7 +361,7 @@ Friend Class AuthDataOAuth2
             End If
         End Try
         Dim token As OAuthToken = Nothing
-        Dim num As Integer = 600
+        Dim expiresInSeconds As Integer = 600
         Try
             Dim ser = New DataContractJsonSerializer(GetType(OAuthToken))
             Dim stream As MemoryStream = Nothing
@@ -388,11 +388,11 @@ Friend Class AuthDataOAuth2
             End If
             ' A missing or non-numeric expires_in makes TryParse fail, so the 600-second default
             ' applies.
-            If Not Integer.TryParse(token.expires_in, NumberStyles.None, CultureInfo.InvariantCulture, num) Then
-                num = 600
+            If Not Integer.TryParse(token.expires_in, NumberStyles.None, CultureInfo.InvariantCulture, expiresInSeconds) Then
+                expiresInSeconds = 600
             End If
             ' make sure it won't expire while we serialize it
-            token.valid_to = Now.AddSeconds(num - 10)
+            token.valid_to = Now.AddSeconds(expiresInSeconds - 10)
             Return token
         Catch ex As SerializationException
             If DebugSwitch.Enabled Then
@@ -409,10 +409,10 @@ Friend Class AuthDataOAuth2
         If Not Expires Is Nothing Then
             token.expires_in = Expires
         End If
-        If Not Integer.TryParse(token.expires_in, NumberStyles.None, CultureInfo.InvariantCulture, num) Then
-            num = 600
+        If Not Integer.TryParse(token.expires_in, NumberStyles.None, CultureInfo.InvariantCulture, expiresInSeconds) Then
+            expiresInSeconds = 600
         End If
-        token.valid_to = Now.AddSeconds(num - 10)
+        token.valid_to = Now.AddSeconds(expiresInSeconds - 10)
         Return token
     End Function
 
