@@ -85,10 +85,7 @@ Public Class DbServerDB2
         If primarykeys.Length > 0 Then
             sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, " CONSTRAINT ""PK_{0}"" PRIMARY KEY ({1})", name, primarykeys.ToString()))
         Else
-            Dim tail As String = "," & Environment.NewLine
-            If sqls.Length >= tail.Length AndAlso sqls.ToString(sqls.Length - tail.Length, tail.Length) = tail Then
-                sqls.Remove(sqls.Length - tail.Length, 1)
-            End If
+            RemoveLastColumnComma(sqls)
         End If
 
         sqls.AppendLine(");")

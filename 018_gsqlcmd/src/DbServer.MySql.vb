@@ -88,10 +88,7 @@ Public Class DbServerMySQL
         If primarykeys.Length > 0 Then
             sqls.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", primarykeys.ToString()))
         Else
-            Dim lastComma As Integer = sqls.Length - Environment.NewLine.Length - 1
-            If lastComma >= 0 AndAlso sqls.Chars(lastComma) = ","c Then
-                sqls.Remove(lastComma, 1)
-            End If
+            RemoveLastColumnComma(sqls)
         End If
         sqls.AppendLine(");")
         sqls.AppendLine()

@@ -72,8 +72,8 @@ Public Class DbServerPostgreSQL
       ' so the column list has no trailing comma; otherwise the last column's comma is removed.
       If pk.Length > 0 Then
          ddl.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", pk.ToString)) ' field names
-      ElseIf ddl.ToString.EndsWith("," & Environment.NewLine, StringComparison.Ordinal) Then
-         ddl.Remove(ddl.Length - Environment.NewLine.Length - 1, 1)
+      Else
+         RemoveLastColumnComma(ddl)
       End If
       ddl.AppendLine(");")
       ddl.AppendLine()

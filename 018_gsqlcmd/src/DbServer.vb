@@ -589,6 +589,17 @@ Public Class DbServer
         Throw New UnsupportedDbFeaturesException(Me.ServerType)
     End Function
 
+    ''' <summary>
+    ''' Drops the comma that ends the last column line of a create-table script when no key
+    ''' clause follows it.
+    ''' </summary>
+    Protected Shared Sub RemoveLastColumnComma(script As StringBuilder)
+        Dim lineEnd As String = "," & Environment.NewLine
+        If script.ToString().EndsWith(lineEnd, StringComparison.Ordinal) Then
+            script.Remove(script.Length - lineEnd.Length, 1)
+        End If
+    End Sub
+
     Private _InsertIdentityOnFormat As String = String.Empty
     Public Property InsertIdentityOnFormat As String
         Get

@@ -66,10 +66,7 @@ Public Class DbServerNuoDB
         If peSql.Length > 0 Then
             s.AppendLine(String.Format(CultureInfo.InvariantCulture, "  PRIMARY KEY ({0})", peSql.ToString()))
         Else
-            Dim trimAt As Integer = s.Length - Environment.NewLine.Length - 1
-            If trimAt >= 0 AndAlso s(trimAt) = ","c Then
-                s.Remove(trimAt, 1)
-            End If
+            RemoveLastColumnComma(s)
         End If
         s.AppendLine(");")
         s.AppendLine()

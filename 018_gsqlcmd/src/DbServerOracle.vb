@@ -63,11 +63,7 @@ Public Class DbServerOracle
 			codeBuilder.AppendLine(String.Format(CultureInfo.InvariantCulture, " CONSTRAINT ""PK_{0}"" PRIMARY KEY ({1})", name, primaryKeyBuilder.ToString()))
 		Else
 			' Without key columns there is no constraint, so the comma after the last column goes.
-			Dim lineEnd As String = "," & Environment.NewLine
-			If codeBuilder.ToString().EndsWith(lineEnd, StringComparison.Ordinal) Then
-				codeBuilder.Length -= lineEnd.Length
-				codeBuilder.AppendLine()
-			End If
+			RemoveLastColumnComma(codeBuilder)
 		End If
 		codeBuilder.AppendLine(");")
 		codeBuilder.AppendLine()

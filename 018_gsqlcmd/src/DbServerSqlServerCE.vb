@@ -60,8 +60,7 @@ Public Class DbServerSqlServerCE
             sql.AppendLine(pk.ToString)
             sql.AppendLine(" )")
         Else
-            Dim tail As String = "," & Environment.NewLine
-            If sql.ToString.EndsWith(tail, StringComparison.Ordinal) Then sql.Remove(sql.Length - tail.Length, 1)
+            RemoveLastColumnComma(sql)
         End If
         sql.AppendLine(");")
         sql.AppendLine()
