@@ -84,8 +84,7 @@ Public NotInheritable Class DbQueryBuilderSqlCode : Implements IDbQueryBuilderPr
 			Else
 				sqlValue = "NULL"
 			End If
-			' Whole names only, so a name that is a prefix of another is not replaced inside it.
-			query = Regex.Replace(query, Regex.Escape(parameterFull) & "(?![\w@$#])", Function(m As Match) sqlValue)
+			query = DbSqlParser.ReplaceParameterName(query, parameterFull, sqlValue)
 		Next
 
 		' replace isnull(null, val) right after null parameters

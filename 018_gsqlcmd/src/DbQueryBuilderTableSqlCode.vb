@@ -93,7 +93,7 @@ Public Class DbQueryBuilderTableSqlCode : Implements IDbQueryBuilderTableProcedu
 				End If
 
 				' remove unused constant parameters
-				Me.CommandText = Regex.Replace(Me.CommandText, Regex.Escape(parameterNames(i)) & "(?![\w@$#])", Function(m As Match) sqlValue)
+				Me.CommandText = DbSqlParser.ReplaceParameterName(Me.CommandText, parameterNames(i), sqlValue)
 			End If
 		Next
 	End Sub
@@ -120,7 +120,7 @@ Public Class DbQueryBuilderTableSqlCode : Implements IDbQueryBuilderTableProcedu
 						value = Me.Server.DataTypes.ExcelValueToSqlValueByType(data(row, .TableColumn))
 					End If
 				End If
-				sql = Regex.Replace(sql, Regex.Escape(.Name) & "(?![\w@$#])", Function(m As Match) value)
+				sql = DbSqlParser.ReplaceParameterName(sql, .Name, value)
 			End With
 		Next
 

@@ -408,6 +408,12 @@ Public NotInheritable Class DbSqlParser
     End Function
 
 
+    '''<summary>Replaces every whole occurrence of a parameter name by its SQL value.</summary>
+    ''' <remarks>A name that begins another, such as :id in :id2, is not replaced inside it.</remarks>
+    Friend Shared Function ReplaceParameterName(sql As String, name As String, value As String) As String
+        Return Regex.Replace(sql, Regex.Escape(name) & "(?![\w@$#])", Function(m As Match) value)
+    End Function
+
 #End Region
 
 #Region "Extract query values"
