@@ -10,7 +10,7 @@ Friend NotInheritable Class ParserJson
         Friend ColumnName As String
         Friend PropertyName As String
         ''' <summary>
-        ''' This counts scalar tokens, nulls included, and accumulates across every read pass.
+        ''' This counts scalar tokens, nulls included, of the last read pass.
         ''' </summary>
         Friend ValueCount As Integer
         Friend LastValue As Object
@@ -472,6 +472,10 @@ Friend NotInheritable Class ParserJson
 
         'clear the list of next links
         nextLinks.Clear()
+        ' Values are counted afresh on each pass, so a top-level array's RowCount is this page's.
+        For Each cd In metadata.Values
+            cd.ValueCount = 0
+        Next
 
         Dim sr As StringReader = Nothing
         Dim r As Json.JsonTextReader = Nothing
@@ -881,14 +885,12 @@ Friend NotInheritable Class ParserJson
             Next
 
             If timeColumn <> -1 Then
-                ' startRow 0 means the first page, whose first data row is 1.
-                If startRow = 0 Then
-                    startRow = 1
-                End If
+                ' The page's first data row follows startRow, the last row of earlier pages.
+                startRow += 1
 
                 Dim minutes As Integer = CInt(arr(timeColumn, startRow))
-                arr(timeColumn, 1) = BaseDate.AddMinutes(minutes)
-                For r As Integer = 2 To arr.GetLength(1) - 1
+                arr(timeColumn, startRow) = BaseDate.AddMinutes(minutes)
+                For r As Integer = startRow + 1 To arr.GetLength(1) - 1
                     arr(timeColumn, r) = BaseDate.AddMinutes(minutes + CInt(arr(timeColumn, r)))
                 Next
             End If

@@ -92,6 +92,20 @@ Public Class WebModeTests
             Dim output As String = Nothing
             Assert.Equal(0, Run(work, output, "webtocsv", server.BaseUrl & "p1.json", "items.csv", "/Pages=2"))
             Assert.Equal({"id", "1", "2", "3", "4"}, File.ReadAllLines(Path.Combine(work, "items.csv")))
+
+            ' Pages by $skip: a top-level array, and a time series whose T minutes become times.
+            server.AddRoute("array.json", Function(request, body, response)
+                                              response.ContentType = "application/json"
+                                              Return If(request.QueryString("$skip") = "0", "[{""id"":1},{""id"":2}]", "[{""id"":3},{""id"":4}]")
+                                          End Function)
+            server.AddRoute("series.json", Function(request, body, response)
+                                               response.ContentType = "application/json"
+                                               Return If(request.QueryString("$skip") = "0", "[{""Ct"":1,""Series"":[{""T"":570},{""T"":5}]}]", "[{""Ct"":1,""Series"":[{""T"":600},{""T"":5}]}]")
+                                           End Function)
+            Assert.Equal(0, Run(work, output, "webtocsv", server.BaseUrl & "array.json?$top=2&$skip=0", "array.csv", "/Pages=2"))
+            Assert.Equal({"id", "1", "2", "3", "4"}, File.ReadAllLines(Path.Combine(work, "array.csv")))
+            Assert.Equal(0, Run(work, output, "webtocsv", server.BaseUrl & "series.json?$top=2&$skip=0", "series.csv", "/Pages=2", "/RootPath=Series"))
+            Assert.Equal({"T", "01/01/2000 09:30:00", "01/01/2000 09:35:00", "01/01/2000 10:00:00", "01/01/2000 10:05:00"}, File.ReadAllLines(Path.Combine(work, "series.csv")))
         End Using
     End Sub
 
