@@ -400,36 +400,39 @@ Partial Friend Class ddeServer
         If rdTrace.TraceDDE.Enabled Then rdTrace.TraceDdeAdvise(client.Topic, e.Item, e.Text)
 
         ' Microsoft Office application sends nothing on OnDirty, including sheet name
-        Dim dictItem As Dictionary(Of String, List(Of IRDTopic)) = Nothing
-        If Topics.TryGetValue(client.Topic, dictItem) Then
-            Dim cells As List(Of IRDTopic) = Nothing
-            If dictItem.TryGetValue(e.Item, cells) Then
-                ' A list can be empty between DisconnectData removing its last cell and removing
-                ' the item.
-                If cells.Count = 0 Then Return
-                Dim value As String = e.Text
-                If Not String.IsNullOrEmpty(value) Then
-                    value = value.Replace(Chr(0), String.Empty)
+        ' The maps are read under CriticalLock, as ConnectData and DisconnectData change them.
+        SyncLock CriticalLock
+            Dim dictItem As Dictionary(Of String, List(Of IRDTopic)) = Nothing
+            If Topics.TryGetValue(client.Topic, dictItem) Then
+                Dim cells As List(Of IRDTopic) = Nothing
+                If dictItem.TryGetValue(e.Item, cells) Then
+                    ' DisconnectData removes an item with its last cell under the same lock, so
+                    ' an empty list is not expected here.
+                    If cells.Count = 0 Then Return
+                    Dim value As String = e.Text
+                    If Not String.IsNullOrEmpty(value) Then
+                        value = value.Replace(Chr(0), String.Empty)
+                    End If
+
+                    ' The first cell converts the raw text. Its converted value, read back as a
+                    ' String, is then copied to the other cells.
+                    cells(0).SetDdeValue(value)
+                    value = CType(cells.Item(0).Value, String)
+                    For index As Integer = 1 To cells.Count - 1
+                        Try
+                            cells(index).Value = value
+                        Catch ex As Exception
+                            ' ignore not convertable values
+
+                        End Try
+                    Next
+
+                    HasChanges = True
+                    ' Only the first advise after a refresh sets the time. Later ones leave it alone.
+                    If FirstNotifyTime = Date.MinValue Then FirstNotifyTime = DateTime.Now
                 End If
-
-                ' The first cell converts the raw text. Its converted value, read back as a
-                ' String, is then copied to the other cells.
-                cells(0).SetDdeValue(value)
-                value = CType(cells.Item(0).Value, String)
-                For index As Integer = 1 To cells.Count - 1
-                    Try
-                        cells(index).Value = value
-                    Catch ex As Exception
-                        ' ignore not convertable values
-
-                    End Try
-                Next
-
-                HasChanges = True
-                ' Only the first advise after a refresh sets the time. Later ones leave it alone.
-                If FirstNotifyTime = Date.MinValue Then FirstNotifyTime = DateTime.Now
             End If
-        End If
+        End SyncLock
 
     End Sub
 
