@@ -33,7 +33,7 @@ Public Class CsvHelper
             ' Only "{" is in the builder before the first entry, so every later entry gets a
             ' leading comma.
             If resultBuilder.Length > 1 Then resultBuilder.Append(",")
-            resultBuilder.Append(fields(i))
+            resultBuilder.Append(ToJsonString(fields(i)))
             resultBuilder.Append(":")
             If lineValue Is Nothing Then
                 resultBuilder.Append("null")
@@ -51,17 +51,20 @@ Public Class CsvHelper
                 End If
                 resultBuilder.Append("""")
             ElseIf TypeOf lineValue Is String Then
-                resultBuilder.Append("""")
-                resultBuilder.Append(lineValue)
-                resultBuilder.Append("""")
+                resultBuilder.Append(ToJsonString(CStr(lineValue)))
             Else
-                resultBuilder.Append(lineValue)
+                resultBuilder.Append(Convert.ToString(lineValue, CultureInfo.InvariantCulture))
             End If
         Next
 
         resultBuilder.Append("}")
 
         Return resultBuilder.ToString
+    End Function
+
+    ''' <summary>Quotes the text as a JSON string, escaping backslashes and quotes.</summary>
+    Private Shared Function ToJsonString(value As String) As String
+        Return """" & value.Replace("\", "\\").Replace("""", "\""") & """"
     End Function
 
 #End Region
